@@ -64,23 +64,23 @@ INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VAL
 -- == budget (rules) ==
 -- last year's (ROC 114) budget, applications with budget lines, payments, and power over budget units,
 -- for the budget and approval rules (tests/RulesTests.vb):
--- plan P114A (D01) / outlay 0100 budget 1,200, used 1,000 by R114001; R114002 (work unit D02, unit-approved)
--- uses D02's plan P114B and D01's P114A; R114001 has a payment approved by accounting, R114002 one not yet
-INSERT INTO plnPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnCategory, dptCode, plnMoney) VALUES (114, 'P114A', N'一一四年度業務計畫甲', '01_1', 'D01', 2000);
-INSERT INTO plnPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnCategory, dptCode, plnMoney) VALUES (114, 'P114B', N'一一四年度業務計畫乙', '01_1', 'D02', NULL);
-INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P114A', '0100', 1200);
-INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P114A', '0200', 800);
-INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P114B', '0100', 1000);
-INSERT INTO actMain (acmYear, acmNo, acmKidNum, acmMonth, acmWordNum, acmWorkUnitNo, acmBgtUnitNo, acmMarkDate, acmMoney, acmMemo, acmUnitPassFlag, acmPassFlag) VALUES (114, 1, 'Prod', 3, 'R114001', 'D01', 'D01', '2025-03-10', 1000, N'設備採購', '1', '1');
-INSERT INTO actMain (acmYear, acmNo, acmKidNum, acmMonth, acmWordNum, acmWorkUnitNo, acmBgtUnitNo, acmMarkDate, acmMoney, acmMemo, acmUnitPassFlag, acmPassFlag) VALUES (114, 2, 'Prod', 5, 'R114002', 'D02', 'D02', '2025-05-20', 1300, N'教材印製', '1', '0');
-INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 1, 1, 1, 114, 'D01', 114, 'P114A', '0100', 1000);
-INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 2, 1, 2, 114, 'D02', 114, 'P114B', '0100', 800);
-INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 2, 2, 2, 114, 'D01', 114, 'P114A', '0200', 500);
+-- plan P101 (101) / outlay 511 budget 1,200, used 1,000 by R114001; R114002 (work unit 102, unit-approved)
+-- uses 102's plan P102 and 101's P101; R114001 has a payment approved by accounting, R114002 one not yet
+INSERT INTO plnPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnAliasNo, plnCategory, bizCode, dptCode, plnMoney) VALUES (114, 'P101', N'總務行政計畫', 'A1', '12', 'B01', '101', 2000);
+INSERT INTO plnPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnAliasNo, plnCategory, bizCode, dptCode, plnMoney) VALUES (114, 'P102', N'資訊設備計畫', 'A2', '22', 'B02', '102', 1000);
+INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P101', '511', 1200);
+INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P101', '521', 800);
+INSERT INTO plnPlanOutlay (codCodeVer, plnPlanCode, oulOutlayCode, pooMoney) VALUES (114, 'P102', '511', 1000);
+INSERT INTO actMain (acmYear, acmNo, acmKidNum, acmMonth, acmWordNum, acmWorkUnitNo, acmBgtUnitNo, acmMarkDate, acmMoney, acmMemo, acmUnitPassFlag, acmPassFlag) VALUES (114, 1, 'Prod', 3, 'R114001', '101', '101', '2025-03-10', 1000, N'設備採購', '1', '1');
+INSERT INTO actMain (acmYear, acmNo, acmKidNum, acmMonth, acmWordNum, acmWorkUnitNo, acmBgtUnitNo, acmMarkDate, acmMoney, acmMemo, acmUnitPassFlag, acmPassFlag) VALUES (114, 2, 'Prod', 5, 'R114002', '102', '102', '2025-05-20', 1300, N'教材印製', '1', '0');
+INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 1, 1, 1, 114, '101', 114, 'P101', '511', 1000);
+INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 2, 1, 2, 114, '102', 114, 'P102', '511', 800);
+INSERT INTO actVisa (acmYear, acmNo, acvNo, acmNoPrv, acvBgtYear, acvBgtDepCode, acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney) VALUES (114, 2, 2, 2, 114, '101', 114, 'P101', '521', 500);
 INSERT INTO actPay (acmYear, acmNo, acpPayNo, acmNo1, acpYear, acpMoney, acpUnitPassFlag, acpPassFlag) VALUES (114, 1, 1, 0, 114, 1000, '1', '1');
 INSERT INTO actPay (acmYear, acmNo, acpPayNo, acmNo1, acpYear, acpMoney, acpUnitPassFlag, acpPassFlag) VALUES (114, 2, 1, 0, 114, 600, '1', '0');
-INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (1, 1, 'D01');
-INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (1, 1, 'D02');
-INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (2, 1, 'D01');
+INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (1, 1, '101');
+INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (1, 1, '102');
+INSERT INTO actPowerDep (usrSysNo, usePowerNo, dptCode) VALUES (2, 1, '101');
 
 -- == panels (product lines) ==
 

@@ -29,12 +29,12 @@ Public Class DataLayerTests
         Next
     End Sub
 
-    ' an application of year parYear with one budget line, in parTrans
+    ' an application of year parYear with one budget line on plan P101 / outlay 511 of db/data.sql's ROC-115 codes, in parTrans
     Private Shared Sub AddApp(ByVal parYear As Integer, ByVal parAcmNo As Integer, ByVal parMonth As Integer, ByVal parMoney As Double, ByVal parTrans As SqlTransaction)
         BaseAct.InsertActMainData(parYear, parAcmNo, "Prod", parMonth, 5, parAcmWordNum:=CStr(parYear * 100000 + parAcmNo),
             parAcmMarkDate:=(parYear + 1911) & "/" & parMonth & "/5", parAcmWorkUnitNo:="101", parAcmWorkUserNo:="王小明",
             parAcmMoney:=parMoney, parAcmMemo:="測試", parTrans:=parTrans)
-        BaseAct.InsertActVisaData(parYear, parAcmNo, 1, parYear, parMonth, "P101", parYear, "511", "1", "1", "B01", "0", parMoney, "line", 0, "",
+        BaseAct.InsertActVisaData(parYear, parAcmNo, 1, parYear, parMonth, "P101", 115, "511", "1", "1", "B01", "0", parMoney, "line", 0, "",
             parBgtDepCode:="101", parTrans:=parTrans)
     End Sub
 

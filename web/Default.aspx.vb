@@ -57,7 +57,7 @@ Public Class StartPage
         Dim objDT As DataTable = MsDbFun.GetDbTable("SELECT PK_MnuNo, mnuName, mnuUrl FROM sysMenu ORDER BY mnuSort, PK_MnuNo")
         objDT.Columns.Add("mnuLink", GetType(String))
         For Each objRow As DataRow In objDT.Rows
-            objRow("mnuLink") = objRow("mnuUrl") & If(CStr(objRow("mnuUrl")).Contains("?"), "&", "?") & "MenuID=" & objRow("PK_MnuNo")
+            objRow("mnuLink") = objRow("mnuUrl") & "?MenuID=" & objRow("PK_MnuNo")
         Next
         BLMenu.DataSource = objDT
         BLMenu.DataBind()

@@ -43,7 +43,7 @@ Namespace DB
                     parDate = New Date(intY, CInt(aryPart(1)), CInt(aryPart(2)))
                     Return True
                 Catch ex As ArgumentOutOfRangeException
-                    Return False
+                    ' not year/month/day (e.g. "12/15/2026", a Date & "" in the invariant culture): parsed below
                 End Try
             End If
             Return Date.TryParse(strVal, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, parDate) _

@@ -1,4 +1,5 @@
-' SQL Server stand-in (stub): 取代程式經 System.Data.SqlClient 連線的 SQL Server。
+' SQL Server stand-in (stub): replaces the SQL Server that the program reaches through System.Data.SqlClient.
+' 取代程式經 System.Data.SqlClient 連線的 SQL Server。
 ' 一個小型 TDS 7.4 伺服器, 只做 Mono 的 SqlClient 用到的部分 (PRELOGIN, LOGIN7, SQL batch,
 ' RPC sp_executesql, 交易管理請求), 把每個 T-SQL 敘述轉成 SQLite (Microsoft.Data.Sqlite, 記憶體資料庫) 執行。
 ' 用法: dotnet SqlServer.dll <port> <schema.sql> <data.sql>

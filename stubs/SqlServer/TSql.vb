@@ -247,6 +247,15 @@ Public Module TSql
             If (t.K = "w"c OrElse t.K = "q"c) AndAlso t.T.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso i + 1 < l.Count AndAlso IsO(l(i + 1), ".") Then
                 l.RemoveRange(i, 2) : Continue While
             End If
+            ' (SELECT ...) UNION ALL (SELECT ...): SQLite takes no brackets around a compound member → SELECT * FROM (SELECT ...)
+            If IsO(t, "(") AndAlso i + 1 < l.Count AndAlso l(i + 1).Eq("SELECT") Then
+                Dim e = CloseOf(l, i)
+                Dim setOps = SetOf("UNION", "ALL", "EXCEPT", "INTERSECT")
+                If (i > 0 AndAlso setOps.Contains(l(i - 1).T)) OrElse (e + 1 < l.Count AndAlso setOps.Contains(l(e + 1).T)) Then
+                    l.InsertRange(i, {New Tok("w"c, "SELECT"), New Tok("o"c, "*"), New Tok("w"c, "FROM")})
+                    i += 4 : Continue While
+                End If
+            End If
             If t.K = "w"c Then
                 Select Case t.U
                     Case "ISNULL" : If call_ Then t.T = "IFNULL"

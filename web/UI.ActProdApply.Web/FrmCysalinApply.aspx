@@ -157,19 +157,19 @@
         <Columns>
             <asp:ButtonColumn CommandName="Select" Text="選" />
             <asp:BoundColumn DataField="acmYear" HeaderText="年度" />
-            <asp:BoundColumn DataField="acmNo" HeaderText="序號" SortExpression="acmNo" />
-            <asp:BoundColumn DataField="acmMarkDate" HeaderText="請示日期" SortExpression="acmMarkDate" DataFormatString="{0:yyyy/MM/dd}" />
-            <asp:BoundColumn DataField="DepName" HeaderText="承辦單位" SortExpression="acmWorkUnitNo" />
-            <asp:BoundColumn DataField="acmWorkUserNo" HeaderText="承辦人" SortExpression="acmWorkUserNo" />
-            <asp:BoundColumn DataField="acmMoney" HeaderText="金額" SortExpression="acmMoney" DataFormatString="{0:#,0}" />
+            <asp:BoundColumn DataField="acmNo" HeaderText="序號" SortExpression="M.acmNo" />
+            <asp:BoundColumn DataField="acmMarkDate" HeaderText="請示日期" SortExpression="M.acmMarkDate" DataFormatString="{0:yyyy/MM/dd}" />
+            <asp:BoundColumn DataField="DepName" HeaderText="承辦單位" SortExpression="M.acmWorkUnitNo" />
+            <asp:BoundColumn DataField="acmWorkUserNo" HeaderText="承辦人" SortExpression="M.acmWorkUserNo" />
+            <asp:BoundColumn DataField="acmMoney" HeaderText="金額" SortExpression="M.acmMoney" DataFormatString="{0:#,0}" />
             <asp:BoundColumn DataField="acmSubMemo" HeaderText="事由(名稱)" />
             <asp:BoundColumn DataField="acmMemo" HeaderText="事由" />
             <asp:BoundColumn DataField="acmPassFlag" HeaderText="會計審核" />
-            <asp:BoundColumn DataField="AcmProdAPNum" HeaderText="請購" />
-            <asp:BoundColumn DataField="AcmProdBQNum" HeaderText="投標" />
-            <asp:BoundColumn DataField="AcmProdTmpNum" HeaderText="暫付" />
+            <asp:BoundColumn DataField="acmProdAPNum" HeaderText="請購" />
+            <asp:BoundColumn DataField="acmProdBQNum" HeaderText="投標" />
+            <asp:BoundColumn DataField="acmProdTmpNum" HeaderText="暫付" />
             <asp:BoundColumn DataField="acmSecrearyFlag" HeaderText="秘書室" />
-            <asp:BoundColumn DataField="acmWordNum" HeaderText="動支編號" SortExpression="acmWordNum" />
+            <asp:BoundColumn DataField="acmWordNum" HeaderText="動支編號" SortExpression="M.acmWordNum" />
             <asp:BoundColumn DataField="acmUnitPassFlag" HeaderText="單位審核" />
         </Columns>
     </asp:DataGrid>

@@ -23,7 +23,7 @@ Namespace DB.BaseSql.DAT
         End Function
         Private Const SqlNameCols As String = ", D.dptName As DepName, BI.baiName, VK.vskName, PM.pcmName, RD.dptName As acmRequireDepName"
 
-        ''' <summary>動支清單（parLevel "1" = 再簽頁面：另連 actMain1 M1 與 actMainAss MA，一筆動支一列）。
+        ''' <summary>動支清單（parLevel "1" = 再簽頁面：另連 actMain1 M1（及 M1D）與 actMainAss MA，一筆動支一列）。
         ''' parSMonth/parEMonth：依 acmMonth 篩選（0 或空白 = 不篩）；parWhereTxt 接在所有條件之後；parOrderTxt 空白時依 acmNo 遞減。</summary>
         Public Function GetAllActMainDT(ByVal parAcmYear As Integer, Optional ByVal parAcmKidNum As String = Nothing, Optional ByVal par3 As Object = Nothing, _
             Optional ByVal parAcmNo As Object = -1, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parLevel As Object = "-1", _
@@ -40,7 +40,9 @@ Namespace DB.BaseSql.DAT
                 If(parField & "" <> "", ", " & parField, "") & _
                 " From actMain M" & SqlNameJoins("M")
             If blnSub Then
+                ' M1D：頁面片段也在 actMainProd 的子查詢裡用到 M1D（同 M1 那一筆）
                 strSql &= " Left Join actMain1 M1 On M1.acmYear=M.acmYear And M1.acmNo=M.acmNo" & _
+                          " Left Join actMain1 M1D On M1D.acmYear=M1.acmYear And M1D.acmNo=M1.acmNo And M1D.acmNo1=M1.acmNo1" & _
                           " Left Join actMainAss MA On MA.acmYear=M.acmYear And MA.acmNo=M.acmNo "
             End If
             strSql &= " Where M.acmYear=@acmYear"

@@ -6,6 +6,14 @@ Namespace DB.LSBAct.DAT
     ''' plnCategory, oulOutlayCode, oulOutlayName, pooMoney）。停用日在 parStopDate 之前的計畫不列。</summary>
     Public Module BaseCodeDT
 
+        ' 頁面給的條件有的以 And 開頭（" AND (A.oulOutlayCode ...)"），有的沒有（" A.plnCategory Like '%_2'"）
+        Private Function AndCond(ByVal parWhereTxt As String) As String
+            Dim strW As String = Trim(parWhereTxt & "")
+            If strW = "" Then Return ""
+            If strW.StartsWith("And ", StringComparison.OrdinalIgnoreCase) OrElse strW.StartsWith("And(", StringComparison.OrdinalIgnoreCase) Then Return " " & strW
+            Return " And (" & strW & ")"
+        End Function
+
         Private Function StopCond(ByVal parStopDate As Object) As String
             If DbDate(parStopDate) Is DBNull.Value Then Return ""
             Return " And (P.plnStopDate Is Null Or P.plnStopDate>=@stop)"
@@ -19,7 +27,7 @@ Namespace DB.LSBAct.DAT
                 " Order By B.bizCode", Prms("@year", parYear, "@dep", parDepCode & "", "@stop", DbDate(parStopDate)))
         End Function
 
-        ''' <summary>單位 parDepCode 在年度 parYear 的計畫：Code = "年度" &amp; parSep &amp; "計畫代碼"、Name；parWhereTxt 接在條件之後（別名 A）。</summary>
+        ''' <summary>單位 parDepCode 在年度 parYear 的計畫：Code = "年度" &amp; parSep &amp; "計畫代碼"、Name；parWhereTxt 為另加的條件（別名 A，可不以 And 開頭）。</summary>
         Public Function GetDepPlanDT(Optional ByVal par1 As Object = Nothing, Optional ByVal parYear As Integer = 0, Optional ByVal parDepCode As String = Nothing, _
             Optional ByVal par4 As Object = Nothing, Optional ByVal parStopDate As Object = Nothing, Optional ByVal par6 As Object = Nothing, _
             Optional ByVal parSep As String = ":", Optional ByVal par8 As Boolean = False, Optional ByVal par9 As Integer = 1, _
@@ -27,7 +35,7 @@ Namespace DB.LSBAct.DAT
             Optional ByVal par13 As Boolean = False) As DataTable
             Return ToolsFun.MsDbFun.GetDbTable("Select LTRIM(STR(A.codCodeVer))+@sep+A.plnPlanCode As Code, A.plnPlanCode+' '+A.plnPlanName As Name," & _
                 " A.plnPlanCode, A.plnPlanName, A.plnAliasNo, A.plnCategory, A.bizCode, A.plnMoney From plnPlanCode A" & _
-                " Where A.codCodeVer=@year And A.dptCode=@dep" & StopCond(parStopDate).Replace("P.", "A.") & " " & parWhereTxt & " Order By A.plnPlanCode", _
+                " Where A.codCodeVer=@year And A.dptCode=@dep" & StopCond(parStopDate).Replace("P.", "A.") & AndCond(parWhereTxt) & " Order By A.plnPlanCode", _
                 Prms("@year", parYear, "@dep", parDepCode & "", "@sep", If(parSep, ":"), "@stop", DbDate(parStopDate)))
         End Function
 
@@ -43,7 +51,7 @@ Namespace DB.LSBAct.DAT
                 " From plnPlanOutlay PO Join plnPlanCode P On P.codCodeVer=PO.codCodeVer And P.plnPlanCode=PO.plnPlanCode" & _
                 " Join oulOutlayCode O On O.codCodeVer=PO.codCodeVer And O.oulOutlayCode=PO.oulOutlayCode" & _
                 " Where PO.codCodeVer=@year And P.dptCode=@dep And PO.plnPlanCode=@plan" & StopCond(parStopDate) & ") A" & _
-                " Where 1=1" & If(parOutlayLike & "" <> "", " And A.oulOutlayCode Like @like", "") & " " & parWhereTxt & " Order By 1"
+                " Where 1=1" & If(parOutlayLike & "" <> "", " And A.oulOutlayCode Like @like", "") & AndCond(parWhereTxt) & " Order By 1"
             Return ToolsFun.MsDbFun.GetDbTable(strSql, Prms("@year", parYear, "@dep", parDepCode & "", "@plan", parPlanCode & "", "@like", parOutlayLike & "", "@stop", DbDate(parStopDate)))
         End Function
 
