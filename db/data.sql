@@ -95,23 +95,23 @@ INSERT INTO sysParam (prmName, prmValue) VALUES ('LockDate', '2025/01/01');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (101, N'動支申請', NULL, 'UI.ActProdApply.Web/FrmActApply.aspx', 'mod=1&AcmKidNum=Prod&AllowAdd=1', 101);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (102, N'動支申請-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmActApply.aspx', 'mod=5&AcmKidNum=Prod&AllowAdd=1', 102);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (103, N'動支申請-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmActApply.aspx', 'mod=3&AcmKidNum=Prod&AllowAdd=0', 103);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (104, N'動支申請-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActApply.aspx', 'mod=2&AcmKidNum=Prod&AllowAdd=0', 104);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (104, N'動支申請-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActApply.aspx', 'mod=2&AcmKidNum=Prod&AllowAdd=1', 104);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (111, N'動支申請(Cysalin)', NULL, 'UI.ActProdApply.Web/FrmCysalinApply.aspx', 'mod=1&AcmKidNum=Cysalin&AllowAdd=1', 111);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (112, N'動支申請(Cysalin)-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmCysalinApply.aspx', 'mod=5&AcmKidNum=Cysalin&AllowAdd=1', 112);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (113, N'動支申請(Cysalin)-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmCysalinApply.aspx', 'mod=3&AcmKidNum=Cysalin&AllowAdd=0', 113);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (114, N'動支申請(Cysalin)-會計室審核', NULL, 'UI.ActProdApply.Web/FrmCysalinApply.aspx', 'mod=2&AcmKidNum=Cysalin&AllowAdd=0', 114);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (114, N'動支申請(Cysalin)-會計室審核', NULL, 'UI.ActProdApply.Web/FrmCysalinApply.aspx', 'mod=2&AcmKidNum=Cysalin&AllowAdd=1', 114);
 
 -- == sub menus ==
 -- re-sign (再簽) pages, one entry per mode (mod: 5 department, 3 secretary, 2 accounting approval); FormNameFlag=1 on FrmActSubApply
--- lists its own re-signs (those without a form name, UCActMain1); the flow page's 215 has FlowMod=1 (send to approval)
+-- lists its own re-signs (those without a form name, UCActMain1); HisListFlag=0: approvers list everyone's applications, not only their own; the flow page's 215 has FlowMod=1 (send to approval)
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (201, N'動支再簽', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=1&AcmKidNum=Prod&FormNameFlag=1', 201);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (202, N'動支再簽-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=5&AcmKidNum=Prod&FormNameFlag=1', 202);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (203, N'動支再簽-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=3&AcmKidNum=Prod&FormNameFlag=1', 203);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (204, N'動支再簽-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=2&AcmKidNum=Prod&FormNameFlag=1', 204);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (202, N'動支再簽-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=5&AcmKidNum=Prod&FormNameFlag=1&HisListFlag=0', 202);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (203, N'動支再簽-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=3&AcmKidNum=Prod&FormNameFlag=1&HisListFlag=0', 203);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (204, N'動支再簽-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActSubApply.aspx', 'mod=2&AcmKidNum=Prod&FormNameFlag=1&HisListFlag=0', 204);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (211, N'動支再簽(簽核表單)', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=1&AcmKidNum=Prod', 211);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (212, N'動支再簽(簽核表單)-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=5&AcmKidNum=Prod', 212);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (213, N'動支再簽(簽核表單)-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=3&AcmKidNum=Prod', 213);
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (214, N'動支再簽(簽核表單)-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=2&AcmKidNum=Prod', 214);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (212, N'動支再簽(簽核表單)-單位主管審核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=5&AcmKidNum=Prod&HisListFlag=0', 212);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (213, N'動支再簽(簽核表單)-秘書室複核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=3&AcmKidNum=Prod&HisListFlag=0', 213);
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (214, N'動支再簽(簽核表單)-會計室審核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=2&AcmKidNum=Prod&HisListFlag=0', 214);
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuAlias, mnuUrl, mnuMode, mnuSort) VALUES (215, N'動支再簽(簽核表單)-送簽核', NULL, 'UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx', 'mod=1&AcmKidNum=Prod&FlowMod=1', 215);
 
 -- == flow menus ==

@@ -456,7 +456,7 @@ CREATE TABLE attGroupItem (
 -- == budget (rules) ==
 -- The budgets compared are core's plnPlanOutlay.pooMoney (plan x outlay code per code version) and
 -- plnPlanCode.plnMoney (plan total); the power over budget units is core's actPowerDep.
--- budget figures of the plans' outlay codes (pooMoney) and the lines' money on them as of a date,
+-- budget figures of the plans' outlay codes (pooMoney) and the lines' money on them, dated tmpDate,
 -- one batch (tmpBatNo) per CheckBudget.SaveToTmpTable call
 CREATE TABLE bgtCheckTmp (
     tmpBatNo nvarchar(32) NOT NULL,

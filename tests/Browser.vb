@@ -31,8 +31,9 @@ Public Class Browser
 
     ''' <summary>Posts parHtml's form back to its page: the form's current values, merged with parFields
     ''' (by control name; a Nothing value leaves the field out, as an unticked checkbox), and the event:
-    ''' parEventTarget is the name of the clicked submit button, or else goes into __EVENTTARGET.</summary>
-    Public Function PostBack(ByVal parHtml As String, ByVal parEventTarget As String, Optional ByVal parFields As IDictionary(Of String, String) = Nothing, Optional ByVal parEventArgument As String = "") As String
+    ''' parEventTarget is the name of the clicked submit button, or else goes into __EVENTTARGET.
+    ''' parFiles (file input name -> file name and content) makes it a multipart/form-data post.</summary>
+    Public Function PostBack(ByVal parHtml As String, ByVal parEventTarget As String, Optional ByVal parFields As IDictionary(Of String, String) = Nothing, Optional ByVal parEventArgument As String = "", Optional ByVal parFiles As IDictionary(Of String, KeyValuePair(Of String, Byte())) = Nothing) As String
         Dim objForm As Match = Regex.Match(parHtml, "<form\b[^>]*>", RegexOptions.IgnoreCase)
         Dim strAction As String = WebUtility.HtmlDecode(If(Attr(objForm.Value, "action"), ""))
         Dim objValues As List(Of KeyValuePair(Of String, String)) = FormValues(parHtml, parEventTarget)
@@ -50,6 +51,17 @@ Public Class Browser
         Dim strBody As String = String.Join("&", objValues.Select(Function(v) WebUtility.UrlEncode(v.Key) & "=" & WebUtility.UrlEncode(v.Value)))
         Dim objRequest As New HttpRequestMessage(HttpMethod.Post, New Uri(LastUrl, strAction))
         objRequest.Content = New StringContent(strBody, Encoding.UTF8, "application/x-www-form-urlencoded")
+        If parFiles IsNot Nothing Then
+            ' multipart/form-data: the fields, then each file input's (file name, content)
+            Dim objMulti As New MultipartFormDataContent
+            For Each objValue In objValues
+                objMulti.Add(New ByteArrayContent(Encoding.UTF8.GetBytes(objValue.Value)), """" & objValue.Key & """")
+            Next
+            For Each objFile In parFiles
+                objMulti.Add(New ByteArrayContent(objFile.Value.Value), """" & objFile.Key & """", """" & objFile.Value.Key & """")
+            Next
+            objRequest.Content = objMulti
+        End If
         Return Send(objRequest)
     End Function
 

@@ -268,6 +268,8 @@ Partial Public Class FrmActApply
     End Sub
 
     Private Function SetProdNum() As String
+        ' no production number is kept with the record: the secretary's tick goes ahead
+        Return "Y"
     End Function
 
     Protected Sub CBAcmUnitPassFlag_CheckedChanged(sender As Object, e As EventArgs) Handles CBAcmUnitPassFlag.CheckedChanged

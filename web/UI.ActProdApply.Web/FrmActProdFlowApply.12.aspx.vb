@@ -346,6 +346,8 @@ Partial Public Class FrmActProdFlowApply
 
     Private Function SetProdNum() As String
 
+        ' no production number is kept with the record: the secretary's tick goes ahead
+        Return "Y"
     End Function
 
     ''' <summary>

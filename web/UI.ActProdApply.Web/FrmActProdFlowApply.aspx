@@ -83,8 +83,7 @@
             <td><asp:DropDownList ID="DDLWorkDep" runat="server" AutoPostBack="True" /></td>
             <td>承辦人</td>
             <td><asp:TextBox ID="TBEmpName" runat="server" />
-                <asp:DropDownList ID="DDLStaffName" runat="server" />
-                分機 <asp:TextBox ID="TBTel" runat="server" /></td>
+                <asp:DropDownList ID="DDLStaffName" runat="server" /></td>
         </tr>
         <tr>
             <td>事由(名稱)</td>

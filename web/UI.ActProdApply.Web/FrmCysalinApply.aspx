@@ -11,10 +11,23 @@
             var objBtn = document.getElementById('BtnSave');
             if (objBtn) objBtn.disabled = true;
         }
+        // 新增、修改時把動支明細的金額合計帶入申請金額 (勾選刪除的明細不計)
+        function SumVisaMoney() {
+            var objForm = document.forms[0], objMoney = document.getElementById('TBAcmMoney');
+            var dblSum = 0, blnEdit = false, i, objEl, objDel;
+            for (i = 0; i < objForm.elements.length; i++) {
+                objEl = objForm.elements[i];
+                if (!/\$TBdgAcvMoney$/.test(objEl.name) || objEl.disabled) continue;
+                blnEdit = true;
+                objDel = objForm.elements[objEl.name.replace(/TBdgAcvMoney$/, 'CBdgDel')];
+                if (!(objDel && objDel.checked)) dblSum += parseFloat(objEl.value.replace(/,/g, '')) || 0;
+            }
+            if (blnEdit && objMoney) objMoney.value = dblSum;
+        }
     </script>
 </head>
 <body>
-<form id="form1" runat="server">
+<form id="form1" runat="server" onchange="SumVisaMoney();">
     <table>
         <tr>
             <td>
@@ -85,21 +98,21 @@
             <td colspan="4">
                 <asp:CheckBox ID="CBAllowanceFlag" runat="server" Text="零用金" />
                 <asp:CheckBox ID="CBDocFlag" runat="server" Text="明細帳" />
-                <asp:CheckBox ID="CBAcmActKind" runat="server" Text="不需請購" />
-                <asp:CheckBox ID="CBSeparateFlag" runat="server" Text="分批" />
-                <asp:CheckBox ID="CBEPayment" runat="server" Text="電子支付" />
+                <asp:CheckBox ID="CBAcmActKind" runat="server" Text="動支類別" />
+                <asp:CheckBox ID="CBSeparateFlag" runat="server" Text="跨部會" />
+                <asp:CheckBox ID="CBEPayment" runat="server" Text="電子交易" />
                 <asp:CheckBox ID="CBAutoBid" runat="server" Text="自動產生投標單" />
-                <asp:CheckBox ID="CBAutoTempPay" runat="server" Text="自動產生暫付款" />
+                <asp:CheckBox ID="CBAutoTempPay" runat="server" Text="自動產生臨時撥款單" />
             </td>
         </tr>
         <tr>
-            <td><asp:CheckBox ID="CBAcmReserveFlag" runat="server" Text="預留" /></td>
-            <td>預留動支號 <asp:TextBox ID="TBAcmReserveWordNum" runat="server" /></td>
+            <td><asp:CheckBox ID="CBAcmReserveFlag" runat="server" Text="預框" /></td>
+            <td>預框動支號 <asp:TextBox ID="TBAcmReserveWordNum" runat="server" /></td>
             <td><asp:Label ID="Label2" runat="server" Text="審核" /></td>
             <td><asp:Literal ID="ltCateGrpText" runat="server" Text="類別大項：" Visible="False" />
                 <asp:DropDownList ID="CBCateGrpFlag" runat="server" Visible="False">
-                    <asp:ListItem Value="0" Text="一般" />
-                    <asp:ListItem Value="1" Text="大項" />
+                    <asp:ListItem Value="0" Text="否" />
+                    <asp:ListItem Value="1" Text="是" />
                 </asp:DropDownList>
                 <asp:TextBox ID="TBCateGrpFlag" runat="server" style="display:none" /></td>
         </tr>

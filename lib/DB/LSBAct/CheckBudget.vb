@@ -11,7 +11,7 @@ Namespace DB.LSBAct.DAT
 
         ' the budgets of one plan and outlay code and the lines' money on them; no row = the plan is not in that code version
         Private Const SqlPlanOutlay As String =
-            "SELECT P.dptCode, P.plnMoney, O.pooMoney," &
+            "SELECT P.plnMoney, O.pooMoney," &
             " (SELECT SUM(V.acvMoney) FROM " & SqlLines & " V WHERE ISNULL(V.acvOutlayYear, V.acmYear) = @codCodeVer AND V.acvPlanCode = @plnPlanCode AND V.acvOutlayCode = @oulOutlayCode) AS OulUsedMoney," &
             " (SELECT SUM(V.acvMoney) FROM " & SqlLines & " V WHERE ISNULL(V.acvOutlayYear, V.acmYear) = @codCodeVer AND V.acvPlanCode = @plnPlanCode) AS PlanUsedMoney" &
             " FROM plnPlanCode P LEFT JOIN plnPlanOutlay O ON O.codCodeVer = P.codCodeVer AND O.plnPlanCode = P.plnPlanCode AND O.oulOutlayCode = @oulOutlayCode" &

@@ -2,15 +2,15 @@
 <script type="text/javascript">
     // 結案(CBdgClose)：勾選時，將原動支餘額減去各請撥明細金額的差額填入調整金額；取消勾選時清空
     function GetAutoAdjMoney(objCB, intRow) {
-        var strPre = objCB.id.substring(0, objCB.id.length - 'CBdgClose'.length);
-        var objAcv = document.getElementById(strPre + 'TBdgAcvMoney');
-        var objAdj = document.getElementById(strPre + 'TBdgAdjustMoney');
+        var strPre = objCB.name.substring(0, objCB.name.length - 'CBdgClose'.length);
+        var objAcv = document.getElementsByName(strPre + 'TBdgAcvMoney')[0];
+        var objAdj = document.getElementsByName(strPre + 'TBdgAdjustMoney')[0];
         if (!objAcv || !objAdj) return;
         if (!objCB.checked) { objAdj.value = ''; return; }
         var dblSum = 0, objInputs = document.getElementsByTagName('input');
         for (var i = 0; i < objInputs.length; i++) {
             var objTB = objInputs[i];
-            if (objTB.id.indexOf(strPre) == 0 && /TBdlAcvMoney$/.test(objTB.id) && objTB.getAttribute('MyParentIndex') == String(intRow))
+            if (objTB.name.indexOf(strPre) == 0 && /\$TBdlAcvMoney$/.test(objTB.name) && objTB.getAttribute('MyParentIndex') == String(intRow))
                 dblSum += parseFloat(objTB.value.replace(/,/g, '')) || 0;
         }
         var dblAdj = (parseFloat(objAcv.value.replace(/,/g, '')) || 0) - dblSum;

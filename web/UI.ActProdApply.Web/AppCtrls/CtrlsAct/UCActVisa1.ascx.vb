@@ -1400,6 +1400,7 @@ Public Class UCActVisa1
 
         With Me.DataGrid2
             For i = 0 To .Items.Count - 1
+                dblTotalPay = 0 '每筆請撥單主檔各自加總
                 '請撥單主檔
                 objLb = DirectCast(.Items(i).FindControl("LBdgAcvNo"), System.Web.UI.WebControls.Label)
 

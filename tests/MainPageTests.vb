@@ -1,0 +1,653 @@
+Imports System.Data.SqlClient
+Imports System.Net
+Imports Xunit
+
+''' <summary>The jobs of the main application pages (JOBS.md, main pages 1-12a) on FrmActApply, and on FrmCysalinApply
+''' where its code takes another path: signed in on the start page, opened through the menu entries of db/data.sql
+''' ("main menus": 101 normal, 102 department mod=5, 103 secretary mod=3, 104 accounting mod=2; FrmCysalinApply 111-114),
+''' asserting on the page and on the database. Budget lines use the user's department 101: plan P101, outlays 511/521.</summary>
+<Collection("Stack")>
+Public Class MainPageTests
+
+    Private Const ActPage As String = "UI.ActProdApply.Web/FrmActApply.aspx"
+    Private Const CysPage As String = "UI.ActProdApply.Web/FrmCysalinApply.aspx"
+    Private Const NoRight As String = "您沒有權限進入此單元。"
+
+    Private ReadOnly objStack As StackFixture
+    ' the session's year (ROC) and month, as the start page sets them
+    Private ReadOnly intYear As Integer = Today.Year - 1911
+    Private ReadOnly intMonth As Integer = Today.Month
+
+    Public Sub New(ByVal parStack As StackFixture)
+        objStack = parStack
+    End Sub
+
+#Region "FrmActApply"
+
+    <Fact>
+    Public Sub Open_WithoutOrWithUnknownMenuID_RefusesEntry()
+        Using objB As Browser = SignedIn()
+            For Each strUrl As String In {ActPage, ActPage & "?MenuID=999"}
+                Dim strHtml As String = objB.Get(strUrl)
+                Assert.Contains(NoRight, strHtml)
+                Assert.DoesNotContain("DataGrid1", strHtml)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Open_ListsTheMonthsApplicationsOfTheDepartmentWithTheirCount()
+        Using objB As Browser = SignedIn()
+            Dim strNew As String = WordNum(AddApplication(objB, ActPage, 101, "清單", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            Dim intCnt As Integer = CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND IsNull(acmKidNum,'')='Prod' AND acmWorkUnitNo='101' AND acmMonth<=@p1", intYear, intMonth))
+            Assert.Equal(Format(intCnt, "#,0"), RecordCount(strHtml))
+            Assert.Equal(strNew, GridRows(strHtml)(0)(14))
+            Assert.Equal("V", GridRows(strHtml)(0)(0))
+            Assert.Equal(strNew, Value(strHtml, "TBAcmWordNum"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Filter_ByApprovalStateAndMonth_ReloadsTheList()
+        Using objB As Browser = SignedIn()
+            Dim strNew As String = WordNum(AddApplication(objB, ActPage, 101, "篩選", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "1"))
+            Assert.DoesNotContain(strNew, GridWordNums(strHtml))
+            Assert.Equal(Format(CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND IsNull(acmKidNum,'')='Prod' AND acmWorkUnitNo='101' AND acmMonth=@p1 AND IsNull(acmPassFlag,'0')='1'", intYear, intMonth)), "#,0"), RecordCount(strHtml))
+            strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "0"))
+            Assert.Contains(strNew, GridWordNums(strHtml))
+            strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", CStr(intMonth Mod 12 + 1)))
+            Assert.DoesNotContain(strNew, GridWordNums(strHtml))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindByNumber_MovesToTheApplication_AndReportsAnUnknownNumber()
+        Using objB As Browser = SignedIn()
+            Dim strFirst As String = WordNum(AddApplication(objB, ActPage, 101, "尋找甲", "100"))
+            Dim strSecond As String = WordNum(AddApplication(objB, ActPage, 101, "尋找乙", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            Assert.Equal(strSecond, Value(strHtml, "TBAcmWordNum"))
+            strHtml = objB.PostBack(strHtml, "TBSearchSql", Fields("TBSearchSql", strFirst))
+            Assert.Equal(strFirst, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal("尋找甲", Value(strHtml, "TBAcmSubMemo"))
+            Assert.Equal(strFirst, GridRows(strHtml).First(Function(r) r(0) = "V")(14))
+            strHtml = objB.PostBack(strHtml, "TBSearchSql", Fields("TBSearchSql", "NOSUCH01"))
+            Assert.Contains("查無動支編號：NOSUCH01", strHtml)
+            Assert.Equal(strFirst, Value(strHtml, "TBAcmWordNum"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectPageAndSort_ShowTheChosenRowsOfDataGrid1()
+        Using objB As Browser = SignedIn()
+            ' more than one page of 10 rows, the chosen application second on the first
+            Do While CInt(RecordCount(objB.Get(ActPage & "?MenuID=101"))) < 10
+                AddApplication(objB, ActPage, 101, "分頁", "10")
+            Loop
+            Dim strPicked As String = WordNum(AddApplication(objB, ActPage, 101, "選取", "321"))
+            WordNum(AddApplication(objB, ActPage, 101, "選取後", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            strHtml = objB.PostBack(strHtml, GridLink(strHtml, strPicked))
+            Assert.Equal(strPicked, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal("選取", Value(strHtml, "TBAcmSubMemo"))
+            Assert.Equal({"321"}, Names(strHtml, "TBdgAcvMoney").Select(Function(n) Value(strHtml, n)).ToArray())
+
+            Const SqlList As String = "SELECT acmWordNum FROM actMain WHERE acmYear=@p0 AND IsNull(acmKidNum,'')='Prod' AND acmWorkUnitNo='101' AND acmMonth<=@p1 ORDER BY "
+            Dim lstByNo As List(Of String) = DbList(SqlList & "acmNo DESC", intYear, intMonth)
+            strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "2"))
+            Assert.Equal(lstByNo.Skip(10).Take(10).ToList(), GridWordNums(strHtml))
+
+            strHtml = objB.Get(ActPage & "?MenuID=101")
+            strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "動支編號"))
+            Assert.Equal("M.acmWordNum ASC", Value(strHtml, "TBOrderTxt"))
+            Dim lstByWord As List(Of String) = DbList(SqlList & "acmWordNum", intYear, intMonth)
+            Assert.Equal(lstByWord.Take(10).ToList(), GridWordNums(strHtml))
+            strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "動支編號▲"))
+            Assert.Equal("M.acmWordNum DESC", Value(strHtml, "TBOrderTxt"))
+            Assert.Equal(Enumerable.Reverse(lstByWord).Take(10).ToList(), GridWordNums(strHtml))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_WithProductAndBudgetLines_SavesTheApplicationItsLinesAndAutoBidAndTempPay()
+        Using objB As Browser = SignedIn()
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            Dim intCnt As Integer = CInt(RecordCount(strHtml))
+            strHtml = objB.PostBack(strHtml, "BtnAdd")
+            Dim objFields As Dictionary(Of String, String) = Nothing
+            strHtml = AddProductLine(objB, strHtml, "2", "250", objFields)
+            strHtml = objB.PostBack(strHtml, VisaPrefix(strHtml) & "BtnAddRow", Fields(VisaPrefix(strHtml) & "TBQty", "1"))
+            strHtml = ChoosePlan(objB, ChoosePlan(objB, strHtml, 0, "P101"), 1, "P101")
+            Merge(objFields, LineFields(strHtml, 0, "511", "300"))
+            Merge(objFields, LineFields(strHtml, 1, "521", "200"))
+            Merge(objFields, Fields("TBAcmSubMemo", "新增測試", "TBAcmMemo", "新增說明", "TBAcmMoney", "500", "CBAutoBid", "on", "CBAutoTempPay", "on"))
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+
+            Assert.DoesNotContain("alert(", strHtml)
+            Dim strNew As String = WordNum(strHtml)
+            Dim objRow As DataRow = MainRow(strNew)
+            Assert.Equal("新增測試", objRow("acmSubMemo"))
+            Assert.Equal(500D, CDec(objRow("acmMoney")))
+            Assert.Equal("1", objRow("acmAutoBidFlag") & "")
+            Dim objLines As DataTable = Db("SELECT acvPlanCode, acvOutlayCode, acvMoney FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1 ORDER BY acvNo", intYear, objRow("acmNo"))
+            Assert.Equal({"P101:511:300", "P101:521:200"}, objLines.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1) & ":" & CInt(r(2))).ToArray())
+            Assert.Equal(500D, CDec(DbVal("SELECT SUM(prdMoney) FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo"))))
+            Assert.Equal(1, CInt(DbVal("SELECT COUNT(*) FROM actMain2 WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo"))))
+            Assert.Equal(1, CInt(DbVal("SELECT COUNT(*) FROM actPay WHERE acmYear=@p0 AND acmNo=@p1 AND acpAutoFlag='1'", intYear, objRow("acmNo"))))
+            ' the list shows the new application, selected, with its auto bid and temp pay counts
+            Dim objGridRow As String() = GridRows(strHtml).First(Function(r) r(14) = strNew)
+            Assert.Equal({"V", "1", "1"}, {objGridRow(0), objGridRow(11), objGridRow(12)})
+            Assert.Equal(Format(intCnt + 1, "#,0"), RecordCount(strHtml))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_WithoutRequiredFields_ShowsTheMessagesAndSavesNothing()
+        Using objB As Browser = SignedIn()
+            Dim intCnt As Integer = CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0", intYear))
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101"), "BtnAdd")
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields("TBEmpName", "", "TBAcmSubMemo", "", "TBAcmMemo", ""))
+            Assert.Contains("1.請輸入承辦人員。", strHtml)
+            Assert.Contains("2.請輸入事由(名稱)。", strHtml)
+            Assert.Equal(intCnt, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0", intYear)))
+            Assert.False(Disabled(strHtml, "BtnSave"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_OverTheBudget_RollsEverythingBackWithTheMessage()
+        Using objB As Browser = SignedIn()
+            Dim strHtml As String = AddApplication(objB, ActPage, 101, "超支測試", "999999")
+            Assert.Contains("預算不足，無法儲存", strHtml)
+            Assert.Contains("計畫代碼：P101;用途別：511 超出預算", strHtml)
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmSubMemo=@p1", intYear, "超支測試")))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actVisa WHERE acmYear=@p0 AND acvMoney=999999", intYear)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Edit_ChangesTheApplicationAndItsLines_OnlyWithMatchingProductLines()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "修改前", "100"))
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnEdit")
+            Dim objChange As Dictionary(Of String, String) = Fields("TBAcmSubMemo", "修改後", Names(strHtml, "TBdgAcvMoney")(0), "150", "TBAcmMoney", "150")
+            ' the application is not kept as a ledger record: its budget lines need product lines of the same total
+            strHtml = objB.PostBack(strHtml, "BtnSave", objChange)
+            Assert.Contains("請輸入請購資料。", strHtml)
+            Assert.Equal("修改前", MainRow(strNo)("acmSubMemo"))
+            Dim objFields As Dictionary(Of String, String) = Nothing
+            strHtml = AddProductLine(objB, strHtml, "1", "150", objFields)
+            Merge(objFields, objChange)
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.DoesNotContain("alert(", strHtml)
+            Dim objRow As DataRow = MainRow(strNo)
+            Assert.Equal("修改後", objRow("acmSubMemo"))
+            Assert.Equal(150D, CDec(DbVal("SELECT SUM(acvMoney) FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo"))))
+            Assert.Equal("修改後", Value(strHtml, "TBAcmSubMemo"))
+            Assert.True(Disabled(strHtml, "BtnSave"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Delete_RemovesTheApplicationAndItsLines()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "刪除", "100"))
+            Dim intAcmNo As Integer = CInt(MainRow(strNo)("acmNo"))
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnDelete")
+            Assert.DoesNotContain("alert(", strHtml)
+            Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Delete_OfAnApplicationDatedBeforeTheLockDate_IsRefused()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "鎖帳", "100"))
+            Db("UPDATE actMain SET acmMarkDate=@p2 WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo, New Date(2024, 12, 1))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo)
+            Assert.Equal("113/12/01", Value(strHtml, "TBAcmMarkDate"))
+            strHtml = objB.PostBack(strHtml, "BtnDelete")
+            Assert.Contains("本筆資料日期在鎖帳日期內，故無法刪除。", strHtml)
+            Assert.Equal(1, Db("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Cancel_LeavesAddWithoutSaving()
+        Using objB As Browser = SignedIn()
+            Dim strShown As String = WordNum(AddApplication(objB, ActPage, 101, "取消前", "100"))
+            Dim intCnt As Integer = CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0", intYear))
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101"), "BtnAdd")
+            Assert.True(Disabled(strHtml, "BtnAdd"))
+            strHtml = objB.PostBack(strHtml, "BtnCancel", Fields("TBAcmSubMemo", "取消"))
+            Assert.Equal(intCnt, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0", intYear)))
+            Assert.False(Disabled(strHtml, "BtnAdd"))
+            Assert.True(Disabled(strHtml, "BtnSave"))
+            Assert.Equal(strShown, Value(strHtml, "TBAcmWordNum"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyAdd_FromASourceNumber_SavesACopyLinkedToItsSource()
+        Using objB As Browser = SignedIn()
+            Dim strSrc As String = WordNum(AddApplication(objB, ActPage, 101, "複製來源", "200"))
+            Dim intSrcNo As Integer = CInt(MainRow(strSrc)("acmNo"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101&acmTopWordNum=" & strSrc & "&acmNo=" & intSrcNo)
+            Assert.Equal(strSrc, Value(strHtml, "TBAcmTopWordNum"))
+            Assert.True(Checked(strHtml, "CBAddVisa"))
+            Assert.Equal({"200"}, Names(strHtml, "TBdgAcvMoney").Select(Function(n) Value(strHtml, n)).ToArray())
+            Dim objFields As Dictionary(Of String, String) = Nothing
+            strHtml = AddProductLine(objB, strHtml, "1", "200", objFields)
+            Merge(objFields, Fields("TBAcmSubMemo", "複製新增", "TBAcmMoney", "200"))
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.DoesNotContain("alert(", strHtml)
+            Dim objRow As DataRow = MainRow(WordNum(strHtml))
+            Assert.Equal(strSrc, objRow("acmTopWordNum") & "")
+            Dim objLine As DataRow = Db("SELECT acvNo, acmNoPrv, acvMoney FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo")).Rows(0)
+            Assert.Equal({2, intSrcNo, 200}, {CInt(objLine("acvNo")), CInt(objLine("acmNoPrv")), CInt(objLine("acvMoney"))})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentApproval_Mode5_SetsAndClearsTheUnitFlag()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "單位審核", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=102&acmwordnum=" & strNo)
+            strHtml = objB.PostBack(strHtml, "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
+            Dim objRow As DataRow = MainRow(strNo)
+            Assert.Equal({"1", "系統管理者"}, {objRow("acmUnitPassFlag") & "", objRow("acmUnitPassUser") & ""})
+            Assert.Equal(Today, CDate(objRow("acmUnitPassDate")).Date)
+            Assert.True(Checked(strHtml, "CBAcmUnitPassFlag"))
+            strHtml = objB.PostBack(strHtml, "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", Nothing))
+            objRow = MainRow(strNo)
+            Assert.Equal({"0", ""}, {objRow("acmUnitPassFlag") & "", objRow("acmUnitPassUser") & ""})
+            Assert.False(Checked(strHtml, "CBAcmUnitPassFlag"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecretaryApproval_Mode3_IsSetWithASaveAndCleared()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "秘書審核")
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo), "BtnEdit")
+            Dim objFields As Dictionary(Of String, String) = Nothing
+            strHtml = AddProductLine(objB, strHtml, "1", "100", objFields)
+            Merge(objFields, Fields("CBSecrearyFlag", "on"))
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.DoesNotContain("alert(", strHtml)
+            Const SqlFlag As String = "SELECT acmProdAssFlag, acmProdAssUser FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0"
+            Dim intAcmNo As Integer = CInt(MainRow(strNo)("acmNo"))
+            Assert.Equal("1|系統管理者", String.Join("|", Db(SqlFlag, intYear, intAcmNo).Rows(0).ItemArray))
+            Assert.True(Checked(strHtml, "CBSecrearyFlag"))
+            strHtml = objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", Nothing))
+            Assert.Equal("0|", String.Join("|", Db(SqlFlag, intYear, intAcmNo).Rows(0).ItemArray))
+            Assert.False(Checked(strHtml, "CBSecrearyFlag"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AccountingApproval_Mode2_SetsAndClearsTheFlag()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "會計審核")
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=104&acmwordnum=" & strNo)
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
+            Dim objRow As DataRow = MainRow(strNo)
+            Assert.Equal({"1", "系統管理者", "1"}, {objRow("acmPassFlag") & "", objRow("acmPassUser") & "", objRow("acmUnitPassFlag") & ""})
+            Assert.Equal(Today, CDate(objRow("acmPassDate")).Date)
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
+            objRow = MainRow(strNo)
+            Assert.Equal({"0", ""}, {objRow("acmPassFlag") & "", objRow("acmPassUser") & ""})
+            Assert.False(Checked(strHtml, "CBAccPassFlag"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AccountingApproval_Mode2_IsNotWithdrawnOnceAPaymentIsApproved()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "會計審核暫付", Fields("CBAutoTempPay", "on"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=104&acmwordnum=" & strNo)
+            ' the automatic temporary payment is approved with the application
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
+            Assert.Equal("1", DbVal("SELECT acpPassFlag FROM actPay WHERE acmYear=@p0 AND acmNo=@p1", intYear, MainRow(strNo)("acmNo")) & "")
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
+            Assert.Contains("本筆資料已有核銷資料被會計室審核，無法取消審核。", strHtml)
+            Assert.Equal("1", MainRow(strNo)("acmPassFlag") & "")
+            Assert.True(Checked(strHtml, "CBAccPassFlag"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WorkDepartmentChange_ReloadsStaffAndPhone_AndTheBudgetDepartmentFollows()
+        Using objB As Browser = SignedIn()
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=104"), "BtnAdd")
+            Assert.Empty(Options(strHtml, "DDLStaffName"))
+            strHtml = objB.PostBack(strHtml, "DDLWorkDep", Fields("DDLWorkDep", "102"))
+            ' staff of the budget department (101) with the signed-in user chosen, and that user's phone
+            Dim lstStaff As List(Of String) = DbList("SELECT payCode FROM basPayName WHERE payKind='1' AND dept='101' ORDER BY payCode")
+            Assert.Equal(lstStaff, Options(strHtml, "DDLStaffName").Select(Function(o) o(0)).ToList())
+            Assert.Equal("A0001", Selected(strHtml, "DDLStaffName"))
+            Assert.Equal(DbVal("SELECT IsNull(payTel1, payTel2) FROM basPayName WHERE payCode='A0001'") & "", Value(strHtml, "TBTel"))
+            Assert.Equal("102", Selected(strHtml, VisaPrefix(strHtml) & "DDLBgtDep"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SearchButton_ResetsTheFiltersAndListsAgain()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "查詢鈕", "100"))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
+            strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", CStr(intMonth Mod 12 + 1)))
+            Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            ' TBFindSql holds what the search dialog (another module) returns: a condition on the list
+            strHtml = objB.PostBack(strHtml, "BtnSearch", Fields("TBFindSql", " And M.acmWordNum='" & strNo & "'"))
+            Assert.Equal({"0", ""}, {Selected(strHtml, "DDLSortMonth"), Selected(strHtml, "DDLSortPassFlag")})
+            Assert.Equal({strNo}, GridWordNums(strHtml).ToArray())
+            Assert.Equal("1", RecordCount(strHtml))
+            Assert.Equal(strNo, Value(strHtml, "TBAcmWordNum"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BudgetLines_AddRows_AnotherDepartmentsPlansAndOutlays_AreSaved()
+        Using objB As Browser = SignedIn()
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101"), "BtnAdd")
+            Dim strPre As String = VisaPrefix(strHtml)
+            Assert.Equal({"101"}, Options(strHtml, strPre & "DDLBgtDep").Select(Function(o) o(0)).ToArray())
+            strHtml = objB.PostBack(strHtml, strPre & "BtnAddRow", Fields(strPre & "TBQty", "2"))
+            Assert.Equal(3, Names(strHtml, "TBdgAcvMoney").Count)
+            strHtml = objB.PostBack(strHtml, strPre & "CBOtherBgtDep", Fields(strPre & "CBOtherBgtDep", "on"))
+            Dim lstDeps As List(Of String) = DbList("SELECT dptCode FROM codDepartName ORDER BY dptCode")
+            Assert.Equal(lstDeps, Options(strHtml, strPre & "DDLBgtDep").Select(Function(o) o(0)).OrderBy(Function(s) s).ToList())
+            strHtml = objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "102"))
+            Dim lstPlans As List(Of String) = DbList("SELECT plnPlanCode FROM plnPlanCode WHERE codCodeVer=@p0 AND dptCode='102' ORDER BY plnPlanCode", intYear).Select(Function(c) intYear & ":" & c).ToList()
+            Assert.Equal(lstPlans, Options(strHtml, Names(strHtml, "DDLdgPlan")(0)).Select(Function(o) o(0)).Where(Function(v) v <> "").ToList())
+            strHtml = ChoosePlan(objB, strHtml, 0, "P102")
+            Dim lstOuls As List(Of String) = DbList("SELECT oulOutlayCode FROM plnPlanOutlay WHERE codCodeVer=@p0 AND plnPlanCode='P102' ORDER BY oulOutlayCode", intYear).Select(Function(c) intYear & ":" & c).ToList()
+            Assert.Equal(lstOuls, Options(strHtml, Names(strHtml, "DDLdgOul")(0)).Select(Function(o) o(0)).Where(Function(v) v <> "").ToList())
+            ' the two added lines are ticked off; the remaining line's money is the application's
+            Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "746", "700")
+            Dim lstDel As List(Of String) = Names(strHtml, "CBdgDel").Where(Function(n) n.StartsWith(strPre)).ToList()
+            Merge(objFields, Fields(lstDel(1), "on", lstDel(2), "on", "TBAcmSubMemo", "他單位預算", "TBAcmMoney", "700"))
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.DoesNotContain("alert(", strHtml)
+            Dim objRow As DataRow = MainRow(WordNum(strHtml))
+            Assert.Equal({"101", "102"}, {objRow("acmWorkUnitNo") & "", objRow("acmBgtUnitNo") & ""})
+            Dim objLine As DataRow = Db("SELECT acvPlanCode, acvOutlayCode, acvMoney FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo")).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("P102:746:700", objLine(0) & ":" & objLine(1) & ":" & CInt(objLine(2)))
+            Assert.Equal(700D, CDec(objRow("acmMoney")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Reserve_AFlaggedApplicationsLinesBoundTheApplicationsDrawingOnIt()
+        Using objB As Browser = SignedIn()
+            Dim strRes As String = WordNum(AddApplication(objB, ActPage, 101, "預框", "1000", Fields("CBAcmReserveFlag", "on")))
+            Assert.Equal("1", MainRow(strRes)("acmReserveFlag") & "")
+            ' saving the flagged application again stores its lines as the reserve
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strRes), "BtnEdit")
+            Dim objFields As Dictionary(Of String, String) = Nothing
+            strHtml = AddProductLine(objB, strHtml, "1", "1000", objFields)
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.DoesNotContain("alert(", strHtml)
+            Assert.Equal(1000D, CDec(DbVal("SELECT SUM(ReserveMoney) FROM actReserve WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strRes)))
+            strHtml = AddApplication(objB, ActPage, 101, "超出預框", "1500", Fields("TBAcmReserveWordNum", strRes))
+            Assert.Contains("超出當初所預框的金額", strHtml)
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmSubMemo=@p1", intYear, "超出預框")))
+            Dim strUse As String = WordNum(AddApplication(objB, ActPage, 101, "用預框", "600", Fields("TBAcmReserveWordNum", strRes)))
+            Assert.Equal(strRes, MainRow(strUse)("acmReserveWordNum") & "")
+        End Using
+    End Sub
+
+#End Region
+
+#Region "FrmCysalinApply (its own code; no budget check, no copy-add)"
+
+    <Fact>
+    Public Sub Cysalin_Open_WithoutMenuID_RefusesEntry_AndListsOnlyItsOwnKind()
+        Using objB As Browser = SignedIn()
+            Assert.Contains(NoRight, objB.Get(CysPage))
+            Dim strAct As String = WordNum(AddApplication(objB, ActPage, 101, "非Cysalin", "100"))
+            Dim strCys As String = WordNum(AddApplication(objB, CysPage, 111, "Cysalin清單", "100"))
+            Dim strHtml As String = objB.Get(CysPage & "?MenuID=111")
+            Assert.Contains(strCys, GridWordNums(strHtml))
+            Assert.DoesNotContain(strAct, GridWordNums(strHtml))
+            Assert.Equal("Cysalin", MainRow(strCys)("acmKidNum") & "")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Cysalin_Add_OverTheBudget_IsSavedWithoutABudgetCheck_AndDeleted()
+        Using objB As Browser = SignedIn()
+            Try
+                Dim strHtml As String = objB.PostBack(objB.Get(CysPage & "?MenuID=111"), "BtnAdd")
+                Dim strPre As String = VisaPrefix(strHtml)
+                strHtml = objB.PostBack(strHtml, strPre & "CBOtherBgtDep", Fields(strPre & "CBOtherBgtDep", "on"))
+                strHtml = ChoosePlan(objB, objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "103")), 0, "P103")
+                Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "511", "999999")
+                Merge(objFields, Fields("TBAcmSubMemo", "Cysalin超支", "TBAcmMoney", "999999"))
+                strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+                Assert.DoesNotContain("alert(", strHtml)
+                Dim strNo As String = WordNum(strHtml)
+                Dim intAcmNo As Integer = CInt(MainRow(strNo)("acmNo"))
+                Assert.Equal(999999D, CDec(DbVal("SELECT SUM(acvMoney) FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+                strHtml = objB.PostBack(objB.Get(CysPage & "?MenuID=111&acmwordnum=" & strNo), "BtnDelete")
+                Assert.DoesNotContain("alert(", strHtml)
+                Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+                Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+            Finally
+                ' the overspent line must not stay to spoil the budget of the other tests
+                Db("DELETE FROM actVisa WHERE acmYear=@p0 AND acmNo IN (SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmSubMemo=@p1)", intYear, "Cysalin超支")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Cysalin_FindByNumber_InDepartmentMode_MovesToTheApplication()
+        Using objB As Browser = SignedIn()
+            Dim strFirst As String = WordNum(AddApplication(objB, CysPage, 111, "C尋找甲", "100"))
+            WordNum(AddApplication(objB, CysPage, 111, "C尋找乙", "100"))
+            Dim strHtml As String = objB.Get(CysPage & "?MenuID=112")
+            strHtml = objB.PostBack(strHtml, "TBSearchSql", Fields("TBSearchSql", strFirst))
+            Assert.Equal(strFirst, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal("C尋找甲", Value(strHtml, "TBAcmSubMemo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Cysalin_DepartmentApproval_Mode5_SetsTheUnitFlag()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = UnitApproved(objB, CysPage, 111, 112, "C單位審核")
+            Dim objRow As DataRow = MainRow(strNo)
+            Assert.Equal({"1", "系統管理者"}, {objRow("acmUnitPassFlag") & "", objRow("acmUnitPassUser") & ""})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Cysalin_Delete_OfAnApplicationDatedBeforeTheLockDate_IsRefused()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = WordNum(AddApplication(objB, CysPage, 111, "C鎖帳", "100"))
+            Db("UPDATE actMain SET acmMarkDate=@p2 WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo, New Date(2024, 12, 1))
+            Dim strHtml As String = objB.PostBack(objB.Get(CysPage & "?MenuID=111&acmwordnum=" & strNo), "BtnDelete")
+            Assert.Contains("本筆資料日期在鎖帳日期內，故無法刪除。", strHtml)
+            Assert.Equal(1, Db("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo).Rows.Count)
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Steps and readings"
+
+    Private Function SignedIn() As Browser
+        Dim objB As New Browser(objStack)
+        objB.SignIn("admin", "admin123")
+        Return objB
+    End Function
+
+    ''' <summary>Adds an application on parPage (menu parMenu) as a user does: BtnAdd, plan P101 / outlay 511 with
+    ''' parMoney on the first budget line (the page script puts the lines' total into TBAcmMoney), the reason
+    ''' parMemo and parFields, BtnSave; returns the page shown after saving.</summary>
+    Private Function AddApplication(ByVal parB As Browser, ByVal parPage As String, ByVal parMenu As Integer, ByVal parMemo As String, ByVal parMoney As String, Optional ByVal parFields As Dictionary(Of String, String) = Nothing) As String
+        Dim strHtml As String = ChoosePlan(parB, parB.PostBack(parB.Get(parPage & "?MenuID=" & parMenu), "BtnAdd"), 0, "P101")
+        Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "511", parMoney)
+        Merge(objFields, Fields("TBAcmSubMemo", parMemo, "TBAcmMemo", parMemo, "TBAcmMoney", parMoney))
+        If parFields IsNot Nothing Then Merge(objFields, parFields)
+        Return parB.PostBack(strHtml, "BtnSave", objFields)
+    End Function
+
+    ''' <summary>An application added on menu parMenu and approved by the department on menu parDepMenu (mode 5).</summary>
+    Private Function UnitApproved(ByVal parB As Browser, ByVal parPage As String, ByVal parMenu As Integer, ByVal parDepMenu As Integer, ByVal parMemo As String, Optional ByVal parFields As Dictionary(Of String, String) = Nothing) As String
+        Dim strNo As String = WordNum(AddApplication(parB, parPage, parMenu, parMemo, "100", parFields))
+        Dim strHtml As String = parB.Get(parPage & "?MenuID=" & parDepMenu & "&acmwordnum=" & strNo)
+        strHtml = parB.PostBack(strHtml, "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
+        Assert.True(Checked(strHtml, "CBAcmUnitPassFlag"))
+        Return strNo
+    End Function
+
+    ''' <summary>Chooses plan parPlan of the budget year on budget line parRow; the list posts back and the line then offers the plan's outlay codes.</summary>
+    Private Function ChoosePlan(ByVal parB As Browser, ByVal parHtml As String, ByVal parRow As Integer, ByVal parPlan As String) As String
+        Dim strName As String = Names(parHtml, "DDLdgPlan")(parRow)
+        Return parB.PostBack(parHtml, strName, Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parPlan))(0)))
+    End Function
+
+    ''' <summary>The fields of budget line parRow: outlay code parOutlay (of its plan's year) and its money.</summary>
+    Private Shared Function LineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal parOutlay As String, ByVal parMoney As String) As Dictionary(Of String, String)
+        Dim strName As String = Names(parHtml, "DDLdgOul")(parRow)
+        Return Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parOutlay))(0), Names(parHtml, "TBdgAcvMoney")(parRow), parMoney)
+    End Function
+
+    ''' <summary>Adds a product line with the product panel's BtnAddRow; parFields gets that line's fields.</summary>
+    Private Function AddProductLine(ByVal parB As Browser, ByVal parHtml As String, ByVal parQty As String, ByVal parPrice As String, ByRef parFields As Dictionary(Of String, String)) As String
+        Dim strVisa As String = VisaPrefix(parHtml)
+        Dim strHtml As String = parB.PostBack(parHtml, Names(parHtml, "BtnAddRow").First(Function(n) Not n.StartsWith(strVisa)))
+        parFields = Fields(Names(strHtml, "TBdgPrdName").Last(), "文具", Names(strHtml, "TBdgPrdFac").Last(), "甲廠商",
+                           Names(strHtml, "TBdgPrdQty").Last(), parQty, Names(strHtml, "TBdgPrdPrice").Last(), parPrice)
+        Return strHtml
+    End Function
+
+    ''' <summary>The name prefix of the budget-lines panel UCActVisa ("ctlNN$").</summary>
+    Private Shared Function VisaPrefix(ByVal parHtml As String) As String
+        Dim strName As String = Names(parHtml, "DDLBgtDep").Single()
+        Return strName.Substring(0, strName.Length - "DDLBgtDep".Length)
+    End Function
+
+    Private Shared Function Fields(ByVal ParamArray parPairs() As String) As Dictionary(Of String, String)
+        Dim objFields As New Dictionary(Of String, String)
+        For intI As Integer = 0 To parPairs.Length - 2 Step 2
+            objFields(parPairs(intI)) = parPairs(intI + 1)
+        Next
+        Return objFields
+    End Function
+
+    Private Shared Sub Merge(ByRef parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
+        If parInto Is Nothing Then parInto = New Dictionary(Of String, String)
+        For Each objPair In parFrom
+            parInto(objPair.Key) = objPair.Value
+        Next
+    End Sub
+
+    ''' <summary>The names of the controls with id parID: on the page, or in a panel or grid row ("...$parID").</summary>
+    Private Shared Function Names(ByVal parHtml As String, ByVal parID As String) As List(Of String)
+        Return Regex.Matches(parHtml, "\sname=""((?:[^""]*\$)?" & Regex.Escape(parID) & ")""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().ToList()
+    End Function
+
+    Private Shared Function InputTag(ByVal parHtml As String, ByVal parName As String) As String
+        Return Regex.Match(parHtml, "<input\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>").Value
+    End Function
+
+    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(InputTag(parHtml, parName), "\svalue=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    Private Shared Function Checked(ByVal parHtml As String, ByVal parName As String) As Boolean
+        Return InputTag(parHtml, parName).Contains(" checked=""checked""")
+    End Function
+
+    Private Shared Function Disabled(ByVal parHtml As String, ByVal parName As String) As Boolean
+        Return InputTag(parHtml, parName).Contains(" disabled=""disabled""")
+    End Function
+
+    ''' <summary>The options of list parName: {value, text, "1" when selected}.</summary>
+    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As List(Of String())
+        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
+        Return Regex.Matches(strList, "<option\b([^>]*)>(.*?)</option>", RegexOptions.Singleline).Cast(Of Match).
+            Select(Function(m) New String() {WebUtility.HtmlDecode(Regex.Match(m.Groups(1).Value, "value=""([^""]*)""").Groups(1).Value),
+                                             WebUtility.HtmlDecode(m.Groups(2).Value), If(m.Groups(1).Value.Contains("selected"), "1", "")}).ToList()
+    End Function
+
+    Private Shared Function Selected(ByVal parHtml As String, ByVal parName As String) As String
+        Dim lstOptions As List(Of String()) = Options(parHtml, parName)
+        Return If(lstOptions.FirstOrDefault(Function(o) o(2) = "1"), lstOptions.First())(0)
+    End Function
+
+    Private Shared Function RecordCount(ByVal parHtml As String) As String
+        Return Regex.Match(parHtml, "<span id=""LBRecordCnt"">([^<]*)</span>").Groups(1).Value
+    End Function
+
+    ''' <summary>The number shown in TBAcmWordNum (after a save: the saved application's).</summary>
+    Private Shared Function WordNum(ByVal parHtml As String) As String
+        Dim strNo As String = Value(parHtml, "TBAcmWordNum")
+        Assert.False(strNo = "", "no application number on the page: " & String.Join(" ", Regex.Matches(parHtml, "alert\(([^;]*)\);").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
+        Return strNo
+    End Function
+
+    ''' <summary>DataGrid1's data rows as cell texts (0 = select link text or "V", 14 = acmWordNum), header and pager left out.</summary>
+    Private Shared Function GridRows(ByVal parHtml As String) As List(Of String())
+        Dim strGrid As String = Regex.Match(parHtml, "<table[^>]*id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value
+        Return Regex.Matches(strGrid, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline).Cast(Of Match).
+            Select(Function(r) Regex.Matches(r.Groups(1).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline).Cast(Of Match).
+                       Select(Function(c) WebUtility.HtmlDecode(Regex.Replace(c.Groups(1).Value, "<[^>]+>", "")).Trim()).ToArray()).
+            Where(Function(c) c.Length = 16).Skip(1).ToList()
+    End Function
+
+    Private Shared Function GridWordNums(ByVal parHtml As String) As List(Of String)
+        Return GridRows(parHtml).Select(Function(r) r(14)).ToList()
+    End Function
+
+    ''' <summary>The postback target of the select link in the row of parWordNum.</summary>
+    Private Shared Function GridLink(ByVal parHtml As String, ByVal parWordNum As String) As String
+        Dim strGrid As String = Regex.Match(parHtml, "<table[^>]*id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value
+        Dim strRow As String = Regex.Matches(strGrid, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline).Cast(Of Match).
+            First(Function(r) r.Value.Contains(">" & parWordNum & "</td>")).Value
+        Return Regex.Match(strRow, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;").Groups(1).Value
+    End Function
+
+    ''' <summary>The postback target of DataGrid1's link with text parText (a page number or a column header).</summary>
+    Private Shared Function LinkByText(ByVal parHtml As String, ByVal parText As String) As String
+        Return Regex.Match(parHtml, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;,&#39;&#39;\)"">" & Regex.Escape(parText) & "</a>").Groups(1).Value
+    End Function
+
+    Private Function MainRow(ByVal parWordNum As String) As DataRow
+        Return Db("SELECT * FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum).Rows.Cast(Of DataRow).Single()
+    End Function
+
+    ''' <summary>Runs parSql on the program's database with parValues as @p0, @p1, ...</summary>
+    Private Function Db(ByVal parSql As String, ByVal ParamArray parValues() As Object) As DataTable
+        Using objConn As New SqlConnection(objStack.ConnStr), objCmd As New SqlCommand(parSql, objConn)
+            For intI As Integer = 0 To parValues.Length - 1
+                objCmd.Parameters.AddWithValue("@p" & intI, parValues(intI))
+            Next
+            Dim objDT As New DataTable
+            Using objDA As New SqlDataAdapter(objCmd)
+                objDA.Fill(objDT)
+            End Using
+            Return objDT
+        End Using
+    End Function
+
+    ''' <summary>The first column of parSql's rows as text.</summary>
+    Private Function DbList(ByVal parSql As String, ByVal ParamArray parValues() As Object) As List(Of String)
+        Return Db(parSql, parValues).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0) & "")).ToList()
+    End Function
+
+    Private Function DbVal(ByVal parSql As String, ByVal ParamArray parValues() As Object) As Object
+        Return Db(parSql, parValues).Rows(0)(0)
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,476 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports Xunit
+
+''' <summary>The jobs of the re-sign pages (JOBS.md, sub pages 1-11) on FrmActSubApply and FrmActProdFlowSubApply: signed in on
+''' the start page, opened through the menu entries of db/data.sql ("sub menus": 201 normal, 202 department mod=5, 203 secretary
+''' mod=3, 204 accounting mod=2; the flow page 211-214 and 215 with FlowMod=1), asserting on the page and on actMain1/actVisa1.
+''' Each test puts the application it re-signs (actMain, actVisa lines on plan P101) and, where the job needs them, earlier
+''' re-signs into the database itself; admin's applications are in department 101, other people's elsewhere.</summary>
+<Collection("Stack")>
+Public Class SubPageTests
+
+    Private Const SubPage As String = "UI.ActProdApply.Web/FrmActSubApply.aspx"
+    Private Const FlowPage As String = "UI.ActProdApply.Web/FrmActProdFlowSubApply.aspx"
+    Private Const NoRight As String = "您沒有權限進入此單元。"
+
+    Private ReadOnly objStack As StackFixture
+    ' the session's year (ROC) and month, as the start page sets them
+    Private ReadOnly intYear As Integer = Today.Year - 1911
+    Private ReadOnly intMonth As Integer = Today.Month
+
+    Public Sub New(ByVal parStack As StackFixture)
+        objStack = parStack
+    End Sub
+
+#Region "FrmActSubApply"
+
+    <Fact>
+    Public Sub Open_GoesThroughTheGates_AndListsTheApplicationsWithTheirCount()
+        Using objB As New Browser(objStack)
+            objB.Get(SubPage & "?MenuID=201")
+            Assert.Equal("/Default.aspx", objB.LastUrl.AbsolutePath)
+        End Using
+        Using objB As Browser = SignedIn()
+            Assert.Contains(NoRight, objB.Get(SubPage & "?MenuID=999"))
+            Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
+            Dim strHtml As String = objB.Get(SubPage & "?MenuID=201")
+            Dim intCnt As Integer = CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND IsNull(acmKidNum,'')='Prod' AND acmEmpNo='A0001' AND acmMonth<=@p1 AND IsNull(acmFormName,'')='' AND (acmWorkUnitNo='101'" &
+                                               " OR acmNo IN (SELECT acmNo FROM actMainAss WHERE acmYear=@p0 AND assWorkUnitNo='101') OR acmNo IN (SELECT acmNo FROM actMain1 WHERE acmYear=@p0 AND acmWorkUnitNo='101'))", intYear, intMonth))
+            Assert.Equal(Format(intCnt, "#,0"), RecordCount(strHtml))
+            Assert.Equal(strNo, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal({"6,000", "4,000"}, Values(strHtml, "TBdgAcvMoney"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Filter_ByApprovalStateAndMonth_ReloadsTheList()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 1000)
+            Dim strHtml As String = objB.Get(SubPage & "?MenuID=201")
+            strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "1"))
+            Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "0"))
+            Assert.Contains(strNo, GridWordNums(strHtml))
+            If intMonth > 1 Then
+                strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", CStr(intMonth - 1)))
+                Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            End If
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindByNumber_AndChoosingTheSubNumber_ShowThatReSign()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
+            AddReSign(strNo, 1, 300)
+            AddReSign(strNo, 2, 500)
+            Dim strHtml As String = Open(objB, SubPage, 201, strNo & "-1")
+            Assert.Equal(strNo, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal("1", Selected(strHtml, Names(strHtml, "DDLAcmNo1").Single()))
+            Assert.Equal("300", Value(strHtml, Names(strHtml, "TBAcmMoney1").Single()))
+            strHtml = objB.PostBack(strHtml, Names(strHtml, "DDLAcmNo1").Single(), Fields(Names(strHtml, "DDLAcmNo1").Single(), "2"))
+            Assert.Equal("500", Value(strHtml, Names(strHtml, "TBAcmMoney1").Single()))
+            Assert.Equal("500", Values(strHtml, "TBdlAcvMoney").First())
+            Assert.Empty(Alerts(strHtml))
+            strHtml = objB.PostBack(strHtml, "TBSearchSql", Fields("TBSearchSql", "NOSUCH01"))
+            Assert.Contains("查無動支編號：NOSUCH01", strHtml)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectAndPage_ShowTheChosenRowsOfDataGrid1()
+        ' another department's applications, listed by accounting (mod=2, every department)
+        For intI As Integer = 1 To 11
+            NewApplication("A0003", "102", 100)
+        Next
+        Using objB As Browser = SignedIn()
+            Dim strHtml As String = objB.Get(SubPage & "?MenuID=204")
+            strHtml = objB.PostBack(strHtml, "DDLSortDep", Fields("DDLSortDep", "102"))
+            Dim lstNos As List(Of String) = DbList("SELECT acmWordNum FROM actMain WHERE acmYear=@p0 AND IsNull(acmKidNum,'')='Prod' AND acmMonth<=@p1 AND IsNull(acmFormName,'')='' AND (acmWorkUnitNo='102'" &
+                                                   " OR acmNo IN (SELECT acmNo FROM actMainAss WHERE acmYear=@p0 AND assWorkUnitNo='102') OR acmNo IN (SELECT acmNo FROM actMain1 WHERE acmYear=@p0 AND acmWorkUnitNo='102')) ORDER BY acmNo DESC", intYear, intMonth)
+            Assert.Equal(Format(lstNos.Count, "#,0"), RecordCount(strHtml))
+            Assert.Equal(lstNos.Take(10).ToList(), GridWordNums(strHtml))
+            strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "2"))
+            Assert.Equal(lstNos.Skip(10).Take(10).ToList(), GridWordNums(strHtml))
+            Dim strPicked As String = GridWordNums(strHtml).Last()
+            strHtml = objB.PostBack(strHtml, GridLink(strHtml, strPicked))
+            Assert.Equal(strPicked, Value(strHtml, "TBAcmWordNum"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_SavesTheReSignAndItsLines()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo), "BtnAdd")
+            Dim lstMoney As List(Of String) = Names(strHtml, "TBdlAcvMoney")
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(lstMoney(0), "3000", lstMoney(1), "1000"))
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal("1", Selected(strHtml, Names(strHtml, "DDLAcmNo1").Single()))
+            Dim objM1 As DataRow = Db("SELECT * FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo)).Rows.Cast(Of DataRow).Single()
+            Assert.Equal(1, CInt(objM1("acmNo1")))
+            Assert.Equal(4000D, CDec(objM1("acmMoney")))
+            Assert.Equal("辦公用品", objM1("acmSubMemo") & "")
+            ' each original line sums its own re-sign lines: neither is used up, so neither is closed
+            Assert.Equal({"1:1:3000.00:0", "2:1:1000.00:0"}, VisaLines(strNo, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_WhileBidOrPaymentRowsExist_IsRefused()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 1000)
+            DbExec("INSERT INTO actVisa2 (acmYear, acmNo, acmNo1, acvNo, av2Money) VALUES (@p0, @p1, 0, 1, 500)", intYear, AcmNo(strNo))
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo), "BtnAdd")
+            Assert.Contains("此筆動支不可進行再簽。原因為決標或報支階段已經有資料存在。", Alerts(strHtml))
+            Assert.True(Disabled(strHtml, "BtnSave"))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_ReSignTotalAboveTheOriginalAmount_IsRefused()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo), "BtnAdd")
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "7000"))
+            Assert.Contains("第 1 筆 再簽總額超過原動支金額。", Alerts(strHtml))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Lines_SplitBudgetDepartmentAndClose_AreSavedWithTheReSign()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo), "BtnAdd")
+            strHtml = objB.PostBack(strHtml, Names(strHtml, "BtnSplit")(1))
+            Assert.Equal(3, Names(strHtml, "TBdlAcvMoney").Count)
+            Dim strDep As String = Names(strHtml, "DDLBgtDep").Single()
+            strHtml = objB.PostBack(strHtml, strDep, Fields(strDep, "102"))
+            Assert.Equal("102", Selected(strHtml, strDep))
+            Assert.Contains(intYear & ":B02", Options(strHtml, Names(strHtml, "DLLdlBizName")(0)).Select(Function(o) o(0)))
+            Dim lstMoney As List(Of String) = Names(strHtml, "TBdlAcvMoney")
+            Dim objFields As Dictionary(Of String, String) = Fields(lstMoney(0), "1000", lstMoney(1), "1000", lstMoney(2), "500",
+                                                                    Names(strHtml, "TBdgAdjustMoney")(0), "5000", Names(strHtml, "CBdgClose")(0), "on")
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal({"1:1:1000.00:1", "2:1:1000.00:0", "2:2:500.00:0"}, VisaLines(strNo, 1))
+            Assert.Equal(5000D, CDec(DbVal("SELECT acvAdjustMoney FROM actVisa1 WHERE acmYear=@p0 AND acmNo=@p1 AND acvNo=1", intYear, AcmNo(strNo))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditAndCancel_ChangeTheReSignOnlyWhenSaved()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            AddReSign(strNo, 1, 300)
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo & "-1"), "BtnEdit")
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "400"))
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))
+            Assert.Equal(400D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
+            strHtml = objB.PostBack(strHtml, "BtnEdit")
+            strHtml = objB.PostBack(strHtml, "BtnCancel", Fields(Names(strHtml, "TBdlAcvMoney")(0), "999"))
+            Assert.Equal("400", Values(strHtml, "TBdlAcvMoney").Single())
+            Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Delete_RemovesTheReSignAndItsLines()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            AddReSign(strNo, 1, 300)
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo & "-1"), "BtnDelete")
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
+            Assert.Empty(VisaLines(strNo, 1))
+            Assert.Equal("", Selected(strHtml, Names(strHtml, "DDLAcmNo1").Single()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Delete_OfAnApprovedReSign_IsRefused()
+        ' staff's application of department 102, assigned to staff's department 101; its re-sign has an automatic bid
+        ' (so staff may edit or delete it) and was approved by accounting
+        Dim strNo As String = NewApplication("A0002", "102", 2000)
+        DbExec("INSERT INTO actMainAss (acmYear, acmNo, assWorkUnitNo) VALUES (@p0, @p1, '101')", intYear, AcmNo(strNo))
+        AddReSign(strNo, 1, 700)
+        DbExec("UPDATE actMain1 SET acmAutoBidFlag='1', acmPassFlag='1' WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))
+        DbExec("INSERT INTO actMain2 (acmYear, acmNo, acmNo1, acmMoney) VALUES (@p0, @p1, 1, 700)", intYear, AcmNo(strNo))
+        Using objB As New Browser(objStack)
+            objB.SignIn("staff", "staff123")
+            Dim strHtml As String = Open(objB, SubPage, 201, strNo & "-1")
+            Assert.False(Disabled(strHtml, "BtnDelete"))
+            strHtml = objB.PostBack(strHtml, "BtnDelete")
+            Assert.Contains("本筆資料已經主計審核，無法修改或刪除。", Alerts(strHtml))
+            Assert.Equal({"1:1:700.00:0"}, VisaLines(strNo, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Approvals_ByDepartmentSecretaryAndAccounting_SetTheReSignsFlags()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            AddReSign(strNo, 1, 300)
+            Const SqlFlags As String = "SELECT IsNull(acmUnitPassFlag,'0') + IsNull(acmSecrearyFlag,'0') + IsNull(acmPassFlag,'0') FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1"
+            Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 202, strNo & "-1"), "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
+            Assert.True(Checked(strHtml, "CBAcmUnitPassFlag"))
+            Assert.Equal("100", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            strHtml = objB.PostBack(Open(objB, SubPage, 203, strNo & "-1"), "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
+            Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            strHtml = objB.PostBack(Open(objB, SubPage, 204, strNo & "-1"), "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
+            Assert.Equal("111", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            Assert.Equal("系統管理者", DbVal("SELECT acmPassUser FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo)))
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
+            Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Search_ResetsTheFiltersAndListsAgain()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 1000)
+            Dim strHtml As String = objB.Get(SubPage & "?MenuID=201")
+            strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "1"))
+            Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            strHtml = objB.PostBack(strHtml, "BtnSearch")
+            Assert.Equal("0", Selected(strHtml, "DDLSortMonth"))
+            Assert.Equal("", Selected(strHtml, "DDLSortPassFlag"))
+            Assert.Contains(strNo, GridWordNums(strHtml))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "FrmActProdFlowSubApply"
+
+    <Fact>
+    Public Sub Flow_Send_PostsTheReSignOnce_AndASentReSignIsNoLongerChanged()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            AddReSign(strNo, 1, 300, "請購單")
+            Dim strHtml As String = objB.PostBack(Open(objB, FlowPage, 215, strNo & "-1"), "BtnSend")
+            Assert.Contains("寫入簽核系統成功", Alerts(strHtml))
+            Assert.Equal("1", DbVal("SELECT BPMFlag FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo)))
+            Dim strPosts As String = File.ReadAllText(Path.Combine(objStack.RootDir, "run", "FlowWebServicePosts.txt"))
+            Assert.Contains(vbTab & "admin" & vbTab & "請購單" & vbTab & "B" & strNo & "-1" & vbTab & strNo & "-1", strPosts)
+            strHtml = objB.PostBack(strHtml, "BtnSend")
+            Assert.Contains("此筆資料已寫入簽核系統", Alerts(strHtml))
+            Assert.Single(Regex.Matches(File.ReadAllText(Path.Combine(objStack.RootDir, "run", "FlowWebServicePosts.txt")), "\tB" & strNo & "-1\t"))
+            strHtml = objB.PostBack(strHtml, "BtnEdit")
+            Assert.Contains("此筆資料已寫入簽核系統,禁止修改。", Alerts(strHtml))
+            strHtml = objB.PostBack(strHtml, "BtnDelete")
+            Assert.Contains("此筆資料已寫入簽核系統,禁止刪除。", Alerts(strHtml))
+            Assert.Equal({"1:1:300.00:0"}, VisaLines(strNo, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Flow_FormChoice_DecidesTheChecksAndIsSavedWithTheReSign()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            Dim strHtml As String = objB.PostBack(Open(objB, FlowPage, 215, strNo), "BtnAdd")
+            Assert.Equal({"請購單", "請修單", "費用申請單"}, Options(strHtml, "DDLAcmFormName").Select(Function(o) o(0)))
+            Dim objFields As Dictionary(Of String, String) = Fields(Names(strHtml, "TBdlAcvMoney")(0), "300", Names(strHtml, "TBAcmMoney2").Single(), "300")
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.Contains("請購金額不得為零。", Alerts(strHtml).Single())
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
+            objFields("DDLAcmFormName") = "請修單"
+            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal("請修單", DbVal("SELECT acmFormName FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo)))
+            Assert.Equal({"請修單"}, Options(strHtml, "DDLAcmFormName").Select(Function(o) o(0)))
+            Assert.Equal("請修單", Value(strHtml, "txtFormNameForSubApply"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SharedEvents_AnEarlyEndedRequestLeavesNoHandlerForTheNextOnes()
+        ' the flow page attaches the panels' Shared events before its gates: a refused entry and a request without session
+        Using objB As Browser = SignedIn()
+            Assert.Contains(NoRight, objB.Get(FlowPage & "?MenuID=999"))
+        End Using
+        Using objB As New Browser(objStack)
+            objB.Get(FlowPage & "?MenuID=215")
+            Assert.Equal("/Default.aspx", objB.LastUrl.AbsolutePath)
+        End Using
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = NewApplication("A0001", "101", 6000)
+            AddReSign(strNo, 1, 300)
+            AddReSign(strNo, 2, 500)
+            Dim strHtml As String = Open(objB, SubPage, 201, strNo & "-2")
+            strHtml = objB.PostBack(strHtml, Names(strHtml, "DDLAcmNo1").Single(), Fields(Names(strHtml, "DDLAcmNo1").Single(), "1"))
+            Assert.Empty(Alerts(strHtml))
+            Assert.Equal("300", Value(strHtml, Names(strHtml, "TBAcmMoney1").Single()))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Data, steps and readings"
+
+    Private Function SignedIn() As Browser
+        Dim objB As New Browser(objStack)
+        objB.SignIn("admin", "admin123")
+        Return objB
+    End Function
+
+    ''' <summary>Opens parPage on menu parMenu and finds parNumber ("number" or "number-re-sign") with TBSearchSql.</summary>
+    Private Function Open(ByVal parB As Browser, ByVal parPage As String, ByVal parMenu As Integer, ByVal parNumber As String) As String
+        Dim strHtml As String = parB.PostBack(parB.Get(parPage & "?MenuID=" & parMenu), "TBSearchSql", Fields("TBSearchSql", parNumber))
+        Assert.Equal(parNumber.Split("-"c)(0), Value(strHtml, "TBAcmWordNum"))
+        Return strHtml
+    End Function
+
+    ''' <summary>A new application of this month (actMain, kind Prod) of staff parEmpNo in department parUnit with one budget line
+    ''' per amount (plan P101, outlays 511, 521, ...); returns its number "SUB" + acmNo.</summary>
+    Private Function NewApplication(ByVal parEmpNo As String, ByVal parUnit As String, ByVal ParamArray parMoney() As Integer) As String
+        Dim intNo As Integer = CInt(DbVal("SELECT IsNull(MAX(acmNo), 0) FROM actMain WHERE acmYear=@p0", intYear)) + 1
+        If intNo < 9000 Then intNo = 9000
+        Dim strNo As String = "SUB" & intNo
+        DbExec("INSERT INTO actMain (acmYear, acmNo, acmKidNum, acmMonth, acmWordNum, acmMarkDate, acmEmpNo, acmWorkUnitNo, acmWorkUserNo, acmMoney, acmMemo, acmSubMemo, acmPayName)" &
+               " VALUES (@p0, @p1, 'Prod', @p2, @p3, @p4, @p5, @p6, @p7, @p8, N'購買辦公用品', N'辦公用品', N'文具行')",
+               intYear, intNo, intMonth, strNo, Today, parEmpNo, parUnit, CStr(DbVal("SELECT payName FROM basPayName WHERE payCode=@p0", parEmpNo)), parMoney.Sum())
+        For intI As Integer = 0 To parMoney.Length - 1
+            DbExec("INSERT INTO actVisa (acmYear, acmNo, acvNo, acvBgtYear, acvBgtMonth, acvAccKind, acvBgtSourceCode, acvBgtDepCode, acvOutlayYear, acvBizCode, acvPlanCode, acvOutlayCode, acvMoney, acvMemo, acvPrePayFlag, Inspect)" &
+                   " VALUES (@p0, @p1, @p2, @p0, @p3, '1', '1', '101', @p0, 'B01', 'P101', @p4, @p5, N'明細', '0', '1')",
+                   intYear, intNo, intI + 1, intMonth, {"511", "521", "746"}(intI), parMoney(intI))
+        Next
+        Return strNo
+    End Function
+
+    ''' <summary>An earlier re-sign parNo1 of application parNo (actMain1 of admin in department 101) with one line of parMoney on
+    ''' its first budget line; parFormName as the flow page saves it.</summary>
+    Private Sub AddReSign(ByVal parNo As String, ByVal parNo1 As Integer, ByVal parMoney As Integer, Optional ByVal parFormName As String = Nothing)
+        DbExec("INSERT INTO actMain1 (acmYear, acmNo, acmNo1, acmKidNum, acmMonth, acmMarkDate, acmEmpNo, acmWorkUnitNo, acmWorkUserNo, acmMoney, acmMemo, acmSubMemo, acmFormName)" &
+               " VALUES (@p0, @p1, @p2, 'Prod', @p3, @p4, 'A0001', '101', N'系統管理者', @p5, N'購買辦公用品', N'再簽', @p6)",
+               intYear, AcmNo(parNo), parNo1, intMonth, Today, parMoney, If(CObj(parFormName), DBNull.Value))
+        DbExec("INSERT INTO actVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNoPrv, acvBgtYear, acvBgtMonth, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvBizCode, acvPrePayFlag, acvMoney, acvFinalKind, acvAdjustMoney, Inspect, acvBgtDepCode)" &
+               " VALUES (@p0, @p1, 1, @p2, 1, @p1, @p0, @p3, 'P101', @p0, '511', '1', '1', 'B01', '0', @p4, '0', 0, '1', '101')",
+               intYear, AcmNo(parNo), parNo1, intMonth, parMoney)
+    End Sub
+
+    Private Function AcmNo(ByVal parNo As String) As Integer
+        Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parNo))
+    End Function
+
+    ''' <summary>The lines of re-sign parNo1 as "acvNo:acvNo1:acvMoney:acvFinalKind".</summary>
+    Private Function VisaLines(ByVal parNo As String, ByVal parNo1 As Integer) As String()
+        Dim lstLines As New List(Of String)
+        For Each objRow As DataRow In Db("SELECT acvNo, acvNo1, acvMoney, acvFinalKind FROM actVisa1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=@p2 ORDER BY acvNo, acvNo1", intYear, AcmNo(parNo), parNo1).Rows
+            lstLines.Add(objRow("acvNo") & ":" & objRow("acvNo1") & ":" & Format(Val(objRow("acvMoney") & ""), "0.00") & ":" & Val(objRow("acvFinalKind") & ""))
+        Next
+        Return lstLines.ToArray()
+    End Function
+
+    Private Shared Function Fields(ByVal ParamArray parPairs() As String) As Dictionary(Of String, String)
+        Dim objFields As New Dictionary(Of String, String)
+        For intI As Integer = 0 To parPairs.Length - 2 Step 2
+            objFields(parPairs(intI)) = parPairs(intI + 1)
+        Next
+        Return objFields
+    End Function
+
+    ''' <summary>The names of the controls with id parID: on the page, or in a panel or grid row ("...$parID").</summary>
+    Private Shared Function Names(ByVal parHtml As String, ByVal parID As String) As List(Of String)
+        Return Regex.Matches(parHtml, "\sname=""((?:[^""]*\$)?" & Regex.Escape(parID) & ")""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().ToList()
+    End Function
+
+    Private Shared Function InputTag(ByVal parHtml As String, ByVal parName As String) As String
+        Return Regex.Match(parHtml, "<input\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>").Value
+    End Function
+
+    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(InputTag(parHtml, parName), "\svalue=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    ''' <summary>The values of every control with id parID, in page order.</summary>
+    Private Shared Function Values(ByVal parHtml As String, ByVal parID As String) As String()
+        Return Names(parHtml, parID).Select(Function(n) Value(parHtml, n)).ToArray()
+    End Function
+
+    Private Shared Function Checked(ByVal parHtml As String, ByVal parName As String) As Boolean
+        Return InputTag(parHtml, parName).Contains(" checked=""checked""")
+    End Function
+
+    Private Shared Function Disabled(ByVal parHtml As String, ByVal parName As String) As Boolean
+        Return InputTag(parHtml, parName).Contains(" disabled=""disabled""")
+    End Function
+
+    ''' <summary>The options of list parName: {value, text, "1" when selected}.</summary>
+    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As List(Of String())
+        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
+        Return Regex.Matches(strList, "<option\b([^>]*)>(.*?)</option>", RegexOptions.Singleline).Cast(Of Match).
+            Select(Function(m) New String() {WebUtility.HtmlDecode(Regex.Match(m.Groups(1).Value, "value=""([^""]*)""").Groups(1).Value),
+                                             WebUtility.HtmlDecode(m.Groups(2).Value), If(m.Groups(1).Value.Contains("selected"), "1", "")}).ToList()
+    End Function
+
+    Private Shared Function Selected(ByVal parHtml As String, ByVal parName As String) As String
+        Dim lstOptions As List(Of String()) = Options(parHtml, parName)
+        Return If(lstOptions.FirstOrDefault(Function(o) o(2) = "1"), lstOptions.First())(0)
+    End Function
+
+    ''' <summary>The messages the page shows (WebMsgFun alerts).</summary>
+    Private Shared Function Alerts(ByVal parHtml As String) As List(Of String)
+        Return Regex.Matches(parHtml, "alert\(""((?:[^""\\]|\\.)*)""\)").Cast(Of Match).Select(Function(m) Regex.Unescape(m.Groups(1).Value)).ToList()
+    End Function
+
+    Private Shared Function RecordCount(ByVal parHtml As String) As String
+        Return Regex.Match(parHtml, "<span id=""LBRecordCnt"">([^<]*)</span>").Groups(1).Value
+    End Function
+
+    ''' <summary>DataGrid1's application numbers (cell 4), header and pager left out.</summary>
+    Private Shared Function GridWordNums(ByVal parHtml As String) As List(Of String)
+        Dim strGrid As String = Regex.Match(parHtml, "<table[^>]*id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value
+        Return Regex.Matches(strGrid, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline).Cast(Of Match).
+            Select(Function(r) Regex.Matches(r.Groups(1).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline).Cast(Of Match).
+                       Select(Function(c) WebUtility.HtmlDecode(Regex.Replace(c.Groups(1).Value, "<[^>]+>", "")).Trim()).ToArray()).
+            Where(Function(c) c.Length = 13).Skip(1).Select(Function(c) c(4)).ToList()
+    End Function
+
+    ''' <summary>The postback target of the select link in the row of parWordNum.</summary>
+    Private Shared Function GridLink(ByVal parHtml As String, ByVal parWordNum As String) As String
+        Dim strGrid As String = Regex.Match(parHtml, "<table[^>]*id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value
+        Dim strRow As String = Regex.Matches(strGrid, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline).Cast(Of Match).
+            First(Function(r) r.Value.Contains(">" & parWordNum & "</td>")).Value
+        Return Regex.Match(strRow, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;").Groups(1).Value
+    End Function
+
+    ''' <summary>The postback target of DataGrid1's link with text parText (a page number).</summary>
+    Private Shared Function LinkByText(ByVal parHtml As String, ByVal parText As String) As String
+        Return Regex.Match(parHtml, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;,&#39;&#39;\)"">" & Regex.Escape(parText) & "</a>").Groups(1).Value
+    End Function
+
+    ''' <summary>Runs parSql on the program's database with parValues as @p0, @p1, ...</summary>
+    Private Function Db(ByVal parSql As String, ByVal ParamArray parValues() As Object) As DataTable
+        Using objConn As New SqlConnection(objStack.ConnStr), objCmd As New SqlCommand(parSql, objConn)
+            For intI As Integer = 0 To parValues.Length - 1
+                objCmd.Parameters.AddWithValue("@p" & intI, parValues(intI))
+            Next
+            Dim objDT As New DataTable
+            Using objDA As New SqlDataAdapter(objCmd)
+                objDA.Fill(objDT)
+            End Using
+            Return objDT
+        End Using
+    End Function
+
+    Private Sub DbExec(ByVal parSql As String, ByVal ParamArray parValues() As Object)
+        Db(parSql, parValues)
+    End Sub
+
+    Private Function DbList(ByVal parSql As String, ByVal ParamArray parValues() As Object) As List(Of String)
+        Return Db(parSql, parValues).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0) & "")).ToList()
+    End Function
+
+    Private Function DbVal(ByVal parSql As String, ByVal ParamArray parValues() As Object) As Object
+        Return Db(parSql, parValues).Rows(0)(0)
+    End Function
+
+#End Region
+
+End Class
