@@ -227,6 +227,11 @@ Public Class SubPageTests
             Assert.Equal("系統管理者", DbVal("SELECT acmPassUser FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo)))
             strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
             Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            ' a payment of the re-sign approved by accounting: its approval is no longer changed
+            DbExec("INSERT INTO actPay (acmYear, acmNo, acpPayNo, acmNo1, acpMoney, acpPassFlag) VALUES (@p0, @p1, 1, 1, 300, '1')", intYear, AcmNo(strNo))
+            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
+            Assert.Contains("本筆資料已有核銷資料被會計室審核，無法取消審核。", Alerts(strHtml))
+            Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
         End Using
     End Sub
 

@@ -369,9 +369,9 @@ Namespace DB.BaseSql.DAT
             Optional ByVal par8 As Object = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlCm As SqlCommand = Nothing, _
             Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal par12 As Object = Nothing)
             UpdatePassCols("acmSecreary", If(parAcmNo1 > 0, "actMain1", "actMain"), parAcmYear, parAcmNo, parFlag, Date.Today, parUser, Nothing, parAcmNo1, Nothing, parSqlCn, parSqlCm, parTrans)
-            ' 秘書室複核的核章在 actMainProd.acmProdAssFlag（清單篩選、審核狀態檢查與 UCActMainProd 都讀它），一併更新
+            ' 秘書室複核的核章在 actMainProd.acmProdAssFlag（清單篩選、審核狀態檢查與 UCActMainProd 都讀它）：旗標改變時一併更新（已蓋章者保留原核章人）
             Dim blnOn As Boolean = (parFlag & "" = "1")
-            ToolsFun.MsDbFun.GetDbExec("Update actMainProd Set acmProdAssFlag=@flag, acmProdAssDate=@date, acmProdAssUser=@user Where acmYear=@acmYear And acmNo=@acmNo And acmNo1=@acmNo1", _
+            ToolsFun.MsDbFun.GetDbExec("Update actMainProd Set acmProdAssFlag=@flag, acmProdAssDate=@date, acmProdAssUser=@user Where acmYear=@acmYear And acmNo=@acmNo And acmNo1=@acmNo1 And IsNull(acmProdAssFlag,'0')<>@flag", _
                 Prms("@flag", If(blnOn, "1", "0"), "@date", If(blnOn, DbDate(Date.Now), DBNull.Value), "@user", If(blnOn, DbStr(parUser), DBNull.Value), _
                      "@acmYear", parAcmYear, "@acmNo", CInt(Val(parAcmNo & "")), "@acmNo1", parAcmNo1), ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
         End Sub

@@ -5,7 +5,7 @@ Namespace Global.AppCtrls
 
     ''' <summary>
     ''' 產品明細控件：申請單 (acmNo1 = 0) 或續簽 (acmNo1 > 0) 的請購明細 (品名、廠商、數量、單價、金額)，存於 actMainProdItem。
-    ''' 新增/修改狀態時明細取自畫面 (DataGrid2 的 view state)，其他狀態時每次顯示前由資料庫重讀。
+    ''' 新增/修改狀態時明細取自畫面 (DataGrid2 的 view state 與送回的值)，其他狀態時每次顯示前由資料庫重讀。
     ''' 存檔與刪除都在頁面的交易內進行。
     ''' </summary>
     Public Class UCProdApply
@@ -149,8 +149,22 @@ Namespace Global.AppCtrls
         End Property
 
         Private Function GetLines() As List(Of DataRow)
-            If objGrid2DT Is Nothing Then objGrid2DT = LoadLinesDT()
-            Return objGrid2DT.Rows.Cast(Of DataRow)().Where(Function(r) Not IsBlankRow(r)).ToList()
+            Return GetLinesDT().Rows.Cast(Of DataRow)().Where(Function(r) Not IsBlankRow(r)).ToList()
+        End Function
+
+        ''' <summary>
+        ''' 本次要求的明細：新增/修改狀態時第一次用到才由畫面讀取 (此時頁面已套用送回的值；
+        ''' 在 Page_Load 才載入本控件的頁面，送回的值要到 Load 之後才套用)，其他狀態時由資料庫讀取。
+        ''' </summary>
+        Private Function GetLinesDT() As DataTable
+            If objGrid2DT Is Nothing Then
+                If strWorkStatus = "add" OrElse strWorkStatus = "edit" Then
+                    Call SaveGrid2Data()
+                Else
+                    objGrid2DT = LoadLinesDT()
+                End If
+            End If
+            Return objGrid2DT
         End Function
 
         Private Function GetFacs() As List(Of String)
@@ -170,19 +184,11 @@ Namespace Global.AppCtrls
         End Function
 #End Region
 
-        Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-            If strWorkStatus = "add" OrElse strWorkStatus = "edit" Then
-                Call SaveGrid2Data()
-            End If
-        End Sub
-
         Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
             Dim bolEdit As Boolean = (strWorkStatus = "add" OrElse strWorkStatus = "edit")
-            If Not bolEdit OrElse objGrid2DT Is Nothing Then
-                objGrid2DT = LoadLinesDT()
-            End If
+            If Not bolEdit Then objGrid2DT = LoadLinesDT()
 
-            DataGrid2.DataSource = objGrid2DT
+            DataGrid2.DataSource = GetLinesDT()
             DataGrid2.DataBind()
             For Each objItem As DataGridItem In DataGrid2.Items
                 For Each strID As String In New String() {"CBdgDel", "TBdgPrdName", "TBdgPrdFac", "TBdgPrdQty", "TBdgPrdPrice"}
@@ -268,7 +274,7 @@ Namespace Global.AppCtrls
                 intQty = 5
             End If
             TBQty.Text = intQty
-            If objGrid2DT Is Nothing Then objGrid2DT = NewLinesDT()
+            Call GetLinesDT()
             Call AddRow(intQty)
         End Sub
 

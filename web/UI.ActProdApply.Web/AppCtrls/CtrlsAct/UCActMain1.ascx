@@ -11,10 +11,10 @@
     <tr>
         <td><asp:Label ID="LBMoneyTitle" runat="server" Text="再簽金額" /></td>
         <td><asp:TextBox ID="TBAcmMoney1" runat="server" Columns="12" /> <asp:TextBox ID="TBAcmMoney2" runat="server" Columns="12" /></td>
-        <td><asp:Label ID="Label1" runat="server" Text="類別" /><asp:Literal ID="ltCateGrpText" runat="server" /></td>
+        <td><asp:Label ID="Label1" runat="server" Text="類別大項" /><asp:Literal ID="ltCateGrpText" runat="server" /></td>
         <td><asp:DropDownList ID="DDLAcmCateGrpFlag" runat="server">
                 <asp:ListItem Value="0" Text="一般" />
-                <asp:ListItem Value="1" Text="分組" />
+                <asp:ListItem Value="1" Text="大項" />
             </asp:DropDownList></td>
     </tr>
     <tr>

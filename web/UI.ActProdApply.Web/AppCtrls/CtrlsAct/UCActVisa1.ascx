@@ -20,7 +20,9 @@
 <input id="savescrollpos" type="hidden" runat="server" />
 經費單位 <asp:DropDownList ID="DDLBgtDep" runat="server" AutoPostBack="true" />
 <asp:DataGrid ID="DataGrid2" runat="server" AutoGenerateColumns="false">
+    <SelectedItemStyle BackColor="#FFFFCC" />
     <Columns>
+        <asp:ButtonColumn CommandName="Select" Text="選" />
         <asp:TemplateColumn HeaderText="動支明細">
             <ItemTemplate>
                 <asp:Label ID="LBdgAcvNo" runat="server" Text="<%# Container.ItemIndex + 1 %>" />

@@ -1,0 +1,194 @@
+Imports System.Data.SqlClient
+Imports System.Net
+Imports Xunit
+
+''' <summary>The product panels (issue 7) through the page that hosts them, FrmActApply: UCProdApply (product lines,
+''' table actMainProdItem) and UCActMainProd (totals and quotation approval, table actMainProd). Signed in as admin,
+''' menus of db/data.sql (101 normal, 102 department mod=5, 103 secretary mod=3); budget line plan P101 / outlay 511.</summary>
+<Collection("Stack")>
+Public Class PanelTests
+
+    Private Const ActPage As String = "UI.ActProdApply.Web/FrmActApply.aspx"
+    Private Const SqlLines As String = "SELECT prdName, prdFac, prdQty, prdPrice, prdMoney FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0 ORDER BY prdNo"
+
+    Private ReadOnly objStack As StackFixture
+    Private ReadOnly intYear As Integer = Today.Year - 1911
+
+    Public Sub New(ByVal parStack As StackFixture)
+        objStack = parStack
+    End Sub
+
+    <Fact>
+    Public Sub TwoProductLines_AreShownWithTheirTotal_WhenTheApplicationIsSelectedAgain()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = AddWithTwoLines(objB, "兩列產品")
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo)
+            Assert.Equal(strNo, Value(strHtml, "TBAcmWordNum"))
+            Assert.Equal({"文具|甲廠商|2|250", "紙張|乙廠商|3|10"}, ShownLines(strHtml))
+            Assert.Equal("530", Span(strHtml, "LBTotalMoney"))
+            Assert.Equal({"甲廠商、乙廠商", "530"}, {Span(strHtml, "LBAcmProdFac"), Span(strHtml, "LBAcmProdMoney")})
+            Dim objLines As DataTable = Db(SqlLines, intYear, AcmNo(strNo))
+            Assert.Equal({"文具:500", "紙張:30"}, objLines.Rows.Cast(Of DataRow).Select(Function(r) r("prdName") & ":" & CInt(r("prdMoney"))).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditingALinesQuantity_ChangesTheTotal_WhichTheBudgetLinesMustMatch()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = AddWithTwoLines(objB, "改數量")
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnEdit")
+            Dim objQty As Dictionary(Of String, String) = Fields(Names(strHtml, "TBdgPrdQty")(1), "5")
+            strHtml = objB.PostBack(strHtml, "BtnSave", objQty)
+            Assert.Contains("預算金額與請購金額不相等", strHtml)
+            Assert.Equal("550", Span(strHtml, "LBTotalMoney"))
+            Assert.Equal(30D, CDec(Db(SqlLines, intYear, AcmNo(strNo)).Rows(1)("prdMoney")))
+
+            objQty(Names(strHtml, "TBdgAcvMoney")(0)) = "550"
+            objQty("TBAcmMoney") = "550"
+            strHtml = objB.PostBack(strHtml, "BtnSave", objQty)
+            Assert.DoesNotContain("alert(", strHtml)
+            Assert.Equal({"文具|甲廠商|2|250", "紙張|乙廠商|5|10"}, ShownLines(strHtml))
+            Assert.Equal("550", Span(strHtml, "LBTotalMoney"))
+            Assert.Equal(50D, CDec(Db(SqlLines, intYear, AcmNo(strNo)).Rows(1)("prdMoney")))
+            Assert.Equal(550D, CDec(DbVal("SELECT acmProdMoney FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0", intYear, AcmNo(strNo))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletingTheApplication_RemovesItsProductLinesAndTotals()
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = AddWithTwoLines(objB, "刪除產品")
+            Dim intAcmNo As Integer = AcmNo(strNo)
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnDelete")
+            Assert.DoesNotContain("alert(", strHtml)
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub QuotationApprovalTick_SetsTheApprovalFields_AndALaterSaveKeepsTheStoredSigner()
+        Const SqlAss As String = "SELECT acmProdAssFlag, acmProdAssUser, acmProdAssDate, acmQuotDate FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0"
+        Using objB As Browser = SignedIn()
+            Dim strNo As String = AddWithTwoLines(objB, "報價審核")
+            Dim intAcmNo As Integer = AcmNo(strNo)
+            ' the secretary's list (mode 3) shows applications the department has approved (mode 5)
+            objB.PostBack(objB.Get(ActPage & "?MenuID=102&acmwordnum=" & strNo), "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
+            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo), "BtnEdit")
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields("CBSecrearyFlag", "on", Names(strHtml, "TBAcmQuotDate")(0), "115/12/01"))
+            Assert.DoesNotContain("alert(", strHtml)
+            Dim objRow As DataRow = Db(SqlAss, intYear, intAcmNo).Rows(0)
+            Assert.Equal({"1", "系統管理者", "115/12/01"}, {objRow("acmProdAssFlag") & "", objRow("acmProdAssUser") & "", objRow("acmQuotDate") & ""})
+            Assert.Equal(Today, CDate(objRow("acmProdAssDate")).Date)
+
+            ' an earlier signer is shown on the tick and kept by a save that leaves the tick alone
+            Dim datSigned As New Date(2026, 1, 2, 3, 4, 5)
+            Db("UPDATE actMainProd SET acmProdAssUser=@p2, acmProdAssDate=@p3 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0", intYear, intAcmNo, "前任秘書", datSigned)
+            strHtml = objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo)
+            Assert.Matches("<span title=""前任秘書｜2026/01/02 03:04:05""><input id=""CBSecrearyFlag""[^>]*checked", strHtml)
+            strHtml = objB.PostBack(objB.PostBack(strHtml, "BtnEdit"), "BtnSave")
+            Assert.DoesNotContain("alert(", strHtml)
+            objRow = Db(SqlAss, intYear, intAcmNo).Rows(0)
+            Assert.Equal({"1", "前任秘書"}, {objRow("acmProdAssFlag") & "", objRow("acmProdAssUser") & ""})
+            Assert.Equal(datSigned, CDate(objRow("acmProdAssDate")))
+        End Using
+    End Sub
+
+#Region "Steps and readings"
+
+    Private Function SignedIn() As Browser
+        Dim objB As New Browser(objStack)
+        objB.SignIn("admin", "admin123")
+        Return objB
+    End Function
+
+    ''' <summary>Adds an application on menu 101 with the product lines 文具 甲廠商 2 x 250 and 紙張 乙廠商 3 x 10 (the second
+    ''' added with the panel's BtnAddRow) and one budget line P101/511 of 530; returns its number.</summary>
+    Private Function AddWithTwoLines(ByVal parB As Browser, ByVal parMemo As String) As String
+        Dim strHtml As String = parB.PostBack(parB.Get(ActPage & "?MenuID=101"), "BtnAdd")
+        Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "文具", "甲廠商", "2", "250")
+        strHtml = parB.PostBack(strHtml, ProdPrefix(strHtml) & "BtnAddRow", objFields)
+        Merge(objFields, LineFields(strHtml, 1, "紙張", "乙廠商", "3", "10"))
+        Dim strPlan As String = Names(strHtml, "DDLdgPlan")(0)
+        Merge(objFields, Fields(strPlan, Options(strHtml, strPlan).First(Function(v) v.EndsWith(":P101"))))
+        strHtml = parB.PostBack(strHtml, strPlan, objFields)
+        Dim strOul As String = Names(strHtml, "DDLdgOul")(0)
+        Merge(objFields, Fields(strOul, Options(strHtml, strOul).First(Function(v) v.EndsWith(":511")), Names(strHtml, "TBdgAcvMoney")(0), "530",
+                                "TBAcmSubMemo", parMemo, "TBAcmMemo", parMemo, "TBAcmMoney", "530"))
+        strHtml = parB.PostBack(strHtml, "BtnSave", objFields)
+        Assert.DoesNotContain("alert(", strHtml)
+        Return Value(strHtml, "TBAcmWordNum")
+    End Function
+
+    Private Shared Function LineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal ParamArray parValues() As String) As Dictionary(Of String, String)
+        Return Fields(Names(parHtml, "TBdgPrdName")(parRow), parValues(0), Names(parHtml, "TBdgPrdFac")(parRow), parValues(1),
+                      Names(parHtml, "TBdgPrdQty")(parRow), parValues(2), Names(parHtml, "TBdgPrdPrice")(parRow), parValues(3))
+    End Function
+
+    ''' <summary>The product lines shown by UCProdApply, as "name|factory|qty|price".</summary>
+    Private Shared Function ShownLines(ByVal parHtml As String) As String()
+        Return Names(parHtml, "TBdgPrdName").Select(Function(n) n.Substring(0, n.Length - "TBdgPrdName".Length)).
+            Select(Function(p) String.Join("|", {"TBdgPrdName", "TBdgPrdFac", "TBdgPrdQty", "TBdgPrdPrice"}.Select(Function(f) Value(parHtml, p & f)))).ToArray()
+    End Function
+
+    ''' <summary>The name prefix of UCProdApply ("ctlNN$"), found by its total label.</summary>
+    Private Shared Function ProdPrefix(ByVal parHtml As String) As String
+        Return Regex.Match(parHtml, "id=""(\w+)_LBTotalMoney""").Groups(1).Value & "$"
+    End Function
+
+    ''' <summary>The text of the panel label whose id ends with _parID.</summary>
+    Private Shared Function Span(ByVal parHtml As String, ByVal parID As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(parHtml, "<span id=""\w+_" & parID & """>([^<]*)</span>").Groups(1).Value)
+    End Function
+
+    Private Function AcmNo(ByVal parWordNum As String) As Integer
+        Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum))
+    End Function
+
+    Private Shared Function Fields(ByVal ParamArray parPairs() As String) As Dictionary(Of String, String)
+        Dim objFields As New Dictionary(Of String, String)
+        For intI As Integer = 0 To parPairs.Length - 2 Step 2
+            objFields(parPairs(intI)) = parPairs(intI + 1)
+        Next
+        Return objFields
+    End Function
+
+    Private Shared Sub Merge(ByVal parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
+        For Each objPair In parFrom
+            parInto(objPair.Key) = objPair.Value
+        Next
+    End Sub
+
+    Private Shared Function Names(ByVal parHtml As String, ByVal parID As String) As List(Of String)
+        Return Regex.Matches(parHtml, "\sname=""((?:[^""]*\$)?" & Regex.Escape(parID) & ")""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().ToList()
+    End Function
+
+    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
+        Dim strTag As String = Regex.Match(parHtml, "<input\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>").Value
+        Return WebUtility.HtmlDecode(Regex.Match(strTag, "\svalue=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    ''' <summary>The option values of list parName.</summary>
+    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As List(Of String)
+        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
+        Return Regex.Matches(strList, "<option\b[^>]*value=""([^""]*)""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList()
+    End Function
+
+    Private Function Db(ByVal parSql As String, ByVal ParamArray parValues() As Object) As DataTable
+        Dim objDT As New DataTable
+        Using objDA As New SqlDataAdapter(parSql, objStack.ConnStr)
+            For intI As Integer = 0 To parValues.Length - 1
+                objDA.SelectCommand.Parameters.AddWithValue("@p" & intI, parValues(intI))
+            Next
+            objDA.Fill(objDT)
+        End Using
+        Return objDT
+    End Function
+
+    Private Function DbVal(ByVal parSql As String, ByVal ParamArray parValues() As Object) As Object
+        Return Db(parSql, parValues).Rows(0)(0)
+    End Function
+
+#End Region
+
+End Class
