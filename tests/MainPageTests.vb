@@ -70,7 +70,10 @@ Public Class MainPageTests
             Dim strSecond As String = WordNum(AddApplication(objB, ActPage, 101, "尋找乙", "100"))
             Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
             Assert.Equal(strSecond, Value(strHtml, "TBAcmWordNum"))
+            ' from another month's list: the list is moved back to the application's month
+            strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", CStr(intMonth Mod 12 + 1)))
             strHtml = objB.PostBack(strHtml, "TBSearchSql", Fields("TBSearchSql", strFirst))
+            Assert.Equal(CStr(intMonth), Selected(strHtml, "DDLSortMonth"))
             Assert.Equal(strFirst, Value(strHtml, "TBAcmWordNum"))
             Assert.Equal("尋找甲", Value(strHtml, "TBAcmSubMemo"))
             Assert.Equal(strFirst, GridRows(strHtml).First(Function(r) r(0) = "V")(14))
@@ -271,21 +274,17 @@ Public Class MainPageTests
     End Sub
 
     <Fact>
-    Public Sub SecretaryApproval_Mode3_IsSetWithASaveAndCleared()
+    Public Sub SecretaryApproval_Mode3_SetsAndClearsTheStamp()
         Using objB As Browser = SignedIn()
             Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "秘書審核")
-            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo), "BtnEdit")
-            Dim objFields As Dictionary(Of String, String) = Nothing
-            strHtml = AddProductLine(objB, strHtml, "1", "100", objFields)
-            Merge(objFields, Fields("CBSecrearyFlag", "on"))
-            strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
-            Assert.DoesNotContain("alert(", strHtml)
-            Const SqlFlag As String = "SELECT acmProdAssFlag, acmProdAssUser FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0"
             Dim intAcmNo As Integer = CInt(MainRow(strNo)("acmNo"))
-            Assert.Equal("1|系統管理者", String.Join("|", Db(SqlFlag, intYear, intAcmNo).Rows(0).ItemArray))
+            Const SqlStamp As String = "SELECT M.acmSecrearyFlag, P.acmProdAssFlag, P.acmProdAssUser FROM actMain M JOIN actMainProd P ON P.acmYear=M.acmYear AND P.acmNo=M.acmNo AND P.acmNo1=0 WHERE M.acmYear=@p0 AND M.acmNo=@p1"
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo)
+            strHtml = objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
+            Assert.Equal("1|1|系統管理者", String.Join("|", Db(SqlStamp, intYear, intAcmNo).Rows(0).ItemArray))
             Assert.True(Checked(strHtml, "CBSecrearyFlag"))
             strHtml = objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", Nothing))
-            Assert.Equal("0|", String.Join("|", Db(SqlFlag, intYear, intAcmNo).Rows(0).ItemArray))
+            Assert.Equal("0|0|", String.Join("|", Db(SqlStamp, intYear, intAcmNo).Rows(0).ItemArray))
             Assert.False(Checked(strHtml, "CBSecrearyFlag"))
         End Using
     End Sub

@@ -11,23 +11,10 @@
             var objBtn = document.getElementById('BtnSave');
             if (objBtn) objBtn.disabled = true;
         }
-        // 新增、修改時把動支明細的金額合計帶入申請金額 (勾選刪除的明細不計)
-        function SumVisaMoney() {
-            var objForm = document.forms[0], objMoney = document.getElementById('TBAcmMoney');
-            var dblSum = 0, blnEdit = false, i, objEl, objDel;
-            for (i = 0; i < objForm.elements.length; i++) {
-                objEl = objForm.elements[i];
-                if (!/\$TBdgAcvMoney$/.test(objEl.name) || objEl.disabled) continue;
-                blnEdit = true;
-                objDel = objForm.elements[objEl.name.replace(/TBdgAcvMoney$/, 'CBdgDel')];
-                if (!(objDel && objDel.checked)) dblSum += parseFloat(objEl.value.replace(/,/g, '')) || 0;
-            }
-            if (blnEdit && objMoney) objMoney.value = dblSum;
-        }
     </script>
 </head>
 <body>
-<form id="form1" runat="server" onchange="SumVisaMoney();">
+<form id="form1" runat="server">
     <table>
         <tr>
             <td>

@@ -19,9 +19,10 @@ Namespace Global.AppCtrls
 
         Private strWorkStatus As String
         Private intCtrlDefYear As Integer
-        Private intCtrlDefMonth As Integer
         Private intCtrlAcmNo As Integer
         Private intCtrlAcmNo1 As Integer = 0     '主單為 0；續簽頁面在沒有目前續簽時給 -1
+        '頁面也設定月份與付款年度/序號，明細的鍵只用年度、acmNo、acmNo1
+        Private intCtrlDefMonth As Integer
         Private intCtrlPayYear As Integer
         Private strCtrlPayNo As String
         Private objGrid2DT As DataTable          '明細 (prdNo, prdName, prdFac, prdQty, prdPrice, prdMoney)
