@@ -10,14 +10,12 @@ Imports Xunit
 ''' each test adds its own application (department 101, plan P101, outlay 511).</summary>
 <Collection("Stack")>
 Public Class FlowPageTests
+    Inherits PageTest
 
     Private Const FlowPage As String = "UI.ActProdApply.Web/FrmActProdFlowApply.aspx?MenuID=125"
 
-    Private ReadOnly objStack As StackFixture
-    Private ReadOnly intYear As Integer = Today.Year - 1911
-
     Public Sub New(ByVal parStack As StackFixture)
-        objStack = parStack
+        MyBase.New(parStack)
     End Sub
 
     <Fact>
@@ -60,7 +58,7 @@ Public Class FlowPageTests
         Using objB As Browser = SignedIn("admin", "admin123")
             Dim strNum As String = Value(AddApplication(objB, "無簽核帳號", "60"), "TBAcmWordNum")
             ' filed for 王小明 (A0003, as accounting may do), who has no sign-in account and so none in the approval system
-            DbVal("UPDATE actMain SET acmEmpNo='A0003' WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum)
+            DbExec("UPDATE actMain SET acmEmpNo='A0003' WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum)
             Dim strHtml As String = objB.PostBack(Find(objB, strNum), "BtnSend")
             Assert.Contains("寫入簽核系統失敗", strHtml)
             Assert.Equal("0", DbVal("SELECT ISNULL(BPMFlag,'0') FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum) & "")
@@ -83,10 +81,10 @@ Public Class FlowPageTests
     <Fact>
     Public Sub BPMAccountList_ComesFromTheApprovalSystemForTheSignedInUser_AndIsSavedWithTheApplication()
         Using objAdmin As Browser = SignedIn("admin", "admin123")
-            Assert.Equal({":......", "admin:系統管理者", "staff:一般使用者"}, Options(objAdmin.PostBack(objAdmin.Get(FlowPage), "BtnAdd"), "DDLBPMAccount"))
+            Assert.Equal({":......", "admin:系統管理者", "staff:一般使用者"}, OptionTexts(objAdmin.PostBack(objAdmin.Get(FlowPage), "BtnAdd"), "DDLBPMAccount"))
         End Using
         Using objStaff As Browser = SignedIn("staff", "staff123")
-            Assert.Equal({":......", "staff:一般使用者"}, Options(objStaff.PostBack(objStaff.Get(FlowPage), "BtnAdd"), "DDLBPMAccount"))
+            Assert.Equal({":......", "staff:一般使用者"}, OptionTexts(objStaff.PostBack(objStaff.Get(FlowPage), "BtnAdd"), "DDLBPMAccount"))
             Dim strNum As String = Value(AddApplication(objStaff, "簽核帳號", "30"), "TBAcmWordNum")
             Assert.Equal("staff", DbVal("SELECT BPMAccount FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum) & "")
             Assert.Matches("id=""LBNowBPMAccount"">staff<", Find(objStaff, strNum))
@@ -106,12 +104,6 @@ Public Class FlowPageTests
 
 #Region "helpers"
 
-    Private Function SignedIn(ByVal parUser As String, ByVal parPassword As String) As Browser
-        Dim objB As New Browser(objStack)
-        objB.SignIn(parUser, parPassword)
-        Return objB
-    End Function
-
     ''' <summary>Adds an application on the flow page (menu 125) with one product line and one budget line of
     ''' parMoney, form 請購單 and the first approval account offered; parFileName (with parFileText) is uploaded
     ''' with the save. Returns the page after the save.</summary>
@@ -124,7 +116,7 @@ Public Class FlowPageTests
         strHtml = objB.PostBack(strHtml, strPlan, New Dictionary(Of String, String) From {{strPlan, intYear & ":P101"}})
         Dim objFields As New Dictionary(Of String, String) From {
             {"TBAcmSubMemo", parMemo}, {"TBAcmMemo", parMemo}, {"TBAcmMoney", parMoney}, {"TBAcmMoney1", parMoney},
-            {"DDLAcmFormName", "請購單"}, {"DDLBPMAccount", Options(strHtml, "DDLBPMAccount")(1).Split(":"c)(0)},
+            {"DDLAcmFormName", "請購單"}, {"DDLBPMAccount", OptionTexts(strHtml, "DDLBPMAccount")(1).Split(":"c)(0)},
             {NameOf_(strHtml, "$DDLdgOul"), intYear & ":511"}, {NameOf_(strHtml, "$TBdgAcvMoney"), parMoney},
             {NameOf_(strHtml, "$TBdgPrdName"), "筆"}, {NameOf_(strHtml, "$TBdgPrdFac"), "廠商甲"},
             {NameOf_(strHtml, "$TBdgPrdQty"), "1"}, {NameOf_(strHtml, "$TBdgPrdPrice"), parMoney}}
@@ -158,30 +150,9 @@ Public Class FlowPageTests
         Return WebUtility.HtmlDecode(Regex.Match(parHtml, "<(?:input|select)\b[^>]*\sname=""([^""]*" & Regex.Escape(parEnd) & ")""").Groups(1).Value)
     End Function
 
-    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
-        Return Browser.FormValues(parHtml).Where(Function(v) v.Key = parName).Select(Function(v) v.Value).FirstOrDefault()
-    End Function
-
-    Private Shared Function Disabled(ByVal parHtml As String, ByVal parName As String) As Boolean
-        Return Regex.IsMatch(Regex.Match(parHtml, "<input\b[^>]*\sname=""" & parName & """[^>]*>").Value, "\sdisabled=")
-    End Function
-
     ''' <summary>The options of list parName as "value:text".</summary>
-    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As String()
-        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & parName & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
-        Return Regex.Matches(strList, "<option\b[^>]*value=""([^""]*)""[^>]*>(.*?)</option>", RegexOptions.Singleline).Cast(Of Match).
-            Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value) & ":" & WebUtility.HtmlDecode(m.Groups(2).Value.Trim())).ToArray()
-    End Function
-
-    ''' <summary>Runs parSql (parameters @p0, @p1, ...) on the stand-in; returns the first value.</summary>
-    Private Function DbVal(ByVal parSql As String, ParamArray parValues() As Object) As Object
-        Using objConn As New SqlConnection(objStack.ConnStr), objCmd As New SqlCommand(parSql, objConn)
-            For intI As Integer = 0 To parValues.Length - 1
-                objCmd.Parameters.AddWithValue("@p" & intI, parValues(intI))
-            Next
-            objConn.Open()
-            Return objCmd.ExecuteScalar()
-        End Using
+    Private Shared Function OptionTexts(ByVal parHtml As String, ByVal parName As String) As String()
+        Return Options(parHtml, parName).Select(Function(o) o(0) & ":" & o(1).Trim()).ToArray()
     End Function
 
 #End Region

@@ -8,18 +8,14 @@ Imports Xunit
 ''' asserting on the page and on the database. Budget lines use the user's department 101: plan P101, outlays 511/521.</summary>
 <Collection("Stack")>
 Public Class MainPageTests
+    Inherits PageTest
 
     Private Const ActPage As String = "UI.ActProdApply.Web/FrmActApply.aspx"
     Private Const CysPage As String = "UI.ActProdApply.Web/FrmCysalinApply.aspx"
     Private Const NoRight As String = "您沒有權限進入此單元。"
 
-    Private ReadOnly objStack As StackFixture
-    ' the session's year (ROC) and month, as the start page sets them
-    Private ReadOnly intYear As Integer = Today.Year - 1911
-    Private ReadOnly intMonth As Integer = Today.Month
-
     Public Sub New(ByVal parStack As StackFixture)
-        objStack = parStack
+        MyBase.New(parStack)
     End Sub
 
 #Region "FrmActApply"
@@ -481,12 +477,6 @@ Public Class MainPageTests
 
 #Region "Steps and readings"
 
-    Private Function SignedIn() As Browser
-        Dim objB As New Browser(objStack)
-        objB.SignIn("admin", "admin123")
-        Return objB
-    End Function
-
     ''' <summary>Adds an application on parPage (menu parMenu) as a user does: BtnAdd, plan P101 / outlay 511 with
     ''' parMoney on the first budget line (the page script puts the lines' total into TBAcmMoney), the reason
     ''' parMemo and parFields, BtnSave; returns the page shown after saving.</summary>
@@ -534,58 +524,12 @@ Public Class MainPageTests
         Return strName.Substring(0, strName.Length - "DDLBgtDep".Length)
     End Function
 
-    Private Shared Function Fields(ByVal ParamArray parPairs() As String) As Dictionary(Of String, String)
-        Dim objFields As New Dictionary(Of String, String)
-        For intI As Integer = 0 To parPairs.Length - 2 Step 2
-            objFields(parPairs(intI)) = parPairs(intI + 1)
-        Next
-        Return objFields
-    End Function
-
     Private Shared Sub Merge(ByRef parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
         If parInto Is Nothing Then parInto = New Dictionary(Of String, String)
         For Each objPair In parFrom
             parInto(objPair.Key) = objPair.Value
         Next
     End Sub
-
-    ''' <summary>The names of the controls with id parID: on the page, or in a panel or grid row ("...$parID").</summary>
-    Private Shared Function Names(ByVal parHtml As String, ByVal parID As String) As List(Of String)
-        Return Regex.Matches(parHtml, "\sname=""((?:[^""]*\$)?" & Regex.Escape(parID) & ")""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().ToList()
-    End Function
-
-    Private Shared Function InputTag(ByVal parHtml As String, ByVal parName As String) As String
-        Return Regex.Match(parHtml, "<input\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>").Value
-    End Function
-
-    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
-        Return WebUtility.HtmlDecode(Regex.Match(InputTag(parHtml, parName), "\svalue=""([^""]*)""").Groups(1).Value)
-    End Function
-
-    Private Shared Function Checked(ByVal parHtml As String, ByVal parName As String) As Boolean
-        Return InputTag(parHtml, parName).Contains(" checked=""checked""")
-    End Function
-
-    Private Shared Function Disabled(ByVal parHtml As String, ByVal parName As String) As Boolean
-        Return InputTag(parHtml, parName).Contains(" disabled=""disabled""")
-    End Function
-
-    ''' <summary>The options of list parName: {value, text, "1" when selected}.</summary>
-    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As List(Of String())
-        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
-        Return Regex.Matches(strList, "<option\b([^>]*)>(.*?)</option>", RegexOptions.Singleline).Cast(Of Match).
-            Select(Function(m) New String() {WebUtility.HtmlDecode(Regex.Match(m.Groups(1).Value, "value=""([^""]*)""").Groups(1).Value),
-                                             WebUtility.HtmlDecode(m.Groups(2).Value), If(m.Groups(1).Value.Contains("selected"), "1", "")}).ToList()
-    End Function
-
-    Private Shared Function Selected(ByVal parHtml As String, ByVal parName As String) As String
-        Dim lstOptions As List(Of String()) = Options(parHtml, parName)
-        Return If(lstOptions.FirstOrDefault(Function(o) o(2) = "1"), lstOptions.First())(0)
-    End Function
-
-    Private Shared Function RecordCount(ByVal parHtml As String) As String
-        Return Regex.Match(parHtml, "<span id=""LBRecordCnt"">([^<]*)</span>").Groups(1).Value
-    End Function
 
     ''' <summary>The number shown in TBAcmWordNum (after a save: the saved application's).</summary>
     Private Shared Function WordNum(ByVal parHtml As String) As String
@@ -607,44 +551,9 @@ Public Class MainPageTests
         Return GridRows(parHtml).Select(Function(r) r(14)).ToList()
     End Function
 
-    ''' <summary>The postback target of the select link in the row of parWordNum.</summary>
-    Private Shared Function GridLink(ByVal parHtml As String, ByVal parWordNum As String) As String
-        Dim strGrid As String = Regex.Match(parHtml, "<table[^>]*id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value
-        Dim strRow As String = Regex.Matches(strGrid, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline).Cast(Of Match).
-            First(Function(r) r.Value.Contains(">" & parWordNum & "</td>")).Value
-        Return Regex.Match(strRow, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;").Groups(1).Value
-    End Function
-
     ''' <summary>The postback target of DataGrid1's link with text parText (a page number or a column header).</summary>
-    Private Shared Function LinkByText(ByVal parHtml As String, ByVal parText As String) As String
-        Return Regex.Match(parHtml, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;,&#39;&#39;\)"">" & Regex.Escape(parText) & "</a>").Groups(1).Value
-    End Function
-
     Private Function MainRow(ByVal parWordNum As String) As DataRow
         Return Db("SELECT * FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum).Rows.Cast(Of DataRow).Single()
-    End Function
-
-    ''' <summary>Runs parSql on the program's database with parValues as @p0, @p1, ...</summary>
-    Private Function Db(ByVal parSql As String, ByVal ParamArray parValues() As Object) As DataTable
-        Using objConn As New SqlConnection(objStack.ConnStr), objCmd As New SqlCommand(parSql, objConn)
-            For intI As Integer = 0 To parValues.Length - 1
-                objCmd.Parameters.AddWithValue("@p" & intI, parValues(intI))
-            Next
-            Dim objDT As New DataTable
-            Using objDA As New SqlDataAdapter(objCmd)
-                objDA.Fill(objDT)
-            End Using
-            Return objDT
-        End Using
-    End Function
-
-    ''' <summary>The first column of parSql's rows as text.</summary>
-    Private Function DbList(ByVal parSql As String, ByVal ParamArray parValues() As Object) As List(Of String)
-        Return Db(parSql, parValues).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0) & "")).ToList()
-    End Function
-
-    Private Function DbVal(ByVal parSql As String, ByVal ParamArray parValues() As Object) As Object
-        Return Db(parSql, parValues).Rows(0)(0)
     End Function
 
 #End Region

@@ -7,15 +7,13 @@ Imports Xunit
 ''' menus of db/data.sql (101 normal, 102 department mod=5, 103 secretary mod=3); budget line plan P101 / outlay 511.</summary>
 <Collection("Stack")>
 Public Class PanelTests
+    Inherits PageTest
 
     Private Const ActPage As String = "UI.ActProdApply.Web/FrmActApply.aspx"
     Private Const SqlLines As String = "SELECT prdName, prdFac, prdQty, prdPrice, prdMoney FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0 ORDER BY prdNo"
 
-    Private ReadOnly objStack As StackFixture
-    Private ReadOnly intYear As Integer = Today.Year - 1911
-
     Public Sub New(ByVal parStack As StackFixture)
-        objStack = parStack
+        MyBase.New(parStack)
     End Sub
 
     <Fact>
@@ -96,12 +94,6 @@ Public Class PanelTests
 
 #Region "Steps and readings"
 
-    Private Function SignedIn() As Browser
-        Dim objB As New Browser(objStack)
-        objB.SignIn("admin", "admin123")
-        Return objB
-    End Function
-
     ''' <summary>Adds an application on menu 101 with the product lines 文具 甲廠商 2 x 250 and 紙張 乙廠商 3 x 10 (the second
     ''' added with the panel's BtnAddRow) and one budget line P101/511 of 530; returns its number.</summary>
     Private Function AddWithTwoLines(ByVal parB As Browser, ByVal parMemo As String) As String
@@ -110,10 +102,10 @@ Public Class PanelTests
         strHtml = parB.PostBack(strHtml, ProdPrefix(strHtml) & "BtnAddRow", objFields)
         Merge(objFields, LineFields(strHtml, 1, "紙張", "乙廠商", "3", "10"))
         Dim strPlan As String = Names(strHtml, "DDLdgPlan")(0)
-        Merge(objFields, Fields(strPlan, Options(strHtml, strPlan).First(Function(v) v.EndsWith(":P101"))))
+        Merge(objFields, Fields(strPlan, Options(strHtml, strPlan).First(Function(o) o(0).EndsWith(":P101"))(0)))
         strHtml = parB.PostBack(strHtml, strPlan, objFields)
         Dim strOul As String = Names(strHtml, "DDLdgOul")(0)
-        Merge(objFields, Fields(strOul, Options(strHtml, strOul).First(Function(v) v.EndsWith(":511")), Names(strHtml, "TBdgAcvMoney")(0), "530",
+        Merge(objFields, Fields(strOul, Options(strHtml, strOul).First(Function(o) o(0).EndsWith(":511"))(0), Names(strHtml, "TBdgAcvMoney")(0), "530",
                                 "TBAcmSubMemo", parMemo, "TBAcmMemo", parMemo, "TBAcmMoney", "530"))
         strHtml = parB.PostBack(strHtml, "BtnSave", objFields)
         Assert.DoesNotContain("alert(", strHtml)
@@ -145,49 +137,11 @@ Public Class PanelTests
         Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum))
     End Function
 
-    Private Shared Function Fields(ByVal ParamArray parPairs() As String) As Dictionary(Of String, String)
-        Dim objFields As New Dictionary(Of String, String)
-        For intI As Integer = 0 To parPairs.Length - 2 Step 2
-            objFields(parPairs(intI)) = parPairs(intI + 1)
-        Next
-        Return objFields
-    End Function
-
     Private Shared Sub Merge(ByVal parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
         For Each objPair In parFrom
             parInto(objPair.Key) = objPair.Value
         Next
     End Sub
-
-    Private Shared Function Names(ByVal parHtml As String, ByVal parID As String) As List(Of String)
-        Return Regex.Matches(parHtml, "\sname=""((?:[^""]*\$)?" & Regex.Escape(parID) & ")""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct().ToList()
-    End Function
-
-    Private Shared Function Value(ByVal parHtml As String, ByVal parName As String) As String
-        Dim strTag As String = Regex.Match(parHtml, "<input\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>").Value
-        Return WebUtility.HtmlDecode(Regex.Match(strTag, "\svalue=""([^""]*)""").Groups(1).Value)
-    End Function
-
-    ''' <summary>The option values of list parName.</summary>
-    Private Shared Function Options(ByVal parHtml As String, ByVal parName As String) As List(Of String)
-        Dim strList As String = Regex.Match(parHtml, "<select\b[^>]*\sname=""" & Regex.Escape(parName) & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
-        Return Regex.Matches(strList, "<option\b[^>]*value=""([^""]*)""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList()
-    End Function
-
-    Private Function Db(ByVal parSql As String, ByVal ParamArray parValues() As Object) As DataTable
-        Dim objDT As New DataTable
-        Using objDA As New SqlDataAdapter(parSql, objStack.ConnStr)
-            For intI As Integer = 0 To parValues.Length - 1
-                objDA.SelectCommand.Parameters.AddWithValue("@p" & intI, parValues(intI))
-            Next
-            objDA.Fill(objDT)
-        End Using
-        Return objDT
-    End Function
-
-    Private Function DbVal(ByVal parSql As String, ByVal ParamArray parValues() As Object) As Object
-        Return Db(parSql, parValues).Rows(0)(0)
-    End Function
 
 #End Region
 
