@@ -35,16 +35,11 @@ Namespace DB
             If TypeOf parVal Is Date Then parDate = CDate(parVal) : Return True
             Dim strVal As String = Trim(CStr(parVal))
             If strVal = "" Then Return False
-            Dim aryPart() As String = strVal.Split(" "c)(0).Split("/"c, "-"c, "."c)
-            If aryPart.Length = 3 AndAlso IsNumeric(aryPart(0)) AndAlso IsNumeric(aryPart(1)) AndAlso IsNumeric(aryPart(2)) Then
-                Dim intY As Integer = CInt(aryPart(0))
-                If intY < 1000 Then intY += 1911 '民國年
-                Try
-                    parDate = New Date(intY, CInt(aryPart(1)), CInt(aryPart(2)))
-                    Return True
-                Catch ex As ArgumentOutOfRangeException
-                    ' not year/month/day (e.g. "12/15/2026", a Date & "" in the invariant culture): parsed below
-                End Try
+            ' 民國或西元的年/月/日（頁面輸入的格式）；否則是印成文字的 Date（如 invariant culture 的 "12/15/2026"）
+            Dim strDate As String = ToolsFun.WebDateFun.StrToDate(strVal)
+            If strDate IsNot Nothing Then
+                parDate = Date.ParseExact(strDate, "yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+                Return True
             End If
             Return Date.TryParse(strVal, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, parDate) _
                 OrElse Date.TryParse(strVal, parDate)

@@ -28,7 +28,7 @@ Namespace ToolsFun
             End If
         End Sub
 
-        Private Function MakeCmd(ByVal parSql As String, ByVal parParams As DbClass.ParameterCollection, ByVal parConn As SqlConnection, ByVal parTrans As SqlTransaction, ByVal parTimeOut As Integer) As SqlCommand
+        Private Function MakeCmd(ByVal parSql As String, ByVal parParams As DbClass.ParameterCollection, ByVal parTimeOut As Integer) As SqlCommand
             Dim objCmd As New SqlCommand(parSql)
             If parParams IsNot Nothing Then
                 For Each objPara As SqlParameter In parParams
@@ -82,7 +82,7 @@ Namespace ToolsFun
 
         ''' <summary>First column of the first row, Nothing when there is no row or the value is NULL.</summary>
         Public Function GetDbVal(ByVal parSql As String, Optional ByVal parParams As DbClass.ParameterCollection = Nothing, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As Object
-            Return Run(MakeCmd(parSql, parParams, parConn, parTrans, parTimeOut), parConn, parTrans, AddressOf Scalar)
+            Return Run(MakeCmd(parSql, parParams, parTimeOut), parConn, parTrans, AddressOf Scalar)
         End Function
 
         Public Function GetDbVal(ByVal parCmd As SqlCommand, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As Object
@@ -92,12 +92,12 @@ Namespace ToolsFun
         End Function
 
         Public Function GetDbTable(ByVal parSql As String, Optional ByVal parParams As DbClass.ParameterCollection = Nothing, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As DataTable
-            Return Run(MakeCmd(parSql, parParams, parConn, parTrans, parTimeOut), parConn, parTrans, AddressOf Fill)
+            Return Run(MakeCmd(parSql, parParams, parTimeOut), parConn, parTrans, AddressOf Fill)
         End Function
 
         ''' <summary>Runs a statement; returns the affected-row count.</summary>
         Public Function GetDbExec(ByVal parSql As String, Optional ByVal parParams As DbClass.ParameterCollection = Nothing, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As Integer
-            Return Run(MakeCmd(parSql, parParams, parConn, parTrans, parTimeOut), parConn, parTrans, Function(c) c.ExecuteNonQuery())
+            Return Run(MakeCmd(parSql, parParams, parTimeOut), parConn, parTrans, Function(c) c.ExecuteNonQuery())
         End Function
 
         ''' <summary>The next number of parItemField within parYearField = parYear in parTable, left-padded with zeros to parLen
