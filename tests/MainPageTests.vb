@@ -62,7 +62,8 @@ Public Class MainPageTests
     <Fact>
     Public Sub FindByNumber_MovesToTheApplication_AndReportsAnUnknownNumber()
         Using objB As Browser = SignedIn()
-            Dim strFirst As String = WordNum(AddApplication(objB, ActPage, 101, "尋找甲", "100"))
+            ' approved by the department head, not yet by accounting (the list's approval state)
+            Dim strFirst As String = UnitApproved(objB, ActPage, 101, 102, "尋找甲")
             Dim strSecond As String = WordNum(AddApplication(objB, ActPage, 101, "尋找乙", "100"))
             Dim strHtml As String = objB.Get(ActPage & "?MenuID=101")
             Assert.Equal(strSecond, Value(strHtml, "TBAcmWordNum"))
@@ -288,31 +289,18 @@ Public Class MainPageTests
     <Fact>
     Public Sub AccountingApproval_Mode2_SetsAndClearsTheFlag()
         Using objB As Browser = SignedIn()
-            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "會計審核")
+            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "會計審核", Fields("CBAutoTempPay", "on"))
             Dim strHtml As String = objB.Get(ActPage & "?MenuID=104&acmwordnum=" & strNo)
             strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
             Dim objRow As DataRow = MainRow(strNo)
+            ' the automatic temporary payment is approved with the application, and does not keep it from being withdrawn
+            Assert.Equal("1", DbVal("SELECT acpPassFlag FROM actPay WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo")) & "")
             Assert.Equal({"1", "系統管理者", "1"}, {objRow("acmPassFlag") & "", objRow("acmPassUser") & "", objRow("acmUnitPassFlag") & ""})
             Assert.Equal(Today, CDate(objRow("acmPassDate")).Date)
             strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
             objRow = MainRow(strNo)
             Assert.Equal({"0", ""}, {objRow("acmPassFlag") & "", objRow("acmPassUser") & ""})
             Assert.False(Checked(strHtml, "CBAccPassFlag"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AccountingApproval_Mode2_IsNotWithdrawnOnceAPaymentIsApproved()
-        Using objB As Browser = SignedIn()
-            Dim strNo As String = UnitApproved(objB, ActPage, 101, 102, "會計審核暫付", Fields("CBAutoTempPay", "on"))
-            Dim strHtml As String = objB.Get(ActPage & "?MenuID=104&acmwordnum=" & strNo)
-            ' the automatic temporary payment is approved with the application
-            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
-            Assert.Equal("1", DbVal("SELECT acpPassFlag FROM actPay WHERE acmYear=@p0 AND acmNo=@p1", intYear, MainRow(strNo)("acmNo")) & "")
-            strHtml = objB.PostBack(strHtml, "CBAccPassFlag", Fields("CBAccPassFlag", Nothing))
-            Assert.Contains("本筆資料已有核銷資料被會計室審核，無法取消審核。", strHtml)
-            Assert.Equal("1", MainRow(strNo)("acmPassFlag") & "")
-            Assert.True(Checked(strHtml, "CBAccPassFlag"))
         End Using
     End Sub
 
@@ -359,6 +347,9 @@ Public Class MainPageTests
             Dim lstDeps As List(Of String) = DbList("SELECT dptCode FROM codDepartName ORDER BY dptCode")
             Assert.Equal(lstDeps, Options(strHtml, strPre & "DDLBgtDep").Select(Function(o) o(0)).OrderBy(Function(s) s).ToList())
             strHtml = objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "102"))
+            ' a line offers the plans of its own budget department
+            Dim strLineDep As String = Names(strHtml, "DDLdgBgtDepCode")(0)
+            strHtml = objB.PostBack(strHtml, strLineDep, Fields(strLineDep, "102"))
             Dim lstPlans As List(Of String) = DbList("SELECT plnPlanCode FROM plnPlanCode WHERE codCodeVer=@p0 AND dptCode='102' ORDER BY plnPlanCode", intYear).Select(Function(c) intYear & ":" & c).ToList()
             Assert.Equal(lstPlans, Options(strHtml, Names(strHtml, "DDLdgPlan")(0)).Select(Function(o) o(0)).Where(Function(v) v <> "").ToList())
             strHtml = ChoosePlan(objB, strHtml, 0, "P102")
@@ -372,8 +363,8 @@ Public Class MainPageTests
             Assert.DoesNotContain("alert(", strHtml)
             Dim objRow As DataRow = MainRow(WordNum(strHtml))
             Assert.Equal({"101", "102"}, {objRow("acmWorkUnitNo") & "", objRow("acmBgtUnitNo") & ""})
-            Dim objLine As DataRow = Db("SELECT acvPlanCode, acvOutlayCode, acvMoney FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo")).Rows.Cast(Of DataRow).Single()
-            Assert.Equal("P102:746:700", objLine(0) & ":" & objLine(1) & ":" & CInt(objLine(2)))
+            Dim objLine As DataRow = Db("SELECT acvPlanCode, acvOutlayCode, acvMoney, acvBgtDepCode FROM actVisa WHERE acmYear=@p0 AND acmNo=@p1", intYear, objRow("acmNo")).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("P102:746:700:102", objLine(0) & ":" & objLine(1) & ":" & CInt(objLine(2)) & ":" & objLine(3))
             Assert.Equal(700D, CDec(objRow("acmMoney")))
         End Using
     End Sub
@@ -422,7 +413,9 @@ Public Class MainPageTests
                 Dim strHtml As String = objB.PostBack(objB.Get(CysPage & "?MenuID=111"), "BtnAdd")
                 Dim strPre As String = VisaPrefix(strHtml)
                 strHtml = objB.PostBack(strHtml, strPre & "CBOtherBgtDep", Fields(strPre & "CBOtherBgtDep", "on"))
-                strHtml = ChoosePlan(objB, objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "103")), 0, "P103")
+                strHtml = objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "103"))
+                Dim strLineDep As String = Names(strHtml, "DDLdgBgtDepCode")(0)
+                strHtml = ChoosePlan(objB, objB.PostBack(strHtml, strLineDep, Fields(strLineDep, "103")), 0, "P103")
                 Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "511", "999999")
                 Merge(objFields, Fields("TBAcmSubMemo", "Cysalin超支", "TBAcmMoney", "999999"))
                 strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
@@ -494,47 +487,6 @@ Public Class MainPageTests
         Dim strHtml As String = parB.Get(parPage & "?MenuID=" & parDepMenu & "&acmwordnum=" & strNo)
         strHtml = parB.PostBack(strHtml, "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
         Assert.True(Checked(strHtml, "CBAcmUnitPassFlag"))
-        Return strNo
-    End Function
-
-    ''' <summary>Chooses plan parPlan of the budget year on budget line parRow; the list posts back and the line then offers the plan's outlay codes.</summary>
-    Private Function ChoosePlan(ByVal parB As Browser, ByVal parHtml As String, ByVal parRow As Integer, ByVal parPlan As String) As String
-        Dim strName As String = Names(parHtml, "DDLdgPlan")(parRow)
-        Return parB.PostBack(parHtml, strName, Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parPlan))(0)))
-    End Function
-
-    ''' <summary>The fields of budget line parRow: outlay code parOutlay (of its plan's year) and its money.</summary>
-    Private Shared Function LineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal parOutlay As String, ByVal parMoney As String) As Dictionary(Of String, String)
-        Dim strName As String = Names(parHtml, "DDLdgOul")(parRow)
-        Return Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parOutlay))(0), Names(parHtml, "TBdgAcvMoney")(parRow), parMoney)
-    End Function
-
-    ''' <summary>Adds a product line with the product panel's BtnAddRow; parFields gets that line's fields.</summary>
-    Private Function AddProductLine(ByVal parB As Browser, ByVal parHtml As String, ByVal parQty As String, ByVal parPrice As String, ByRef parFields As Dictionary(Of String, String)) As String
-        Dim strVisa As String = VisaPrefix(parHtml)
-        Dim strHtml As String = parB.PostBack(parHtml, Names(parHtml, "BtnAddRow").First(Function(n) Not n.StartsWith(strVisa)))
-        parFields = Fields(Names(strHtml, "TBdgPrdName").Last(), "文具", Names(strHtml, "TBdgPrdFac").Last(), "甲廠商",
-                           Names(strHtml, "TBdgPrdQty").Last(), parQty, Names(strHtml, "TBdgPrdPrice").Last(), parPrice)
-        Return strHtml
-    End Function
-
-    ''' <summary>The name prefix of the budget-lines panel UCActVisa ("ctlNN$").</summary>
-    Private Shared Function VisaPrefix(ByVal parHtml As String) As String
-        Dim strName As String = Names(parHtml, "DDLBgtDep").Single()
-        Return strName.Substring(0, strName.Length - "DDLBgtDep".Length)
-    End Function
-
-    Private Shared Sub Merge(ByRef parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
-        If parInto Is Nothing Then parInto = New Dictionary(Of String, String)
-        For Each objPair In parFrom
-            parInto(objPair.Key) = objPair.Value
-        Next
-    End Sub
-
-    ''' <summary>The number shown in TBAcmWordNum (after a save: the saved application's).</summary>
-    Private Shared Function WordNum(ByVal parHtml As String) As String
-        Dim strNo As String = Value(parHtml, "TBAcmWordNum")
-        Assert.False(strNo = "", "no application number on the page: " & String.Join(" ", Regex.Matches(parHtml, "alert\(([^;]*)\);").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
         Return strNo
     End Function
 

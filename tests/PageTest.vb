@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Net
+Imports Xunit
 
 ''' <summary>What the HTTP test classes share: the running stack, a signed-in browser, the database behind it,
 ''' and reading the pages' HTML (inputs by name, drop-down options, DataGrid1 links, the record count).</summary>
@@ -103,6 +104,49 @@ Public MustInherit Class PageTest
     ''' <summary>The event target of DataGrid1's link (pager or sort header) showing parText.</summary>
     Protected Shared Function LinkByText(ByVal parHtml As String, ByVal parText As String) As String
         Return Regex.Match(parHtml, "__doPostBack\(&#39;(DataGrid1\$[^&]+)&#39;,&#39;&#39;\)"">" & Regex.Escape(parText) & "</a>").Groups(1).Value
+    End Function
+
+    ' Steps of the main pages' forms, shared by the tests that add applications there
+
+    ''' <summary>Chooses plan parPlan of the budget year on budget line parRow; the list posts back and the line then offers the plan's outlay codes.</summary>
+    Protected Function ChoosePlan(ByVal parB As Browser, ByVal parHtml As String, ByVal parRow As Integer, ByVal parPlan As String) As String
+        Dim strName As String = Names(parHtml, "DDLdgPlan")(parRow)
+        Return parB.PostBack(parHtml, strName, Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parPlan))(0)))
+    End Function
+
+    ''' <summary>The fields of budget line parRow: outlay code parOutlay (of its plan's year) and its money.</summary>
+    Protected Shared Function LineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal parOutlay As String, ByVal parMoney As String) As Dictionary(Of String, String)
+        Dim strName As String = Names(parHtml, "DDLdgOul")(parRow)
+        Return Fields(strName, Options(parHtml, strName).First(Function(o) o(0).EndsWith(":" & parOutlay))(0), Names(parHtml, "TBdgAcvMoney")(parRow), parMoney)
+    End Function
+
+    ''' <summary>Adds a product line with the product panel's BtnAddRow; parFields gets that line's fields.</summary>
+    Protected Function AddProductLine(ByVal parB As Browser, ByVal parHtml As String, ByVal parQty As String, ByVal parPrice As String, ByRef parFields As Dictionary(Of String, String)) As String
+        Dim strVisa As String = VisaPrefix(parHtml)
+        Dim strHtml As String = parB.PostBack(parHtml, Names(parHtml, "BtnAddRow").First(Function(n) Not n.StartsWith(strVisa)))
+        parFields = Fields(Names(strHtml, "TBdgPrdName").Last(), "文具", Names(strHtml, "TBdgPrdFac").Last(), "甲廠商",
+                           Names(strHtml, "TBdgPrdQty").Last(), parQty, Names(strHtml, "TBdgPrdPrice").Last(), parPrice)
+        Return strHtml
+    End Function
+
+    ''' <summary>The name prefix of the budget-lines panel UCActVisa ("ctlNN$").</summary>
+    Protected Shared Function VisaPrefix(ByVal parHtml As String) As String
+        Dim strName As String = Names(parHtml, "DDLBgtDep").Single()
+        Return strName.Substring(0, strName.Length - "DDLBgtDep".Length)
+    End Function
+
+    Protected Shared Sub Merge(ByRef parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
+        If parInto Is Nothing Then parInto = New Dictionary(Of String, String)
+        For Each objPair In parFrom
+            parInto(objPair.Key) = objPair.Value
+        Next
+    End Sub
+
+    ''' <summary>The number shown in TBAcmWordNum (after a save: the saved application's).</summary>
+    Protected Shared Function WordNum(ByVal parHtml As String) As String
+        Dim strNo As String = Value(parHtml, "TBAcmWordNum")
+        Assert.False(strNo = "", "no application number on the page: " & String.Join(" ", Regex.Matches(parHtml, "alert\(([^;]*)\);").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
+        Return strNo
     End Function
 
 End Class

@@ -115,6 +115,32 @@ Public Class SubPageTests
     End Sub
 
     <Fact>
+    Public Sub Add_OfAnApplicationSavedOnAMainPage_SavesTheReSignAndItsLines()
+        Using objB As Browser = SignedIn()
+            For Each objPages In {Tuple.Create("UI.ActProdApply.Web/FrmActApply.aspx", 101, SubPage, 201), Tuple.Create("UI.ActProdApply.Web/FrmActProdFlowApply.aspx", 121, FlowPage, 211)}
+                ' two budget lines and a product line of their total, added on the main page
+                Dim objFields As Dictionary(Of String, String) = Nothing
+                Dim strHtml As String = AddProductLine(objB, objB.PostBack(objB.Get(objPages.Item1 & "?MenuID=" & objPages.Item2), "BtnAdd"), "1", "1000", objFields)
+                strHtml = objB.PostBack(strHtml, VisaPrefix(strHtml) & "BtnAddRow", Fields(VisaPrefix(strHtml) & "TBQty", "1"))
+                strHtml = ChoosePlan(objB, ChoosePlan(objB, strHtml, 0, "P101"), 1, "P101")
+                Merge(objFields, LineFields(strHtml, 0, "511", "600"))
+                Merge(objFields, LineFields(strHtml, 1, "521", "400"))
+                Merge(objFields, Fields("TBAcmSubMemo", "主頁新增", "TBAcmMemo", "主頁新增", "TBAcmMoney", "1000", "TBAcmMoney1", "1000", "DDLAcmFormName", "請購單"))
+                Dim strNo As String = WordNum(objB.PostBack(strHtml, "BtnSave", objFields))
+                strHtml = objB.PostBack(Open(objB, objPages.Item3, objPages.Item4, strNo), "BtnAdd")
+                Dim lstMoney As List(Of String) = Names(strHtml, "TBdlAcvMoney")
+                ' the flow page also takes the re-sign's total (TBAcmMoney2)
+                Dim objReSign As Dictionary(Of String, String) = Fields(lstMoney(0), "600", lstMoney(1), "400", "DDLAcmFormName", "請修單")
+                Merge(objReSign, Names(strHtml, "TBAcmMoney2").ToDictionary(Function(n) n, Function(n) "1000"))
+                strHtml = objB.PostBack(strHtml, "BtnSave", objReSign)
+                Assert.Empty(Alerts(strHtml))
+                Assert.Equal({"1:1:600.00:1", "2:1:400.00:1"}, VisaLines(strNo, 1))
+                Assert.Equal(1000D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo))))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Add_WhileBidOrPaymentRowsExist_IsRefused()
         Using objB As Browser = SignedIn()
             Dim strNo As String = NewApplication("A0001", "101", 1000)
@@ -169,6 +195,10 @@ Public Class SubPageTests
             Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))
             Assert.Equal(400D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))
             strHtml = objB.PostBack(strHtml, "BtnEdit")
+            ' a refused edit leaves the re-sign as it was
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "7000", Names(strHtml, "TBAcmSubMemo").Single(), "退回"))
+            Assert.Contains("第 1 筆 再簽總額超過原動支金額。", Alerts(strHtml))
+            Assert.Equal("再簽|400", String.Join("|", Db("SELECT acmSubMemo, CAST(acmMoney AS int) FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo)).Rows(0).ItemArray))
             strHtml = objB.PostBack(strHtml, "BtnCancel", Fields(Names(strHtml, "TBdlAcvMoney")(0), "999"))
             Assert.Equal("400", Values(strHtml, "TBdlAcvMoney").Single())
             Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))

@@ -269,7 +269,8 @@ Public Module Db
                 X("DROP TRIGGER IF EXISTS " & QN("_u" & k & "_" & t))
             Next
             X("CREATE TRIGGER " & QN("_ui_" & t) & " AFTER INSERT ON " & QN(t) & w & "(_seq,_tx,_op,_rid) VALUES(tds_seq(),tds_tx(''),'I',NEW.rowid); END")
-            X("CREATE TRIGGER " & QN("_uu_" & t) & " AFTER UPDATE ON " & QN(t) & w & "(_seq,_tx,_op,_rid,_nrid," & cl & ") VALUES(tds_seq(),tds_tx(''),'U',OLD.rowid,NEW.rowid," & oc & "); END")
+            ' BEFORE: 日期正規化觸發的內層 UPDATE 記在外層之後, 倒序還原時最後還原的是原值
+            X("CREATE TRIGGER " & QN("_uu_" & t) & " BEFORE UPDATE ON " & QN(t) & w & "(_seq,_tx,_op,_rid,_nrid," & cl & ") VALUES(tds_seq(),tds_tx(''),'U',OLD.rowid,NEW.rowid," & oc & "); END")
             X("CREATE TRIGGER " & QN("_ud_" & t) & " AFTER DELETE ON " & QN(t) & w & "(_seq,_tx,_op,_rid," & cl & ") VALUES(tds_seq(),tds_tx(''),'D',OLD.rowid," & oc & "); END")
             ' 日期欄一律存成 yyyy-MM-dd HH:mm:ss.fff (排序, MAX 與輸出型別才一致)
             X("DROP TRIGGER IF EXISTS " & QN("_dn_i_" & t))

@@ -361,8 +361,8 @@ Partial Public Class FrmActApply
     End Sub
 
     Protected Sub DDLWorkDep_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DDLWorkDep.SelectedIndexChanged
-        LoadDDLStaffData()
         AutoSetBgtDepData()
+        LoadDDLStaffData()
     End Sub
 
     Private Function GetWorkUserTel(ByVal parAcmEmpNo As String) As String

@@ -481,11 +481,11 @@ Partial Public Class FrmActProdFlowApply
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Protected Sub DDLWorkDep_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles DDLWorkDep.SelectedIndexChanged
-        '載入填單人
-        LoadDDLStaffData()
-
         '自動帶入經費單位
         AutoSetBgtDepData()
+
+        '載入填單人
+        LoadDDLStaffData()
     End Sub
 
     ''' <summary>

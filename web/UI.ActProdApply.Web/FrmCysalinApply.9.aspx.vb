@@ -418,8 +418,8 @@ Partial Public Class FrmCysalinApply
     End Sub
 
     Protected Sub DDLWorkDep_SelectedIndexChanged(sender As Object, e As EventArgs) Handles DDLWorkDep.SelectedIndexChanged
-        LoadDDLStaffData()
         AutoSetBgtDepData()
+        LoadDDLStaffData()
     End Sub
 
     Private Function GetWorkUserTel(ByVal parAcmEmpNo As String) As String  '取得製作人員電話號碼

@@ -7,8 +7,9 @@ Namespace DB.ActComFun.DAT
         ''' <summary>Finds application parAcmWordNum of year parYear as the list of the page shows it (kind parKidNum,
         ''' budget kind parBgtKind when given; parDataKind "M" = applications): returns "OK" with, ByRef, the department
         ''' to list (its work unit, or its budget unit when parLoadSortDepFlag is not 0), its month (acmMonth, also as
-        ''' the month range parEMonth / parSMonth to load) and its pass state for mode parModFlag (2 accounting,
-        ''' 3 secretary, else unit approval); else the message to show: unknown number, another department's
+        ''' the month range parEMonth / parSMonth to load) and the pass state that the list of mode parModFlag filters on
+        ''' (2 accounting, 3 secretary, 5 unit approval, else the menu's SortPassStage: accounting by default on the
+        ''' main pages, unit approval on the re-sign pages); else the message to show: unknown number, another department's
         ''' application (outside modes 2 and 3, which list every department), or, when parShowNotUnitPass is 0 in
         ''' modes 2 and 3, not yet approved by the unit.</summary>
         Public Function ChkSearchAcmWordNumM(ByVal parYear As Integer, ByVal parAcmWordNum As String, ByVal parModFlag As String, ByVal parDepNo As String, ByVal parKidNum As String, ByVal parBgtKind As String, ByVal parDataKind As String, ByVal parLoadSortDepFlag As String, ByVal parShowNotUnitPass As String, ByRef parFindDep As String, ByRef parMonth As Integer, ByRef parEMonth As Integer, ByRef parSMonth As Integer, ByRef parPassFlag As String) As String
@@ -68,7 +69,9 @@ Namespace DB.ActComFun.DAT
             End If
             parFindDep = strDep
             parMonth = CInt(Val(objRow("acmMonth") & ""))
-            parPassFlag = objRow(If(parModFlag = "2", "PassFlag", If(parModFlag = "3", "ProdAssFlag", "UnitPassFlag"))) & ""
+            Dim strStage As String = If(parModFlag = "2" OrElse parModFlag = "3", parModFlag, If(parModFlag = "5", "1", MyClassLibrary.GetMenuMnuMode.GetMenuModeKeyVal("SortPassStage")))
+            If strStage = "" AndAlso Not blnSub Then strStage = "2"
+            parPassFlag = objRow(If(strStage = "2", "PassFlag", If(strStage = "3", "ProdAssFlag", "UnitPassFlag"))) & ""
             Return "OK"
         End Function
 

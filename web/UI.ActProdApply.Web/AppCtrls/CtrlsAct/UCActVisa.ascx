@@ -31,6 +31,11 @@
                 <asp:TextBox ID="TBdgAcvBgtYear" runat="server" Width="40px" />/<asp:TextBox ID="TBdgAcvBgtMonth" runat="server" Width="30px" />
             </ItemTemplate>
         </asp:TemplateColumn>
+        <asp:TemplateColumn HeaderText="預算單位">
+            <ItemTemplate>
+                <asp:DropDownList ID="DDLdgBgtDepCode" runat="server" AutoPostBack="True" />
+            </ItemTemplate>
+        </asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="計畫">
             <ItemTemplate>
                 <asp:DropDownList ID="DDLdgPlan" runat="server" />
