@@ -110,7 +110,7 @@ Public Class FlowPageTests
     Private Function AddApplication(ByVal objB As Browser, ByVal parMemo As String, ByVal parMoney As String,
                                     Optional ByVal parFileText As String = Nothing, Optional ByVal parFileName As String = Nothing) As String
         Dim strHtml As String = objB.PostBack(objB.Get(FlowPage), "BtnAdd")
-        Dim strBgtDep As String = NameOf_(strHtml, "$DDLBgtDep")
+        Dim strBgtDep As String = NameOf_(strHtml, "$DDLdgBgtDepCode")
         strHtml = objB.PostBack(strHtml, strBgtDep, New Dictionary(Of String, String) From {{strBgtDep, "101"}})
         Dim strPlan As String = NameOf_(strHtml, "$DDLdgPlan")
         strHtml = objB.PostBack(strHtml, strPlan, New Dictionary(Of String, String) From {{strPlan, intYear & ":P101"}})

@@ -310,12 +310,13 @@ Public Class MainPageTests
             Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=104"), "BtnAdd")
             Assert.Empty(Options(strHtml, "DDLStaffName"))
             strHtml = objB.PostBack(strHtml, "DDLWorkDep", Fields("DDLWorkDep", "102"))
-            ' staff of the budget department (101) with the signed-in user chosen, and that user's phone
-            Dim lstStaff As List(Of String) = DbList("SELECT payCode FROM basPayName WHERE payKind='1' AND dept='101' ORDER BY payCode")
+            ' the budget department of the lines follows, and the staff list is that department's
+            Assert.Equal("102", Selected(strHtml, Names(strHtml, "DDLdgBgtDepCode").Single()))
+            Dim lstStaff As List(Of String) = DbList("SELECT payCode FROM basPayName WHERE payKind='1' AND dept='102' ORDER BY payCode")
             Assert.Equal(lstStaff, Options(strHtml, "DDLStaffName").Select(Function(o) o(0)).ToList())
+            strHtml = objB.PostBack(strHtml, "DDLWorkDep", Fields("DDLWorkDep", "101"))
             Assert.Equal("A0001", Selected(strHtml, "DDLStaffName"))
             Assert.Equal(DbVal("SELECT IsNull(payTel1, payTel2) FROM basPayName WHERE payCode='A0001'") & "", Value(strHtml, "TBTel"))
-            Assert.Equal("102", Selected(strHtml, VisaPrefix(strHtml) & "DDLBgtDep"))
         End Using
     End Sub
 
@@ -340,15 +341,13 @@ Public Class MainPageTests
         Using objB As Browser = SignedIn()
             Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101"), "BtnAdd")
             Dim strPre As String = VisaPrefix(strHtml)
-            Assert.Equal({"101"}, Options(strHtml, strPre & "DDLBgtDep").Select(Function(o) o(0)).ToArray())
             strHtml = objB.PostBack(strHtml, strPre & "BtnAddRow", Fields(strPre & "TBQty", "2"))
             Assert.Equal(3, Names(strHtml, "TBdgAcvMoney").Count)
-            strHtml = objB.PostBack(strHtml, strPre & "CBOtherBgtDep", Fields(strPre & "CBOtherBgtDep", "on"))
-            Dim lstDeps As List(Of String) = DbList("SELECT dptCode FROM codDepartName ORDER BY dptCode")
-            Assert.Equal(lstDeps, Options(strHtml, strPre & "DDLBgtDep").Select(Function(o) o(0)).OrderBy(Function(s) s).ToList())
-            strHtml = objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "102"))
-            ' a line offers the plans of its own budget department
+            ' a line's budget department is the user's until another is chosen; the line then offers that department's plans
             Dim strLineDep As String = Names(strHtml, "DDLdgBgtDepCode")(0)
+            Dim lstDeps As List(Of String) = DbList("SELECT dptCode FROM codDepartName ORDER BY dptCode")
+            Assert.Equal(lstDeps, Options(strHtml, strLineDep).Select(Function(o) o(0)).OrderBy(Function(s) s).ToList())
+            Assert.Equal("101", Selected(strHtml, strLineDep))
             strHtml = objB.PostBack(strHtml, strLineDep, Fields(strLineDep, "102"))
             Dim lstPlans As List(Of String) = DbList("SELECT plnPlanCode FROM plnPlanCode WHERE codCodeVer=@p0 AND dptCode='102' ORDER BY plnPlanCode", intYear).Select(Function(c) intYear & ":" & c).ToList()
             Assert.Equal(lstPlans, Options(strHtml, Names(strHtml, "DDLdgPlan")(0)).Select(Function(o) o(0)).Where(Function(v) v <> "").ToList())
@@ -411,9 +410,6 @@ Public Class MainPageTests
         Using objB As Browser = SignedIn()
             Try
                 Dim strHtml As String = objB.PostBack(objB.Get(CysPage & "?MenuID=111"), "BtnAdd")
-                Dim strPre As String = VisaPrefix(strHtml)
-                strHtml = objB.PostBack(strHtml, strPre & "CBOtherBgtDep", Fields(strPre & "CBOtherBgtDep", "on"))
-                strHtml = objB.PostBack(strHtml, strPre & "DDLBgtDep", Fields(strPre & "DDLBgtDep", "103"))
                 Dim strLineDep As String = Names(strHtml, "DDLdgBgtDepCode")(0)
                 strHtml = ChoosePlan(objB, objB.PostBack(strHtml, strLineDep, Fields(strLineDep, "103")), 0, "P103")
                 Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "511", "999999")

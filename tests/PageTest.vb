@@ -131,8 +131,8 @@ Public MustInherit Class PageTest
 
     ''' <summary>The name prefix of the budget-lines panel UCActVisa ("ctlNN$").</summary>
     Protected Shared Function VisaPrefix(ByVal parHtml As String) As String
-        Dim strName As String = Names(parHtml, "DDLBgtDep").Single()
-        Return strName.Substring(0, strName.Length - "DDLBgtDep".Length)
+        Dim strName As String = Names(parHtml, "CBOtherBgtDep").Single()
+        Return strName.Substring(0, strName.Length - "CBOtherBgtDep".Length)
     End Function
 
     Protected Shared Sub Merge(ByRef parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))

@@ -2,8 +2,6 @@
 <table>
     <tr>
         <td>
-            預算單位
-            <asp:DropDownList ID="DDLBgtDep" runat="server" AutoPostBack="True" OnSelectedIndexChanged="DDLBgtDep_SelectedIndexChanged" />
             <asp:CheckBox ID="CBOtherBgtDep" runat="server" Text="使用其他單位預算" AutoPostBack="True" />
             新增 <asp:TextBox ID="TBQty" runat="server" Text="1" Width="30px" /> 列
             <asp:CheckBox ID="CBCopy" runat="server" Text="複製末列" />
