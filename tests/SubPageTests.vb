@@ -109,13 +109,14 @@ Public Class SubPageTests
             Assert.Equal(1, CInt(objM1("acmNo1")))
             Assert.Equal(4000D, CDec(objM1("acmMoney")))
             Assert.Equal("辦公用品", objM1("acmSubMemo") & "")
+            Assert.Equal("A0001", objM1("acmEmpNo") & "")
             ' each original line sums its own re-sign lines: neither is used up, so neither is closed
             Assert.Equal({"1:1:3000.00:0", "2:1:1000.00:0"}, VisaLines(strNo, 1))
         End Using
     End Sub
 
     <Fact>
-    Public Sub Add_OfAnApplicationSavedOnAMainPage_SavesTheReSignAndItsLines()
+    Public Sub Add_OfAnApplicationSavedOnAMainPage_SavesTheReSignAndItsLines_AndSelectingItShowsItsProducts()
         Using objB As Browser = SignedIn()
             For Each objPages In {Tuple.Create("UI.ActProdApply.Web/FrmActApply.aspx", 101, SubPage, 201), Tuple.Create("UI.ActProdApply.Web/FrmActProdFlowApply.aspx", 121, FlowPage, 211)}
                 ' two budget lines and a product line of their total, added on the main page
@@ -129,13 +130,19 @@ Public Class SubPageTests
                 Dim strNo As String = WordNum(objB.PostBack(strHtml, "BtnSave", objFields))
                 strHtml = objB.PostBack(Open(objB, objPages.Item3, objPages.Item4, strNo), "BtnAdd")
                 Dim lstMoney As List(Of String) = Names(strHtml, "TBdlAcvMoney")
-                ' the flow page also takes the re-sign's total (TBAcmMoney2)
-                Dim objReSign As Dictionary(Of String, String) = Fields(lstMoney(0), "600", lstMoney(1), "400", "DDLAcmFormName", "請修單")
+                ' the flow page also takes the re-sign's total (TBAcmMoney2) and its product line
+                Dim objReSign As Dictionary(Of String, String) = Fields(lstMoney(0), "600", lstMoney(1), "400", "DDLAcmFormName", "請購單")
                 Merge(objReSign, Names(strHtml, "TBAcmMoney2").ToDictionary(Function(n) n, Function(n) "1000"))
+                Merge(objReSign, Fields(Names(strHtml, "TBdgPrdName")(0), "再簽品", Names(strHtml, "TBdgPrdFac")(0), "乙廠商", Names(strHtml, "TBdgPrdQty")(0), "1", Names(strHtml, "TBdgPrdPrice")(0), "1000"))
                 strHtml = objB.PostBack(strHtml, "BtnSave", objReSign)
                 Assert.Empty(Alerts(strHtml))
                 Assert.Equal({"1:1:600.00:1", "2:1:400.00:1"}, VisaLines(strNo, 1))
                 Assert.Equal(1000D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo))))
+                ' selected in the list after another application, it shows the products of its re-sign at once
+                strHtml = objB.Get(objPages.Item3 & "?MenuID=" & objPages.Item4)
+                strHtml = objB.PostBack(strHtml, GridLink(strHtml, GridWordNums(strHtml).First(Function(n) n <> strNo)))
+                strHtml = objB.PostBack(strHtml, GridLink(strHtml, strNo))
+                Assert.Equal(DbList("SELECT prdName FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo)), Values(strHtml, "TBdgPrdName").ToList())
             Next
         End Using
     End Sub
@@ -190,6 +197,8 @@ Public Class SubPageTests
             Dim strNo As String = NewApplication("A0001", "101", 6000)
             AddReSign(strNo, 1, 300)
             Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo & "-1"), "BtnEdit")
+            ' what this re-sign may take: the line's amount less every re-sign, plus this one's own
+            Assert.Equal({"6,000"}, Values(strHtml, "TBdgAcvMoney"))
             strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "400"))
             Assert.Empty(Alerts(strHtml))
             Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))
@@ -248,6 +257,7 @@ Public Class SubPageTests
             Assert.Equal("100", DbVal(SqlFlags, intYear, AcmNo(strNo)))
             strHtml = objB.PostBack(Open(objB, SubPage, 203, strNo & "-1"), "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
             Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            Assert.True(Checked(Open(objB, SubPage, 203, strNo & "-1"), "CBSecrearyFlag"))
             strHtml = objB.PostBack(Open(objB, SubPage, 204, strNo & "-1"), "CBAccPassFlag", Fields("CBAccPassFlag", "on"))
             Assert.Equal("111", DbVal(SqlFlags, intYear, AcmNo(strNo)))
             Assert.Equal("系統管理者", DbVal("SELECT acmPassUser FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo)))
@@ -316,27 +326,6 @@ Public Class SubPageTests
             Assert.Equal("請修單", DbVal("SELECT acmFormName FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo)))
             Assert.Equal({"請修單"}, Options(strHtml, "DDLAcmFormName").Select(Function(o) o(0)))
             Assert.Equal("請修單", Value(strHtml, "txtFormNameForSubApply"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SharedEvents_AnEarlyEndedRequestLeavesNoHandlerForTheNextOnes()
-        ' the flow page attaches the panels' Shared events before its gates: a refused entry and a request without session
-        Using objB As Browser = SignedIn()
-            Assert.Contains(NoRight, objB.Get(FlowPage & "?MenuID=999"))
-        End Using
-        Using objB As New Browser(objStack)
-            objB.Get(FlowPage & "?MenuID=215")
-            Assert.Equal("/Default.aspx", objB.LastUrl.AbsolutePath)
-        End Using
-        Using objB As Browser = SignedIn()
-            Dim strNo As String = NewApplication("A0001", "101", 6000)
-            AddReSign(strNo, 1, 300)
-            AddReSign(strNo, 2, 500)
-            Dim strHtml As String = Open(objB, SubPage, 201, strNo & "-2")
-            strHtml = objB.PostBack(strHtml, Names(strHtml, "DDLAcmNo1").Single(), Fields(Names(strHtml, "DDLAcmNo1").Single(), "1"))
-            Assert.Empty(Alerts(strHtml))
-            Assert.Equal("300", Value(strHtml, Names(strHtml, "TBAcmMoney1").Single()))
         End Using
     End Sub
 

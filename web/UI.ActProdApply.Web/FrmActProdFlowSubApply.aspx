@@ -78,9 +78,9 @@
         </tr>
     </table>
     <asp:PlaceHolder ID="PlaceHolder1" runat="server" />
+    <asp:PlaceHolder ID="PlaceHolder4" runat="server" />
     <asp:PlaceHolder ID="PlaceHolder2" runat="server" />
     <asp:PlaceHolder ID="PlaceHolder3" runat="server" />
-    <asp:PlaceHolder ID="PlaceHolder4" runat="server" />
     <table style="<%= strHideFlowUIFlag %>">
         <tr>
             <td>

@@ -419,6 +419,7 @@ Public Class FrmActSubApply
         RemoveHandler objCtrl1.SetAccPassVal, AddressOf SetAccPassVal
         RemoveHandler objCtrl1.SetSecPassVal, AddressOf SetSecPassVal
         RemoveHandler objCtrl1.SetAcmUnitPassVal, AddressOf SetAcmUnitPassVal
+        RemoveHandler objCtrl1.SetAcmNo1Data, AddressOf SetAcmNo1Data
         If objCtrl2 IsNot Nothing Then
             RemoveHandler objCtrl2.GetCurrentAcmNo1Val, AddressOf GetCurrentAcmNo1Val
             RemoveHandler objCtrl2.GetCBStatus, AddressOf SetCBStatus
@@ -439,20 +440,6 @@ Public Class FrmActSubApply
         objTmpCtrl7 = Nothing
         objCtrl7 = Nothing
         If ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then CheckBtnFun()
-    End Sub
-
-    ' UCActMain1、UCActVisa1 的 Shared 事件掛在類別上：請求提早結束 (Response.End、轉址、錯誤) 時 PreRenderComplete 不會執行，
-    ' SetAcmNo1Data 也未在該處卸除，故於 Unload 一併卸除本頁的處理常式，以免之後的請求再執行到本頁
-    Private Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
-        RemoveHandler UCActMain1.DDLAcmNo1_ChangeEven, AddressOf SetDDLAcmNo1Flag
-        RemoveHandler UCActMain1.CallSearchFun, AddressOf CallSearchFun
-        RemoveHandler UCActMain1.GetAllSessionData_Even, AddressOf SetAllCtrlVariable
-        RemoveHandler UCActMain1.SetBtnStatusByVisaMoneyLeft, AddressOf SetBtnEnabledByVisaMoney
-        RemoveHandler UCActMain1.SetVisaTypeVal, AddressOf SetVisaTypeVal
-        RemoveHandler UCActMain1.SetAcmNo1Data, AddressOf SetAcmNo1Data
-        RemoveHandler UCActVisa1.GetCurrentAcmNo1Val, AddressOf GetCurrentAcmNo1Val
-        RemoveHandler UCActVisa1.SetBtnStatusByVisaMoneyLeft, AddressOf SetBtnEnabledByVisaMoney
-        RemoveHandler UCActVisa1.GetAcmMarkDate, AddressOf SetAcmMarkDateForObj
     End Sub
 
     Private Sub ChkBtnEnable(ByVal parAcmNo As Integer)
@@ -567,6 +554,7 @@ Public Class FrmActSubApply
         objCtrl1.bolDDLAcmNo1Flag = bolDDLAcmNo1Flag
         objCtrl1.strCtrlLoginDepNo = strLoginDepNo
         objCtrl1.strCtrlLoginUserName = strLoginUserName
+        objCtrl1.strCtrlLoginUserNo = strLoginUserNo
         objCtrl1.strCtrlDefWorkDepNo = strDefDepNo
         objCtrl1.strCtrlDefUserName = strDefUserName
         objCtrl1.strSetWorkUserName = strDefUserName

@@ -126,9 +126,10 @@ Namespace DB.BaseSql.DAT
             Optional ByVal par34 As Object = Nothing, Optional ByVal par35 As Object = Nothing) As DataTable
             Dim objPC As ParameterCollection = Prms("@acmYear", parAcmYear, "@acmNo", parAcmNo, "@acmNo1", CInt(Val(parAcmNo1 & "")))
             Dim strSql As String
-            ' 原動支明細 V 已被其他再簽用掉的金額，與本次再簽（@acmNo1）的金額
-            Dim strUsed As String = "(Select IsNull(Sum(V1.acvMoney),0) From actVisa1 V1 Where V1.acmYear=V.acmYear And V1.acmNo=V.acmNo And V1.acvNo=V.acvNo And V1.acmNo1{0}@acmNo1)" & _
-                                    " + (Select IsNull(Sum(V1.acvMoney),0) From actVisa1More V1 Where V1.acmYear=V.acmYear And V1.acmNo=V.acmNo And V1.acvNo=V.acvNo And V1.acmNo1{0}@acmNo1)"
+            ' 原動支明細 V 已被所有再簽用掉的金額（{0} 為空），或本次再簽（@acmNo1）的金額；編輯時頁面把本次金額加回剩餘金額
+            Dim strUsed As String = "(Select IsNull(Sum(V1.acvMoney),0) From actVisa1 V1 Where V1.acmYear=V.acmYear And V1.acmNo=V.acmNo And V1.acvNo=V.acvNo{0})" & _
+                                    " + (Select IsNull(Sum(V1.acvMoney),0) From actVisa1More V1 Where V1.acmYear=V.acmYear And V1.acmNo=V.acmNo And V1.acvNo=V.acvNo{0})"
+            Const SqlThisTime As String = " And V1.acmNo1=@acmNo1"
             Select Case parKind
                 Case 2
                     strSql = "Select M1.*" & SqlNameCols & _
@@ -140,20 +141,18 @@ Namespace DB.BaseSql.DAT
                         strSql &= " And IsNull(M1.acmKidNum,@acmKidNum)=@acmKidNum" : objPC.Add(Prm("@acmKidNum", parAcmKidNum))
                     End If
                 Case 31
-                    strSql = "Select" & SqlVisaCols & ", V.acvMoney, V.acvMoney - (" & String.Format(strUsed, "<>") & ") As VisaMoneyLeft" & _
-                        ", " & String.Format(strUsed, "=") & " As TotalPayThisTime" & _
+                    strSql = "Select" & SqlVisaCols & ", V.acvMoney, V.acvMoney - (" & String.Format(strUsed, "") & ") As VisaMoneyLeft" & _
+                        ", " & String.Format(strUsed, SqlThisTime) & " As TotalPayThisTime" & _
                         " From (Select * From actVisa Union All Select * From actVisaMore) V" & SqlVisaJoins & _
                         " Where V.acmYear=@acmYear And IsNull(V.acmNoPrv, V.acmNo)=@acmNo"
                 Case 32
                     ' V = 本次再簽的明細行，VO = 它所屬的原動支明細
                     strSql = "Select" & SqlVisaCols & ", V.acmNo1, V.acvNo1, V.acvMoney, V.acvAdjustMoney, V.acvFinalKind, V.acvFinalDate" & _
-                        ", VO.acvMoney - (" & String.Format(strUsed, "<>") & ") As VisaMoneyLeft, V.acvMoney As TotalPayThisTime" & _
+                        ", VO.acvMoney - (" & String.Format(strUsed, "") & ") As VisaMoneyLeft, V.acvMoney As TotalPayThisTime" & _
                         " From (Select * From actVisa1 Union All Select * From actVisa1More) V" & _
                         " Join (Select * From actVisa Union All Select * From actVisaMore) VO On VO.acmYear=V.acmYear And VO.acmNo=V.acmNo And VO.acvNo=V.acvNo" & _
                         SqlVisaJoins & _
                         " Where V.acmYear=@acmYear And IsNull(V.acmNoPrv, V.acmNo)=@acmNo And V.acmNo1=@acmNo1"
-                Case Else
-                    Throw New ArgumentException("GetAllVisaDT: 不支援的種類 " & parKind)
             End Select
             strSql &= " " & parWhereTxt & If(parKind = 2, "", " Order By V.acvNo" & If(parKind = 32, ", V.acvNo1", ""))
             Return ToolsFun.MsDbFun.GetDbTable(strSql, objPC)

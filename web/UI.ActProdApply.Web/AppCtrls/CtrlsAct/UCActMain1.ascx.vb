@@ -365,6 +365,7 @@ Partial Class UCActMain1
 
         RaiseEvent SetAcmUnitPassVal(parRow("acmUnitPassFlag") & "", parRow("acmUnitPassUser") & "", parRow("acmUnitPassDate") & "", parRow("acmUnitPassMemo") & "", Val(parRow("acmUnitPassMoney") & ""))
         RaiseEvent SetAccPassVal(parRow("acmPassFlag") & "", parRow("acmPassUser") & "", parRow("acmPassDate") & "", parRow("acmPassMemo") & "", Val(parRow("acmPassMoney") & ""))
+        RaiseEvent SetSecPassVal(parRow("acmSecrearyFlag") & "", parRow("acmSecrearyUser") & "", parRow("acmSecrearyDate") & "", "", 0)
 
         TBAcmPassDate.Text = WDateToCDate(parRow("acmPassDate") & "")
         ' "#,#" has no required digit, so a zero or empty pass amount shows as blank rather than
