@@ -74,6 +74,7 @@ CREATE TABLE actMain (
     acmSecrearyFlag char(1) NULL,
     acmSecrearyDate datetime NULL,
     acmSecrearyUser nvarchar(50) NULL,
+    acmProdNum nvarchar(20) NULL,
     acmCreateDate datetime NULL,
     acmCreateUser nvarchar(30) NULL,
     acmUpdateDate datetime NULL,

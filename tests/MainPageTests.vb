@@ -280,9 +280,16 @@ Public Class MainPageTests
             strHtml = objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
             Assert.Equal("1|1|系統管理者", String.Join("|", Db(SqlStamp, intYear, intAcmNo).Rows(0).ItemArray))
             Assert.True(Checked(strHtml, "CBSecrearyFlag"))
+            ' the tick gives the record a production number: the ROC date and the day's serial
+            Dim strProdNum As String = MainRow(strNo)("acmProdNum") & ""
+            Assert.Matches("^" & intYear & Today.ToString("MMdd") & "\d{3}$", strProdNum)
             strHtml = objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", Nothing))
             Assert.Equal("0|0|", String.Join("|", Db(SqlStamp, intYear, intAcmNo).Rows(0).ItemArray))
             Assert.False(Checked(strHtml, "CBSecrearyFlag"))
+            ' a second tick keeps the number, which the record shows when it is selected again
+            objB.PostBack(strHtml, "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
+            Assert.Equal(strProdNum, MainRow(strNo)("acmProdNum") & "")
+            Assert.Contains("id=""LBProdNum"">" & strProdNum & "<", objB.Get(ActPage & "?MenuID=103&acmwordnum=" & strNo))
         End Using
     End Sub
 

@@ -520,7 +520,7 @@ Partial Public Class FrmActApply
     End Function
 
     Private Sub ShowProdNum()
-    
+        LBProdNum.Text = DB.BaseSql.DAT.BaseAct.GetAcmProdNum(intDefYear, Val(TBAcmWordNum.ToolTip))
     End Sub
 
     '修改會計資料賦露燈號

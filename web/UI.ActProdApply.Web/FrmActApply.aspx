@@ -107,6 +107,7 @@
             <td colspan="4">
                 <asp:CheckBox ID="CBAcmUnitPassFlag" runat="server" Text="單位主管審核" />
                 <asp:CheckBox ID="CBSecrearyFlag" runat="server" Text="秘書室複核" />
+                <asp:Label ID="LBProdNum" runat="server" />
                 <asp:CheckBox ID="CBAcmPassFlag" runat="server" Text="會計審核" />
                 <asp:CheckBox ID="CBAccPassFlag" runat="server" Text="會計主任審核" />
             </td>

@@ -507,6 +507,7 @@ Partial Public Class FrmActProdFlowApply
         End Try
     End Function
     Private Sub ShowProdNum()
+        LBProdNum.Text = DB.BaseSql.DAT.BaseAct.GetAcmProdNum(intDefYear, Val(TBAcmWordNum.ToolTip))
     End Sub
 
 

@@ -345,9 +345,8 @@ Partial Public Class FrmActProdFlowApply
     End Sub
 
     Private Function SetProdNum() As String
-
-        ' no production number is kept with the record: the secretary's tick goes ahead
-        Return "Y"
+        LBProdNum.Text = DB.BaseSql.DAT.BaseAct.SetAcmProdNum(intDefYear, Val(TBAcmWordNum.ToolTip))
+        Return IIf(LBProdNum.Text <> "", "Y", "N")
     End Function
 
     ''' <summary>

@@ -460,6 +460,7 @@ Partial Public Class FrmCysalinApply
 
 
     Private Sub ShowProdNum()
+        LBProdNum.Text = DB.BaseSql.DAT.BaseAct.GetAcmProdNum(intDefYear, Val(TBAcmWordNum.ToolTip))
     End Sub
 
     Protected Sub CBAccPassFlag_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CBAccPassFlag.CheckedChanged

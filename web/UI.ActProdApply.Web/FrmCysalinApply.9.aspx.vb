@@ -312,8 +312,8 @@ Partial Public Class FrmCysalinApply
     End Sub
 
     Private Function SetProdNum() As String  '設定生產編號
-        ' no production number is kept with the record: the secretary's tick goes ahead
-        Return "Y"
+        LBProdNum.Text = DB.BaseSql.DAT.BaseAct.SetAcmProdNum(intDefYear, Val(TBAcmWordNum.ToolTip))
+        Return IIf(LBProdNum.Text <> "", "Y", "N")
     End Function
 
     Protected Sub CBAcmUnitPassFlag_CheckedChanged(sender As Object, e As EventArgs) Handles CBAcmUnitPassFlag.CheckedChanged

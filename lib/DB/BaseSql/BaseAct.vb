@@ -362,6 +362,23 @@ Namespace DB.BaseSql.DAT
             UpdatePassCols("acmUnitPass", parTable, parAcmYear, parAcmNo, parFlag, parPassDate, parPassUser, parMoney, parAcmNo1, parMemo, parSqlCn, parSqlCm, parTrans)
         End Sub
 
+        ''' <summary>生產編號（actMain.acmProdNum）；沒有時 ""。</summary>
+        Public Function GetAcmProdNum(ByVal parAcmYear As Integer, ByVal parAcmNo As Object) As String
+            Return ToolsFun.MsDbFun.GetDbVal("Select acmProdNum From actMain Where acmYear=@acmYear And acmNo=@acmNo", _
+                Prms("@acmYear", parAcmYear, "@acmNo", CInt(Val(parAcmNo & "")))) & ""
+        End Function
+
+        ''' <summary>秘書確認前設定生產編號：沒有編號的動支以今天的民國日期 yyyMMdd 加當日三碼流水號產生並存入，已有者保留；傳回該筆的編號。</summary>
+        Public Function SetAcmProdNum(ByVal parAcmYear As Integer, ByVal parAcmNo As Object) As String
+            If GetAcmProdNum(parAcmYear, parAcmNo) = "" Then
+                Dim strPrefix As String = (Today.Year - 1911) & Today.ToString("MMdd", Globalization.CultureInfo.InvariantCulture)
+                Dim strMax As String = ToolsFun.MsDbFun.GetDbVal("Select Max(acmProdNum) From actMain Where acmProdNum Like @like", Prms("@like", strPrefix & "___")) & ""
+                ToolsFun.MsDbFun.GetDbExec("Update actMain Set acmProdNum=@num Where acmYear=@acmYear And acmNo=@acmNo And IsNull(acmProdNum,'')=''", _
+                    Prms("@num", strPrefix & (CInt(Val(Right(strMax, 3))) + 1).ToString("000"), "@acmYear", parAcmYear, "@acmNo", CInt(Val(parAcmNo & ""))))
+            End If
+            Return GetAcmProdNum(parAcmYear, parAcmNo)
+        End Function
+
         ''' <summary>秘書確認：parAcmNo1 = 0 寫 actMain，否則寫該筆 actMain1；日期為今天。</summary>
         Public Sub UpdateSecrearyFlag(ByVal parAcmYear As Integer, ByVal parAcmNo As Object, ByVal parAcmNo1 As Integer, ByVal parFlag As Object, _
             Optional ByVal parUser As Object = Nothing, Optional ByVal par6 As Object = Nothing, Optional ByVal par7 As Object = Nothing, _
