@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Xml.Linq
 Imports Xunit
 
-''' <summary>What FrmActProdFlowApply adds to the main pages (JOBS.md 13, 14): sending an application to the
+''' <summary>What FrmActProdFlowApply adds to the main pages: sending an application to the
 ''' approval system (stand-in stubs/FlowWebService), the R9 lock, the approval account list and attachments.
 ''' Signed in on the start page, opened through the menu entries of db/data.sql ("flow menus": 125 has FlowMod=1);
 ''' each test adds its own application (department 101, plan P101, outlay 511).</summary>

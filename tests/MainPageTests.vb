@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Net
 Imports Xunit
 
-''' <summary>The jobs of the main application pages (JOBS.md, main pages 1-12a) on FrmActApply, and on FrmCysalinApply
+''' <summary>The jobs of the main application pages on FrmActApply, and on FrmCysalinApply
 ''' where its code takes another path: signed in on the start page, opened through the menu entries of db/data.sql
 ''' ("main menus": 101 normal, 102 department mod=5, 103 secretary mod=3, 104 accounting mod=2; FrmCysalinApply 111-114),
 ''' asserting on the page and on the database. Budget lines use the user's department 101: plan P101, outlays 511/521.</summary>

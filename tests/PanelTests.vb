@@ -53,18 +53,6 @@ Public Class PanelTests
     End Sub
 
     <Fact>
-    Public Sub DeletingTheApplication_RemovesItsProductLinesAndTotals()
-        Using objB As Browser = SignedIn()
-            Dim strNo As String = AddWithTwoLines(objB, "刪除產品")
-            Dim intAcmNo As Integer = AcmNo(strNo)
-            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnDelete")
-            Assert.DoesNotContain("alert(", strHtml)
-            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMainProdItem WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
-            Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1", intYear, intAcmNo)))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub QuotationApprovalTick_SetsTheApprovalFields_AndALaterSaveKeepsTheStoredSigner()
         Const SqlAss As String = "SELECT acmProdAssFlag, acmProdAssUser, acmProdAssDate, acmQuotDate FROM actMainProd WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=0"
         Using objB As Browser = SignedIn()

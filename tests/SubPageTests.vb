@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
-''' <summary>The jobs of the re-sign pages (JOBS.md, sub pages 1-11) on FrmActSubApply and FrmActProdFlowSubApply: signed in on
+''' <summary>The jobs of the re-sign pages on FrmActSubApply and FrmActProdFlowSubApply: signed in on
 ''' the start page, opened through the menu entries of db/data.sql ("sub menus": 201 normal, 202 department mod=5, 203 secretary
 ''' mod=3, 204 accounting mod=2; the flow page 211-214 and 215 with FlowMod=1), asserting on the page and on actMain1/actVisa1.
 ''' Each test puts the application it re-signs (actMain, actVisa lines on plan P101) and, where the job needs them, earlier
@@ -44,15 +44,17 @@ Public Class SubPageTests
     Public Sub Filter_ByApprovalStateAndMonth_ReloadsTheList()
         Using objB As Browser = SignedIn()
             Dim strNo As String = NewApplication("A0001", "101", 1000)
-            Dim strHtml As String = objB.Get(SubPage & "?MenuID=201")
+            ' an application of February: listed up to February, not up to January
+            DbExec("UPDATE actMain SET acmMonth=2 WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo)
+            Dim strHtml As String = objB.PostBack(objB.Get(SubPage & "?MenuID=201"), "DDLSortMonth", Fields("DDLSortMonth", "2"))
             strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "1"))
             Assert.DoesNotContain(strNo, GridWordNums(strHtml))
             strHtml = objB.PostBack(strHtml, "DDLSortPassFlag", Fields("DDLSortPassFlag", "0"))
             Assert.Contains(strNo, GridWordNums(strHtml))
-            If intMonth > 1 Then
-                strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", CStr(intMonth - 1)))
-                Assert.DoesNotContain(strNo, GridWordNums(strHtml))
-            End If
+            strHtml = objB.PostBack(strHtml, "DDLSortMonth", Fields("DDLSortMonth", "1"))
+            Assert.DoesNotContain(strNo, GridWordNums(strHtml))
+            ' back in this month, as the main pages' lists of this month count it
+            DbExec("UPDATE actMain SET acmMonth=@p2 WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNo, intMonth)
         End Using
     End Sub
 

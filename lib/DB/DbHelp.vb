@@ -93,13 +93,5 @@ Namespace DB
             Return ToolsFun.MsDbFun.GetDbExec("UPDATE " & parTable & " SET " & String.Join(", ", strSets) & " WHERE " & parWhere, objPC, parConn, parTrans)
         End Function
 
-        ''' <summary>只接受這一層認得的資料表名稱（呼叫端以字串傳表名）。</summary>
-        Friend Function ChkTable(ByVal parTable As String, ByVal ParamArray parAllowed() As String) As String
-            For Each strT As String In parAllowed
-                If String.Equals(strT, Trim(parTable), StringComparison.OrdinalIgnoreCase) Then Return strT
-            Next
-            Throw New ArgumentException("不支援的資料表：" & parTable)
-        End Function
-
     End Module
 End Namespace

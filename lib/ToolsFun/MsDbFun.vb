@@ -101,7 +101,7 @@ Namespace ToolsFun
         End Function
 
         ''' <summary>The next number of parItemField within parYearField = parYear in parTable, left-padded with zeros to parLen
-        ''' (or not, when parNoPad is False and parLen is 1).</summary>
+        ''' when parPad is True.</summary>
         Public Function GetDbTableYearInc(ByVal parTable As String, ByVal parYearField As String, ByVal parYear As Integer, ByVal parItemField As String, ByVal parLen As Integer, ByVal parPad As Boolean, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing) As String
             Dim objParams As New DbClass.ParameterCollection
             objParams.Add(New SqlParameter("@parYear", parYear))

@@ -7,12 +7,12 @@
     <meta http-equiv="Content-Type" content="text/html; charset=utf-8" />
     <title>動支申請(簽核)</title>
     <script type="text/javascript">
-        // 存檔鈕按下後先停用，避免重複送出 (BtnSave 的 onclick 再自行送出表單)
         window.onload = function () {
             // 補充請款 (CheckMod=9) 以外，hdnTBA1Disable = 1 時不可輸入 TBAcmMoney1
             var objHdn = document.getElementById('hdnTBA1Disable'), objTB = document.getElementById('TBAcmMoney1');
             if (objHdn && objTB && objHdn.value == '1') objTB.disabled = true;
         };
+        // 存檔鈕按下後先停用，避免重複送出 (BtnSave 的 onclick 再自行送出表單)
         function DisableAfterSubmit() {
             var objBtn = document.getElementById('BtnSave');
             if (objBtn) objBtn.disabled = true;

@@ -15,7 +15,7 @@ Namespace DB.BaseSql.DAT
             Optional ByVal parPlanCate As Object = Nothing, Optional ByVal parCostKind As Object = Nothing, Optional ByVal parWorkTab As String = "actVisa", _
             Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing)
             Dim objNoPrv As Object = If(Val(parAcmNoPrv & "") > 0, CInt(Val(parAcmNoPrv & "")), DBNull.Value)
-            InsertRow(ChkTable(parWorkTab, "actVisa", "actVisaMore"), _
+            InsertRow(parWorkTab, _
                 New String() {"acmYear", "acmNo", "acvNo", "acvBgtYear", "acvBgtMonth", "acvPlanCode", "acvOutlayYear", "acvOutlayCode", "acvBgtSourceCode", _
                               "acvAccKind", "acvBizCode", "acvPrePayFlag", "acvMoney", "acvMemo", "acmNoPrv", "Inspect", "acvDateMemo", "acvNextYearFlag", _
                               "acvBgtDepCode", "acvPlanCateCode", "acvCostKind"}, _
@@ -29,7 +29,7 @@ Namespace DB.BaseSql.DAT
         Public Shared Sub DeleteData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, Optional ByVal parAcvNo As Integer = -1, _
             Optional ByVal parWorkTab As String = "actVisa", Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, _
             Optional ByVal parSqlCn As SqlConnection = Nothing)
-            ToolsFun.MsDbFun.GetDbExec("Delete From " & ChkTable(parWorkTab, "actVisa", "actVisaMore") & " Where acmYear=@acmYear And acmNo=@acmNo" & _
+            ToolsFun.MsDbFun.GetDbExec("Delete From " & parWorkTab & " Where acmYear=@acmYear And acmNo=@acmNo" & _
                 If(parAcvNo > 0, " And acvNo=@acvNo", ""), Prms("@acmYear", parAcmYear, "@acmNo", parAcmNo, "@acvNo", parAcvNo), _
                 ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
         End Sub

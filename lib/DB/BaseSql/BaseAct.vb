@@ -301,7 +301,7 @@ Namespace DB.BaseSql.DAT
             Optional ByVal parPlanCate As Object = Nothing, Optional ByVal parWorkTab As String = "actVisa1", Optional ByVal parSqlCm As SqlCommand = Nothing, _
             Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing)
             Dim objNoPrv As Object = If(Val(parAcmNoPrv & "") > 0, CInt(Val(parAcmNoPrv & "")), DBNull.Value)
-            InsertRow(ChkTable(parWorkTab, "actVisa1", "actVisa1More"), _
+            InsertRow(parWorkTab, _
                 New String() {"acmYear", "acmNo", "acvNo", "acmNo1", "acvNo1", "acvBgtYear", "acvBgtMonth", "acvPlanCode", "acvOutlayYear", "acvOutlayCode", _
                               "acvBgtSourceCode", "acvAccKind", "acvBizCode", "acvPrePayFlag", "acvMoney", "acvMemo", "acvFinalKind", "acvFinalDate", _
                               "acvAdjustMoney", "acmNoPrv", "Inspect", "acvBgtDepCode", "acvCostKind", "acvNextYearFlag", "acvPlanCateCode"}, _
@@ -316,7 +316,7 @@ Namespace DB.BaseSql.DAT
         Public Sub DeleteActVisa1Data(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer, Optional ByVal par4 As Object = Nothing, _
             Optional ByVal par5 As Object = Nothing, Optional ByVal par6 As Object = Nothing, Optional ByVal parWorkTab As String = "actVisa1", _
             Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing)
-            ToolsFun.MsDbFun.GetDbExec("Delete From " & ChkTable(parWorkTab, "actVisa1", "actVisa1More") & _
+            ToolsFun.MsDbFun.GetDbExec("Delete From " & parWorkTab & _
                 " Where acmYear=@acmYear And IsNull(acmNoPrv, acmNo)=@acmNo And acmNo1=@acmNo1", _
                 Prms("@acmYear", parAcmYear, "@acmNo", parAcmNo, "@acmNo1", parAcmNo1), ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
         End Sub
@@ -333,7 +333,7 @@ Namespace DB.BaseSql.DAT
         Private Sub UpdatePassCols(ByVal parPrefix As String, ByVal parTable As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Object, ByVal parFlag As Object, _
             ByVal parDate As Object, ByVal parUser As Object, ByVal parMoney As Object, ByVal parAcmNo1 As Object, ByVal parMemo As Object, _
             ByVal parConn As SqlConnection, ByVal parCmd As SqlCommand, ByVal parTrans As SqlTransaction)
-            Dim strTab As String = ChkTable(parTable, "actMain", "actMain1", "actMain2")
+            Dim strTab As String = parTable
             Dim blnOn As Boolean = (parFlag & "" = "1")
             Dim strCols As New List(Of String)({parPrefix & "Flag", parPrefix & "Date", parPrefix & "User"})
             Dim objVals As New List(Of Object)({If(blnOn, "1", "0"), If(blnOn, DbDate(parDate), DBNull.Value), If(blnOn, DbStr(parUser), DBNull.Value)})
@@ -396,8 +396,8 @@ Namespace DB.BaseSql.DAT
         Public Sub UpdateActReadyFlag(ByVal parStageTable As String, ByVal parMainTable As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Object, _
             Optional ByVal parAcmNo1 As Object = 0, Optional ByVal par6 As Object = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, _
             Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing)
-            Dim strMain As String = ChkTable(parMainTable, "actMain", "actMain1")
-            Dim strStage As String = ChkTable(parStageTable, If(strMain = "actMain", "actMainStage", "actMain1Stage"))
+            Dim strMain As String = parMainTable
+            Dim strStage As String = parStageTable
             Dim objPC As ParameterCollection = Nothing
             Dim strWhere As String = FlagWhere(strMain, parAcmYear, parAcmNo, parAcmNo1, objPC)
             objPC.Add(Prm("@stgDate", Date.Now))

@@ -81,7 +81,7 @@ Namespace DB.BaseSql.DAT
             Dim objVals As New List(Of Object)({If(blnOn, "1", "0"), If(blnOn, DbDate(parDate), DBNull.Value), If(blnOn, DbStr(parUser), DBNull.Value)})
             If parMoney IsNot Nothing AndAlso Val(parMoney & "") >= 0 Then strCols.Add(parPrefix & "Money") : objVals.Add(DbNum(parMoney))
             If parMemo IsNot Nothing Then strCols.Add(parPrefix & "Memo") : objVals.Add(DbStr(parMemo))
-            UpdateRow(ChkTable(parTable, "actPay"), strCols.ToArray(), objVals.ToArray(), "acmYear=@acmYear And acmNo=@acmNo And acpPayNo=@payNo", _
+            UpdateRow(parTable, strCols.ToArray(), objVals.ToArray(), "acmYear=@acmYear And acmNo=@acmNo And acpPayNo=@payNo", _
                 Prms("@acmYear", parAcmYear, "@acmNo", CInt(Val(parAcmNo & "")), "@payNo", parPayNo), ConnOf(parConn, parCmd), TransOf(parTrans, parCmd))
         End Sub
 

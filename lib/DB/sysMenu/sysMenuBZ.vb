@@ -6,13 +6,7 @@ Namespace DB.sysMenu.DAT
             If objCtx Is Nothing Then Return ""
             Dim strVal As String = objCtx.Request.QueryString(parKey) & ""
             If strVal <> "" OrElse Not parFromMenu Then Return strVal
-            Dim strMenuID As String = objCtx.Request.QueryString("MenuID") & ""
-            If strMenuID = "" Then Return ""
-            For Each strPair As String In Split(DB.SystemData.DAT.SysDataDT.GetMenuModeDT(strMenuID)("mnuMode") & "", "&")
-                Dim aryKV() As String = strPair.Split("="c)
-                If aryKV.Length > 1 AndAlso String.Equals(Trim(aryKV(0)), parKey, StringComparison.OrdinalIgnoreCase) Then strVal = aryKV(1)
-            Next
-            Return strVal
+            Return MyClassLibrary.GetMenuMnuMode.GetMenuModeKeyVal(parKey)
         End Function
     End Class
 End Namespace

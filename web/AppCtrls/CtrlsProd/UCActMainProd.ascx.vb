@@ -4,7 +4,7 @@ Imports ToolsFun
 Namespace Global.AppCtrls
 
     ''' <summary>
-    ''' 產品總計控件：申請單 (acmNo1 = 0) 或續簽 (acmNo1 > 0) 的核定廠商、金額、數量、報價日期與報價審核 (秘書確認)，
+    ''' 產品總計控件：申請單 (acmNo1 = 0) 或再簽 (acmNo1 > 0) 的核定廠商、金額、數量、報價日期與報價審核 (秘書確認)，
     ''' 存於 actMainProd 的一列。總計值由頁面經 GetAcmProdFac 事件自產品明細控件取得，審核勾選經 GetCBStatus 取自頁面，
     ''' 顯示單據時以 SetQuotFlag 把已存的審核狀態交回頁面。存檔與刪除都在頁面的交易內進行。
     ''' </summary>
@@ -31,7 +31,7 @@ Namespace Global.AppCtrls
         Private strWorkStatus As String
         Private intCtrlDefYear As Integer
         Private intCtrlAcmNo As Integer
-        Private intCtrlAcmNo1 As Integer = 0   '主單為 0；續簽頁面在沒有目前續簽時給 -1
+        Private intCtrlAcmNo1 As Integer = 0   '主單為 0；再簽頁面在沒有目前再簽時給 -1
 
         Public Event GetAcmProdFac()
         Public Event GetCBStatus(ByRef parQuot As String, ByRef parUserName As String, ByRef parDateTime As String)
@@ -152,7 +152,7 @@ Namespace Global.AppCtrls
         ''' <summary>新增/修改狀態時寫入目前單據的總計與報價審核 (在頁面的交易內)。</summary>
         Public Sub SaveData(Optional ByVal cmd As SqlCommand = Nothing, Optional ByVal tran As SqlTransaction = Nothing)
             If strWorkStatus <> "add" AndAlso strWorkStatus <> "edit" Then Exit Sub
-            '續簽頁面：取得 (新增時才產生的) 續簽序號
+            '再簽頁面：取得 (新增時才產生的) 再簽序號
             RaiseEvent GetCurrentAcmNo1Val()
             If Not HasRecord() Then Exit Sub
 

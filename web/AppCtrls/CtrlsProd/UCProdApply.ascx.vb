@@ -4,7 +4,7 @@ Imports ToolsFun
 Namespace Global.AppCtrls
 
     ''' <summary>
-    ''' 產品明細控件：申請單 (acmNo1 = 0) 或續簽 (acmNo1 > 0) 的請購明細 (品名、廠商、數量、單價、金額)，存於 actMainProdItem。
+    ''' 產品明細控件：申請單 (acmNo1 = 0) 或再簽 (acmNo1 > 0) 的請購明細 (品名、廠商、數量、單價、金額)，存於 actMainProdItem。
     ''' 新增/修改狀態時明細取自畫面 (DataGrid2 的 view state 與送回的值)，其他狀態時每次顯示前由資料庫重讀。
     ''' 存檔與刪除都在頁面的交易內進行。
     ''' </summary>
@@ -20,7 +20,7 @@ Namespace Global.AppCtrls
         Private strWorkStatus As String
         Private intCtrlDefYear As Integer
         Private intCtrlAcmNo As Integer
-        Private intCtrlAcmNo1 As Integer = 0     '主單為 0；續簽頁面在沒有目前續簽時給 -1
+        Private intCtrlAcmNo1 As Integer = 0     '主單為 0；再簽頁面在沒有目前再簽時給 -1
         '頁面也設定月份與付款年度/序號，明細的鍵只用年度、acmNo、acmNo1
         Private intCtrlDefMonth As Integer
         Private intCtrlPayYear As Integer
