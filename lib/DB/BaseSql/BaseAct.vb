@@ -333,15 +333,14 @@ Namespace DB.BaseSql.DAT
         Private Sub UpdatePassCols(ByVal parPrefix As String, ByVal parTable As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Object, ByVal parFlag As Object, _
             ByVal parDate As Object, ByVal parUser As Object, ByVal parMoney As Object, ByVal parAcmNo1 As Object, ByVal parMemo As Object, _
             ByVal parConn As SqlConnection, ByVal parCmd As SqlCommand, ByVal parTrans As SqlTransaction)
-            Dim strTab As String = parTable
             Dim blnOn As Boolean = (parFlag & "" = "1")
             Dim strCols As New List(Of String)({parPrefix & "Flag", parPrefix & "Date", parPrefix & "User"})
             Dim objVals As New List(Of Object)({If(blnOn, "1", "0"), If(blnOn, DbDate(parDate), DBNull.Value), If(blnOn, DbStr(parUser), DBNull.Value)})
             If parMoney IsNot Nothing AndAlso Val(parMoney & "") >= 0 Then strCols.Add(parPrefix & "Money") : objVals.Add(DbNum(parMoney))
             If parMemo IsNot Nothing Then strCols.Add(parPrefix & "Memo") : objVals.Add(DbStr(parMemo))
             Dim objPC As ParameterCollection = Nothing
-            Dim strWhere As String = FlagWhere(strTab, parAcmYear, parAcmNo, parAcmNo1, objPC)
-            UpdateRow(strTab, strCols.ToArray(), objVals.ToArray(), strWhere, objPC, ConnOf(parConn, parCmd), TransOf(parTrans, parCmd))
+            Dim strWhere As String = FlagWhere(parTable, parAcmYear, parAcmNo, parAcmNo1, objPC)
+            UpdateRow(parTable, strCols.ToArray(), objVals.ToArray(), strWhere, objPC, ConnOf(parConn, parCmd), TransOf(parTrans, parCmd))
         End Sub
 
         ''' <summary>主計審核（核定）：acmPassFlag/Date/User（/Money/Memo），parTable = actMain、actMain1 或 actMain2。</summary>
@@ -396,14 +395,12 @@ Namespace DB.BaseSql.DAT
         Public Sub UpdateActReadyFlag(ByVal parStageTable As String, ByVal parMainTable As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Object, _
             Optional ByVal parAcmNo1 As Object = 0, Optional ByVal par6 As Object = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, _
             Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing)
-            Dim strMain As String = parMainTable
-            Dim strStage As String = parStageTable
             Dim objPC As ParameterCollection = Nothing
-            Dim strWhere As String = FlagWhere(strMain, parAcmYear, parAcmNo, parAcmNo1, objPC)
+            Dim strWhere As String = FlagWhere(parMainTable, parAcmYear, parAcmNo, parAcmNo1, objPC)
             objPC.Add(Prm("@stgDate", Date.Now))
-            Dim strKeys As String = If(strMain = "actMain", "acmYear, acmNo", "acmYear, acmNo, acmNo1")
-            ToolsFun.MsDbFun.GetDbExec("Delete From " & strStage & " Where " & strWhere, objPC, ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
-            ToolsFun.MsDbFun.GetDbExec("Insert Into " & strStage & " (" & strKeys & ", stgReadyFlag, stgDate) Select " & strKeys & ", IsNull(acmPassFlag,'0'), @stgDate From " & strMain & " Where " & strWhere, _
+            Dim strKeys As String = If(parMainTable = "actMain", "acmYear, acmNo", "acmYear, acmNo, acmNo1")
+            ToolsFun.MsDbFun.GetDbExec("Delete From " & parStageTable & " Where " & strWhere, objPC, ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
+            ToolsFun.MsDbFun.GetDbExec("Insert Into " & parStageTable & " (" & strKeys & ", stgReadyFlag, stgDate) Select " & strKeys & ", IsNull(acmPassFlag,'0'), @stgDate From " & parMainTable & " Where " & strWhere, _
                 objPC, ConnOf(parSqlCn, parSqlCm), TransOf(parTrans, parSqlCm))
         End Sub
 
