@@ -388,7 +388,7 @@ Public Class MainPageTests
             Assert.DoesNotContain("alert(", strHtml)
             Assert.Equal(1000D, CDec(DbVal("SELECT SUM(ReserveMoney) FROM actReserve WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strRes)))
             strHtml = AddApplication(objB, ActPage, 101, "超出預框", "1500", Fields("TBAcmReserveWordNum", strRes))
-            Assert.Contains("超出當初所預框的金額", strHtml)
+            Assert.Contains("計畫代碼：B01;會計科目：P101;用途別：511 超出當初所預框的金額", strHtml)
             Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmSubMemo=@p1", intYear, "超出預框")))
             Dim strUse As String = WordNum(AddApplication(objB, ActPage, 101, "用預框", "600", Fields("TBAcmReserveWordNum", strRes)))
             Assert.Equal(strRes, MainRow(strUse)("acmReserveWordNum") & "")

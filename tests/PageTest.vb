@@ -142,6 +142,10 @@ Public MustInherit Class PageTest
         Next
     End Sub
 
+    Protected Function AcmNo(ByVal parWordNum As String) As Integer
+        Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum))
+    End Function
+
     ''' <summary>The number shown in TBAcmWordNum (after a save: the saved application's).</summary>
     Protected Shared Function WordNum(ByVal parHtml As String) As String
         Dim strNo As String = Value(parHtml, "TBAcmWordNum")

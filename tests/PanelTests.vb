@@ -86,9 +86,9 @@ Public Class PanelTests
     ''' added with the panel's BtnAddRow) and one budget line P101/511 of 530; returns its number.</summary>
     Private Function AddWithTwoLines(ByVal parB As Browser, ByVal parMemo As String) As String
         Dim strHtml As String = parB.PostBack(parB.Get(ActPage & "?MenuID=101"), "BtnAdd")
-        Dim objFields As Dictionary(Of String, String) = LineFields(strHtml, 0, "文具", "甲廠商", "2", "250")
+        Dim objFields As Dictionary(Of String, String) = ProductLineFields(strHtml, 0, "文具", "甲廠商", "2", "250")
         strHtml = parB.PostBack(strHtml, ProdPrefix(strHtml) & "BtnAddRow", objFields)
-        Merge(objFields, LineFields(strHtml, 1, "紙張", "乙廠商", "3", "10"))
+        Merge(objFields, ProductLineFields(strHtml, 1, "紙張", "乙廠商", "3", "10"))
         Dim strPlan As String = Names(strHtml, "DDLdgPlan")(0)
         Merge(objFields, Fields(strPlan, Options(strHtml, strPlan).First(Function(o) o(0).EndsWith(":P101"))(0)))
         strHtml = parB.PostBack(strHtml, strPlan, objFields)
@@ -100,7 +100,7 @@ Public Class PanelTests
         Return Value(strHtml, "TBAcmWordNum")
     End Function
 
-    Private Shared Function LineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal ParamArray parValues() As String) As Dictionary(Of String, String)
+    Private Shared Function ProductLineFields(ByVal parHtml As String, ByVal parRow As Integer, ByVal ParamArray parValues() As String) As Dictionary(Of String, String)
         Return Fields(Names(parHtml, "TBdgPrdName")(parRow), parValues(0), Names(parHtml, "TBdgPrdFac")(parRow), parValues(1),
                       Names(parHtml, "TBdgPrdQty")(parRow), parValues(2), Names(parHtml, "TBdgPrdPrice")(parRow), parValues(3))
     End Function
@@ -120,16 +120,6 @@ Public Class PanelTests
     Private Shared Function Span(ByVal parHtml As String, ByVal parID As String) As String
         Return WebUtility.HtmlDecode(Regex.Match(parHtml, "<span id=""\w+_" & parID & """>([^<]*)</span>").Groups(1).Value)
     End Function
-
-    Private Function AcmNo(ByVal parWordNum As String) As Integer
-        Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parWordNum))
-    End Function
-
-    Private Shared Sub Merge(ByVal parInto As Dictionary(Of String, String), ByVal parFrom As Dictionary(Of String, String))
-        For Each objPair In parFrom
-            parInto(objPair.Key) = objPair.Value
-        Next
-    End Sub
 
 #End Region
 

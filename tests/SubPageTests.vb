@@ -370,10 +370,6 @@ Public Class SubPageTests
                intYear, AcmNo(parNo), parNo1, intMonth, parMoney)
     End Sub
 
-    Private Function AcmNo(ByVal parNo As String) As Integer
-        Return CInt(DbVal("SELECT acmNo FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, parNo))
-    End Function
-
     ''' <summary>The lines of re-sign parNo1 as "acvNo:acvNo1:acvMoney:acvFinalKind".</summary>
     Private Function VisaLines(ByVal parNo As String, ByVal parNo1 As Integer) As String()
         Dim lstLines As New List(Of String)

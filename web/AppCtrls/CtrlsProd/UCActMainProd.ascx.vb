@@ -31,7 +31,7 @@ Namespace Global.AppCtrls
         Private strWorkStatus As String
         Private intCtrlDefYear As Integer
         Private intCtrlAcmNo As Integer
-        Private intCtrlAcmNo1 As Integer = 0   '主單為 0；再簽頁面在沒有目前再簽時給 -1
+        Private intCtrlAcmNo1 As Integer = 0   '主單為 0；再簽頁面在沒有目前再簽時也給 0 (未再簽)，此時顯示申請單本身的總計
 
         Public Event GetAcmProdFac()
         Public Event GetCBStatus(ByRef parQuot As String, ByRef parUserName As String, ByRef parDateTime As String)
@@ -70,7 +70,7 @@ Namespace Global.AppCtrls
         End Property
 
         Private Function HasRecord() As Boolean
-            Return intCtrlAcmNo > 0 AndAlso intCtrlAcmNo1 >= 0
+            Return intCtrlAcmNo > 0
         End Function
 
         Private Function KeyParams() As DbClass.ParameterCollection

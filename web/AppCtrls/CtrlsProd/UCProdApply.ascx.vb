@@ -20,7 +20,7 @@ Namespace Global.AppCtrls
         Private strWorkStatus As String
         Private intCtrlDefYear As Integer
         Private intCtrlAcmNo As Integer
-        Private intCtrlAcmNo1 As Integer = 0     '主單為 0；再簽頁面在沒有目前再簽時給 -1
+        Private intCtrlAcmNo1 As Integer = 0     '主單為 0；再簽頁面在沒有目前再簽時也給 0 (未再簽)，此時顯示申請單本身的明細
         '頁面也設定月份與付款年度/序號，明細的鍵只用年度、acmNo、acmNo1
         Private intCtrlDefMonth As Integer
         Private intCtrlPayYear As Integer
@@ -229,7 +229,7 @@ Namespace Global.AppCtrls
         '讀取目前單據的明細；沒有目前單據時為空表
         Private Function LoadLinesDT() As DataTable
             Dim objDT As DataTable = NewLinesDT()
-            If intCtrlAcmNo <= 0 OrElse intCtrlAcmNo1 < 0 Then Return objDT
+            If intCtrlAcmNo <= 0 Then Return objDT
 
             Dim objDbDT As DataTable = MsDbFun.GetDbTable(
                 "SELECT prdNo, prdName, prdFac, prdQty, prdPrice, prdMoney FROM actMainProdItem " &
@@ -310,7 +310,7 @@ Namespace Global.AppCtrls
         ''' <summary>新增/修改狀態時以畫面明細取代資料庫中目前單據的明細 (在頁面的交易內)。</summary>
         Public Sub SaveData(Optional ByVal cmd As SqlCommand = Nothing, Optional ByVal tran As SqlTransaction = Nothing)
             If strWorkStatus <> "add" AndAlso strWorkStatus <> "edit" Then Exit Sub
-            If intCtrlAcmNo <= 0 OrElse intCtrlAcmNo1 < 0 Then Exit Sub
+            If intCtrlAcmNo <= 0 Then Exit Sub
 
             Dim objLines = GetLines()
             Call DeleteData(cmd, tran)
@@ -335,7 +335,7 @@ Namespace Global.AppCtrls
 
         ''' <summary>刪除目前單據的明細 (在頁面的交易內)；工作狀態不變，修改時頁面會接著呼叫 SaveData。</summary>
         Public Sub DeleteData(Optional ByVal cmd As SqlCommand = Nothing, Optional ByVal tran As SqlTransaction = Nothing)
-            If intCtrlAcmNo <= 0 OrElse intCtrlAcmNo1 < 0 Then Exit Sub
+            If intCtrlAcmNo <= 0 Then Exit Sub
             MsDbFun.GetDbExec("DELETE FROM actMainProdItem WHERE acmYear=@acmYear AND acmNo=@acmNo AND acmNo1=@acmNo1",
                               KeyParams(), Nothing, tran)
         End Sub

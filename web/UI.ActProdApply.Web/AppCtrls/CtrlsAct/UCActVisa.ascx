@@ -34,6 +34,11 @@
                 <asp:DropDownList ID="DDLdgBgtDepCode" runat="server" AutoPostBack="True" />
             </ItemTemplate>
         </asp:TemplateColumn>
+        <asp:TemplateColumn HeaderText="業務">
+            <ItemTemplate>
+                <asp:DropDownList ID="DDLdgBiz" runat="server" />
+            </ItemTemplate>
+        </asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="計畫">
             <ItemTemplate>
                 <asp:DropDownList ID="DDLdgPlan" runat="server" />

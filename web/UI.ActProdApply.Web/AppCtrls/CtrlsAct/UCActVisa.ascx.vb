@@ -514,7 +514,7 @@ Public Class UCActVisa
                         If bolDataModFlag Then
                             objBizDT = GetDepBizDT(, intCtrlDefYear, , strBgtDepCode, strBgtDate)
                             Call SetItems(DDL, objBizDT)
-                            DDL.SelectedIndex = FindIdx(DDL.Items, objGrid2VisaDT.Rows.Item(intI).Item("acvBizCode") & "")
+                            DDL.SelectedIndex = FindIdx(DDL.Items, objGrid2VisaDT.Rows.Item(intI).Item("acvOutlayYear") & ":" & objGrid2VisaDT.Rows.Item(intI).Item("acvBizCode") & "")
                         Else
 
                             LF = New ListItem
