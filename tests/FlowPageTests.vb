@@ -12,7 +12,8 @@ Imports Xunit
 Public Class FlowPageTests
     Inherits PageTest
 
-    Private Const FlowPage As String = "UI.ActProdApply.Web/FrmActProdFlowApply.aspx?MenuID=125"
+    Private Const FlowPath As String = "UI.ActProdApply.Web/FrmActProdFlowApply.aspx"
+    Private Const FlowPage As String = FlowPath & "?MenuID=125"
 
     Public Sub New(ByVal parStack As StackFixture)
         MyBase.New(parStack)
@@ -95,10 +96,25 @@ Public Class FlowPageTests
     Public Sub Attachments_AreSavedWithTheApplication_AndListedWhenItIsSelected()
         Using objB As Browser = SignedIn("admin", "admin123")
             Dim strFile As String = "quote" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".txt"
-            Dim strNum As String = Value(AddApplication(objB, "附件", "70", New String(" "c, 1500) & "報價", strFile), "TBAcmWordNum")
+            Dim strHtml As String = AddApplication(objB, "附件", "70", New String(" "c, 1500) & "報價", strFile, Fields("TBAcmMarkDate", intYear & "/03/05"))
+            Dim strNum As String = Value(strHtml, "TBAcmWordNum")
+            ' the list moves to the month of the application's date and shows it
+            Assert.Equal("3", Selected(strHtml, "DDLSortMonth"))
+            Assert.Contains(">" & strNum & "<", strHtml)
             Dim strKey As String = DbVal("SELECT acmFimPK FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum) & ""
             Assert.Equal(strFile, DbVal("SELECT fileName FROM sysAttachFile WHERE fileKey=@p0", strKey))
             Assert.Contains(strFile & " (2 KB, 系統管理者)", Find(objB, strNum))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Add_InCheckMode9_SavesTheAmountOfTBAcmMoney1()
+        ' 補請款 (CheckMod=9) on a menu of this test's own: the checks and an edit take TBAcmMoney1, and so does an add
+        DbExec("DELETE FROM sysMenu WHERE PK_MnuNo=126")
+        DbExec("INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode, mnuSort) VALUES (126, N'補請款', @p0, 'mod=1&AcmKidNum=Prod&AllowAdd=1&FormNameFlag=1&CheckMod=9', 126)", FlowPath)
+        Using objB As Browser = SignedIn("admin", "admin123")
+            Dim strNum As String = Value(AddApplication(objB, "補請款", "120", parFields:=Fields("TBAcmMoney", "3000"), parMenu:=126), "TBAcmWordNum")
+            Assert.Equal(120D, CDec(DbVal("SELECT acmMoney FROM actMain WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strNum)))
         End Using
     End Sub
 
@@ -106,10 +122,11 @@ Public Class FlowPageTests
 
     ''' <summary>Adds an application on the flow page (menu 125) with one product line and one budget line of
     ''' parMoney, form 請購單 and the first approval account offered; parFileName (with parFileText) is uploaded
-    ''' with the save. Returns the page after the save.</summary>
+    ''' with the save, and parFields over the rest; parMenu is the menu entry. Returns the page after the save.</summary>
     Private Function AddApplication(ByVal objB As Browser, ByVal parMemo As String, ByVal parMoney As String,
-                                    Optional ByVal parFileText As String = Nothing, Optional ByVal parFileName As String = Nothing) As String
-        Dim strHtml As String = objB.PostBack(objB.Get(FlowPage), "BtnAdd")
+                                    Optional ByVal parFileText As String = Nothing, Optional ByVal parFileName As String = Nothing,
+                                    Optional ByVal parFields As Dictionary(Of String, String) = Nothing, Optional ByVal parMenu As Integer = 125) As String
+        Dim strHtml As String = objB.PostBack(objB.Get(FlowPath & "?MenuID=" & parMenu), "BtnAdd")
         Dim strBgtDep As String = NameOf_(strHtml, "$DDLdgBgtDepCode")
         strHtml = objB.PostBack(strHtml, strBgtDep, New Dictionary(Of String, String) From {{strBgtDep, "101"}})
         Dim strPlan As String = NameOf_(strHtml, "$DDLdgPlan")
@@ -120,6 +137,7 @@ Public Class FlowPageTests
             {NameOf_(strHtml, "$DDLdgOul"), intYear & ":511"}, {NameOf_(strHtml, "$TBdgAcvMoney"), parMoney},
             {NameOf_(strHtml, "$TBdgPrdName"), "筆"}, {NameOf_(strHtml, "$TBdgPrdFac"), "廠商甲"},
             {NameOf_(strHtml, "$TBdgPrdQty"), "1"}, {NameOf_(strHtml, "$TBdgPrdPrice"), parMoney}}
+        If parFields IsNot Nothing Then Merge(objFields, parFields)
         Dim objFiles As Dictionary(Of String, KeyValuePair(Of String, Byte())) = Nothing
         If parFileName IsNot Nothing Then
             objFiles = New Dictionary(Of String, KeyValuePair(Of String, Byte())) From {

@@ -170,9 +170,12 @@ Public Class MainPageTests
 
     <Fact>
     Public Sub Edit_ChangesTheApplicationAndItsLines_OnlyWithMatchingProductLines()
-        Using objB As Browser = SignedIn()
-            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "修改前", "100"))
-            Dim strHtml As String = objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo), "BtnEdit")
+        Using objB As Browser = SignedIn("staff", "staff123")
+            ' staff may still change an application whose automatic bid made a bid but no temporary payment
+            Dim strNo As String = WordNum(AddApplication(objB, ActPage, 101, "修改前", "100", Fields("CBAutoBid", "on")))
+            Dim strHtml As String = objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strNo)
+            Assert.False(Disabled(strHtml, "BtnEdit"))
+            strHtml = objB.PostBack(strHtml, "BtnEdit")
             Dim objChange As Dictionary(Of String, String) = Fields("TBAcmSubMemo", "修改後", Names(strHtml, "TBdgAcvMoney")(0), "150", "TBAcmMoney", "150")
             ' the application is not kept as a ledger record: its budget lines need product lines of the same total
             strHtml = objB.PostBack(strHtml, "BtnSave", objChange)

@@ -121,13 +121,15 @@ Public Class SubPageTests
     Public Sub Add_OfAnApplicationSavedOnAMainPage_SavesTheReSignAndItsLines_AndSelectingItShowsItsProducts()
         Using objB As Browser = SignedIn()
             For Each objPages In {Tuple.Create("UI.ActProdApply.Web/FrmActApply.aspx", 101, SubPage, 201), Tuple.Create("UI.ActProdApply.Web/FrmActProdFlowApply.aspx", 121, FlowPage, 211)}
-                ' two budget lines and a product line of their total, added on the main page
+                ' two budget lines, the second on department 102, and a product line of their total, added on the main page
                 Dim objFields As Dictionary(Of String, String) = Nothing
                 Dim strHtml As String = AddProductLine(objB, objB.PostBack(objB.Get(objPages.Item1 & "?MenuID=" & objPages.Item2), "BtnAdd"), "1", "1000", objFields)
                 strHtml = objB.PostBack(strHtml, VisaPrefix(strHtml) & "BtnAddRow", Fields(VisaPrefix(strHtml) & "TBQty", "1"))
-                strHtml = ChoosePlan(objB, ChoosePlan(objB, strHtml, 0, "P101"), 1, "P101")
+                Dim strLineDep As String = Names(strHtml, "DDLdgBgtDepCode")(1)
+                strHtml = objB.PostBack(strHtml, strLineDep, Fields(strLineDep, "102"))
+                strHtml = ChoosePlan(objB, ChoosePlan(objB, strHtml, 0, "P101"), 1, "P102")
                 Merge(objFields, LineFields(strHtml, 0, "511", "600"))
-                Merge(objFields, LineFields(strHtml, 1, "521", "400"))
+                Merge(objFields, LineFields(strHtml, 1, "746", "400"))
                 Merge(objFields, Fields("TBAcmSubMemo", "主頁新增", "TBAcmMemo", "主頁新增", "TBAcmMoney", "1000", "TBAcmMoney1", "1000", "DDLAcmFormName", "請購單"))
                 Dim strNo As String = WordNum(objB.PostBack(strHtml, "BtnSave", objFields))
                 strHtml = objB.PostBack(Open(objB, objPages.Item3, objPages.Item4, strNo), "BtnAdd")
@@ -139,6 +141,8 @@ Public Class SubPageTests
                 strHtml = objB.PostBack(strHtml, "BtnSave", objReSign)
                 Assert.Empty(Alerts(strHtml))
                 Assert.Equal({"1:1:600.00:1", "2:1:400.00:1"}, VisaLines(strNo, 1))
+                ' each re-sign line takes a business of its original line's department
+                Assert.Equal({"B01", "B02"}, DbList("SELECT acvBizCode FROM actVisa1 WHERE acmYear=@p0 AND acmNo=@p1 ORDER BY acvNo", intYear, AcmNo(strNo)))
                 Assert.Equal(1000D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1", intYear, AcmNo(strNo))))
                 ' selected in the list after another application, it shows the products of its re-sign at once
                 strHtml = objB.Get(objPages.Item3 & "?MenuID=" & objPages.Item4)
@@ -177,12 +181,13 @@ Public Class SubPageTests
         Using objB As Browser = SignedIn()
             Dim strNo As String = NewApplication("A0001", "101", 6000, 4000)
             Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo), "BtnAdd")
-            strHtml = objB.PostBack(strHtml, Names(strHtml, "BtnSplit")(1))
+            ' each original line's split is judged by its own lines: 3,000 of line 2's 4,000 leaves it open
+            strHtml = objB.PostBack(strHtml, Names(strHtml, "BtnSplit")(1), Fields(Names(strHtml, "TBdlAcvMoney")(0), "1000", Names(strHtml, "TBdlAcvMoney")(1), "3000"))
             Assert.Equal(3, Names(strHtml, "TBdlAcvMoney").Count)
+            Assert.False(Disabled(strHtml, Names(strHtml, "BtnSplit")(1)))
             Dim strDep As String = Names(strHtml, "DDLBgtDep").Single()
             strHtml = objB.PostBack(strHtml, strDep, Fields(strDep, "102"))
             Assert.Equal("102", Selected(strHtml, strDep))
-            Assert.Contains(intYear & ":B02", Options(strHtml, Names(strHtml, "DLLdlBizName")(0)).Select(Function(o) o(0)))
             Dim lstMoney As List(Of String) = Names(strHtml, "TBdlAcvMoney")
             Dim objFields As Dictionary(Of String, String) = Fields(lstMoney(0), "1000", lstMoney(1), "1000", lstMoney(2), "500",
                                                                     Names(strHtml, "TBdgAdjustMoney")(0), "5000", Names(strHtml, "CBdgClose")(0), "on")
@@ -201,7 +206,9 @@ Public Class SubPageTests
             Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 201, strNo & "-1"), "BtnEdit")
             ' what this re-sign may take: the line's amount less every re-sign, plus this one's own
             Assert.Equal({"6,000"}, Values(strHtml, "TBdgAcvMoney"))
-            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "400"))
+            ' a split line ticked 刪除 counts neither in the check nor in the re-sign's total
+            strHtml = objB.PostBack(strHtml, Names(strHtml, "BtnSplit")(0))
+            strHtml = objB.PostBack(strHtml, "BtnSave", Fields(Names(strHtml, "TBdlAcvMoney")(0), "400", Names(strHtml, "TBdlAcvMoney")(1), "7000", Names(strHtml, "CBDel")(1), "on"))
             Assert.Empty(Alerts(strHtml))
             Assert.Equal({"1:1:400.00:0"}, VisaLines(strNo, 1))
             Assert.Equal(400D, CDec(DbVal("SELECT acmMoney FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))))

@@ -648,7 +648,7 @@ Partial Public Class FrmActProdFlowApply
                     ' The accounting year, month and day are derived from the mark date within
                     ' the default year and month.
                     Call GetAccountDate(TBAcmMarkDate.Text, intDefYear, intDefMonth,
-                        iCurrentAcmYear, iCurrentAcmMonth, iCurrentAcmDay)
+                        iCurrentAcmMonth, iCurrentAcmDay, iCurrentAcmYear)
 
                     ' The month is used directly as a list index. Item n of DDLSortMonth must
                     ' be month n; for example, month 3 selects index 3.

@@ -218,13 +218,13 @@ Partial Class FrmActApply
                 If DataGrid1.SelectedIndex >= 0 And DataGrid1.SelectedIndex < DataGrid1.Items.Count Then
                     ' Once any AP, BQ or temp count on the selected row is above zero and the unit
                     ' pass flag is still 0, edit and delete stay open only if auto bid is on with
-                    ' a BQ count of 0, or if auto temp pay is on. Otherwise both buttons and both
+                    ' a temp count of 0, or if auto temp pay is on. Otherwise both buttons and both
                     ' pass check boxes are turned off.
                     If (Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.AcmProdAPNum).Text) > 0 OrElse
                       Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.AcmProdBQNum).Text) > 0 OrElse
                         Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.AcmProdTmpNum).Text) > 0) AndAlso
                         Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.UnitPassFlag).Text) = 0 Then
-                        If (strAutoBidValue = "1" And Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.AcmProdBQNum).Text) = 0) OrElse
+                        If (strAutoBidValue = "1" And Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(CellDefine.AcmProdTmpNum).Text) = 0) OrElse
                             strAutoTempPay = "1" Then
                             BtnDelete.Enabled = True           '刪除
                             BtnEdit.Enabled = True          '修改

@@ -267,7 +267,7 @@ Partial Public Class FrmActProdFlowApply
 
             Dim strActMoney As String
             ' Mode "9" takes the amount from TBAcmMoney1 instead of TBAcmMoney.
-            If strModFlag = "9" Then
+            If strCheckModFlag = "9" Then
                 strActMoney = TBAcmMoney1.Text
             Else
                 strActMoney = TBAcmMoney.Text

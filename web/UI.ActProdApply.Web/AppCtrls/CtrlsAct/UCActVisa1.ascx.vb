@@ -112,7 +112,8 @@ Public Class UCActVisa1
     End Property
 
     ''' <summary>
-    ''' Sums every detail line amount across all vouchers. For example, "1,250" and "300" give 1550.
+    ''' Sums the detail line amounts across all vouchers, leaving out lines ticked in CBDel. For
+    ''' example, "1,250" and "300" give 1550.
     ''' </summary>
     Public ReadOnly Property GetAllActVisaMoney() As Double
 
@@ -129,7 +130,7 @@ Public Class UCActVisa1
 
                         For iL2 = 0 To objDL1.Items.Count - 1
                             objTB = DirectCast(objDL1.Items(iL2).FindControl("TBdlAcvMoney"), System.Web.UI.WebControls.TextBox)
-                            If Not objTB Is Nothing Then
+                            If Not objTB Is Nothing AndAlso Not DirectCast(objDL1.Items(iL2).FindControl("CBDel"), CheckBox).Checked Then
                                 ' Commas must be stripped before Val, which stops at the first
                                 ' character it cannot read: Val("1,250") is 1, but Val("1250") is
                                 ' 1250. Text that is not a number counts as 0.
@@ -608,6 +609,7 @@ Public Class UCActVisa1
                             objDR("PlanName") = objTB.Text
                         End If
                     Else
+                        objDR("PlanName") = objTB.Text.Split(" ")(1)
                     End If
 
                 End If
@@ -838,6 +840,7 @@ Public Class UCActVisa1
             For i = 0 To .Items.Count - 1
                 objTB = DirectCast(.Items(i).FindControl("TBdgAcvMoney"), System.Web.UI.WebControls.TextBox)
                 If Not objTB Is Nothing Then dblVisaAmount = Val(Replace(objTB.Text, ",", ""))
+                dblVisaAcvMoney = 0
                 objLb = DirectCast(.Items(i).FindControl("LBdgAcvNo"), System.Web.UI.WebControls.Label)
                 If Not objLb Is Nothing Then
                     a = objLb.ToolTip.Split(":")
@@ -1015,9 +1018,7 @@ Public Class UCActVisa1
                                 objDDL.Enabled = bolEnabled
                                 objTB = DirectCast(DataGrid2.Items(i).FindControl("TBdgBizName"), System.Web.UI.WebControls.TextBox)
                                 If bolEnabled Then
-                                    ' The business list follows the header DDLBgtDep selection,
-                                    ' not the line's own department.
-                                    objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, intCtrlDefYear, Nothing, DDLBgtDep.SelectedValue, vStopDate)
+                                    objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, intCtrlDefYear, Nothing, strDepCode, vStopDate)
                                     ToolsFun.WebDDListFun.SetItems(objDDL, objDT, Nothing, Nothing, False, True)
 
                                     If objList1DT.DefaultView(iL2).Item("acvBizCode") & "" = "" Then
@@ -1218,7 +1219,7 @@ Public Class UCActVisa1
                             If Not objTB Is Nothing Then
 
                                 ' The sum comes from objList1DT, not from the text boxes, and
-                                ' keeps running through the loop. At the last line it is compared
+                                ' starts again for each voucher. At the last line it is compared
                                 ' with the voucher amount. Equal sums, such as 1,000 against 600 +
                                 ' 400, disable BtnSplit because nothing is left to split.
                                 dblVisaAcvMoney = dblVisaAcvMoney + Val(objList1DT.DefaultView(iL2).Item("acvMoney") & "")
@@ -1639,8 +1640,7 @@ Public Class UCActVisa1
     ''' <summary>
     ''' Returns "OK", or a message naming the first voucher, counted from 1, whose lines plus
     ''' adjustment exceed its amount. For example, 1,000 against 600 + 300 with an adjustment of 200
-    ''' gives the message for voucher 1. It reads the controls, so lines ticked for deletion still
-    ''' count.
+    ''' gives the message for voucher 1. Lines ticked for deletion do not count.
     ''' </summary>
     Private Function CheckAllInputData()
 
@@ -1677,6 +1677,7 @@ Public Class UCActVisa1
                 Dim dblAcvMoney As Double = 0
                 For iL2 = 0 To objList1DL.Items.Count - 1
                     '2014/5/5
+                    If DirectCast(objList1DL.Items(iL2).FindControl("CBDel"), CheckBox).Checked Then Continue For
                     dblAllList1Money = dblAllList1Money + Val(Replace(DirectCast(objList1DL.Items(iL2).FindControl("TBdlAcvMoney"), System.Web.UI.WebControls.TextBox).Text, ",", ""))
 
                 Next iL2
