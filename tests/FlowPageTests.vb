@@ -120,9 +120,9 @@ Public Class FlowPageTests
 
 #Region "helpers"
 
-    ''' <summary>Adds an application on the flow page (menu 125) with one product line and one budget line of
+    ''' <summary>Adds an application on the flow page (menu parMenu, 125 unless given) with one product line and one budget line of
     ''' parMoney, form 請購單 and the first approval account offered; parFileName (with parFileText) is uploaded
-    ''' with the save, and parFields over the rest; parMenu is the menu entry. Returns the page after the save.</summary>
+    ''' with the save, and parFields over the rest. Returns the page after the save.</summary>
     Private Function AddApplication(ByVal objB As Browser, ByVal parMemo As String, ByVal parMoney As String,
                                     Optional ByVal parFileText As String = Nothing, Optional ByVal parFileName As String = Nothing,
                                     Optional ByVal parFields As Dictionary(Of String, String) = Nothing, Optional ByVal parMenu As Integer = 125) As String
