@@ -163,8 +163,10 @@ Partial Public Class FrmActProdFlowApply
         If tmpCtrl_TBTel IsNot Nothing Then
             Dim tmpCtrl_DDLStaffName As DropDownList
             tmpCtrl_DDLStaffName = CType(Me.FindControl("DDLStaffName"), DropDownList)
-            If tmpCtrl_DDLStaffName IsNot Nothing Then tmpCtrl_DDLStaffName.Items.Clear()
-            tmpCtrl_TBTel.Text = GetWorkUserTel(tmpCtrl_DDLStaffName.SelectedValue)
+            If tmpCtrl_DDLStaffName IsNot Nothing Then
+                tmpCtrl_DDLStaffName.Items.Clear()
+                tmpCtrl_TBTel.Text = GetWorkUserTel(tmpCtrl_DDLStaffName.SelectedValue)
+            End If
         End If
         '先產生相關資料欄位
         '(1)零用金核發單
@@ -212,7 +214,7 @@ Partial Public Class FrmActProdFlowApply
         '(5)購票證明單
         If Not objCtrl5 Is Nothing Then
             With objCtrl5
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .intCtrlAcmNo2 = 0
@@ -223,7 +225,7 @@ Partial Public Class FrmActProdFlowApply
         '(6)代收款項申請單
         If Not objCtrl6 Is Nothing Then
             With objCtrl6
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
 
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
@@ -306,8 +308,10 @@ Partial Public Class FrmActProdFlowApply
         If tmpCtrl_TBTel IsNot Nothing Then
             Dim tmpCtrl_DDLStaffName As DropDownList
             tmpCtrl_DDLStaffName = CType(Me.FindControl("DDLStaffName"), DropDownList)
-            If tmpCtrl_DDLStaffName IsNot Nothing Then tmpCtrl_DDLStaffName.Items.Clear()
-            tmpCtrl_TBTel.Text = GetWorkUserTel(tmpCtrl_DDLStaffName.SelectedValue)
+            If tmpCtrl_DDLStaffName IsNot Nothing Then
+                tmpCtrl_DDLStaffName.Items.Clear()
+                tmpCtrl_TBTel.Text = GetWorkUserTel(tmpCtrl_DDLStaffName.SelectedValue)
+            End If
         End If
         '先產生相關資料欄位
         '(1)零用金核發單
@@ -349,7 +353,7 @@ Partial Public Class FrmActProdFlowApply
         '(5)購票證明單
         If Not objCtrl5 Is Nothing Then
             With objCtrl5
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .intCtrlAcmNo2 = 0
@@ -360,7 +364,7 @@ Partial Public Class FrmActProdFlowApply
         '(6)代收款項申請單
         If Not objCtrl6 Is Nothing Then
             With objCtrl6
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
 
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
@@ -587,7 +591,7 @@ Partial Public Class FrmActProdFlowApply
                     ' The saved word number is kept so a later cancel can reload this case.
                     strLoadAddMe = TBAcmWordNum.Text
                     '清除 自行填寫單 VSOutlayDT ViewState，確保編輯時不會再上次的data VSOutlayDT ViewState ，導致問題
-                    objCtrl2.ClearVSOutlayDT(0)
+                    If Not objCtrl2 Is Nothing Then objCtrl2.ClearVSOutlayDT(0)
                 End If
             ElseIf ViewState("strWorkStatus") = "add" Then
 
@@ -655,7 +659,7 @@ Partial Public Class FrmActProdFlowApply
                     DDLSortMonth.SelectedIndex = iCurrentAcmMonth
 
                     '清除 自行填寫單 VSOutlayDT ViewState，確保報帳金額不是抓到上次的相關資料
-                    objCtrl2.ClearVSOutlayDT(0)
+                    If Not objCtrl2 Is Nothing Then objCtrl2.ClearVSOutlayDT(0)
                 End If
 
             End If
@@ -692,6 +696,10 @@ Partial Public Class FrmActProdFlowApply
             ' a case dated 3/31 can still be deleted, while one dated 3/30 cannot.
             If CDate(strCurrentDate) < CDate(strLockDate) Then
                 WebMsgFun.Show("鎖帳日期為：" & strLockDate & "，本筆資料日期在鎖帳日期內，故無法刪除。")
+                Exit Sub
+            End If
+            If DataGrid1.SelectedIndex < 0 Or DataGrid1.SelectedIndex > DataGrid1.Items.Count - 1 Then
+                WebMsgFun.Show("請點選一筆資料。")
                 Exit Sub
             End If
             '判斷其他單位是否有被此主檔使用，有則此主檔無法異動(主檔內別的單位不能增減欄)
