@@ -523,7 +523,7 @@ Partial Class FrmActApply
                             ShowGridSelectData(.Rows(i))
 
                             '設定附件控件參數
-                            objCtrl2.SetDefAcmNo = .Rows(0).Item("acmNo")
+                            objCtrl2.SetDefAcmNo = .Rows(i).Item("acmNo")
                             Exit For
                         End If
                     ElseIf Not parAcmWordNum = Nothing Then
@@ -541,7 +541,7 @@ Partial Class FrmActApply
                             ShowGridSelectData(.Rows(i))
 
                             '設定附件控件參數
-                            objCtrl2.SetDefAcmNo = .Rows(0).Item("acmNo")
+                            objCtrl2.SetDefAcmNo = .Rows(i).Item("acmNo")
                             Exit For
                         End If
                     End If
