@@ -398,9 +398,9 @@ Partial Public Class FrmActApply
         If parQuot = "1" Then
             CBSecrearyFlag.Checked = True
             CBSecrearyFlag.ToolTip = parUserName & ""
-            ' The tooltip keeps the signer as "name｜time". When there is no name, it holds only
-            ' the time.
-            If CBSecrearyFlag.ToolTip <> "" And parDateTime <> "" Then
+            ' The tooltip keeps the signer as "name｜time". When there is no name, the name part
+            ' is left empty.
+            If parDateTime <> "" Then
                 CBSecrearyFlag.ToolTip &= "｜" & parDateTime
             Else
                 CBSecrearyFlag.ToolTip &= parDateTime
@@ -427,7 +427,7 @@ Partial Public Class FrmActApply
             Else
                 ' The tooltip written by SetQuotFlag is split back into name and time. A tooltip
                 ' without the separator is taken as a name with no time.
-                If CBSecrearyFlag.ToolTip.IndexOf("｜") > 0 Then
+                If CBSecrearyFlag.ToolTip.IndexOf("｜") >= 0 Then
                     Dim strTmp() As String = CBSecrearyFlag.ToolTip.Split("｜"c)
                     parUserName = strTmp(0)
                     parDateTime = strTmp(1)
