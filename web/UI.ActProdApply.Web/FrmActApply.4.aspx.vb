@@ -554,9 +554,8 @@ Partial Public Class FrmActApply
             objStaffCtrl = CType(FindControl("DDLStaffName"), DropDownList)
             If Not objStaffCtrl Is Nothing Then
                 objStaffCtrl.Items.Clear()
+                objCtrl.Text = GetWorkUserTel(objStaffCtrl.SelectedValue)
             End If
-
-            objCtrl.Text = GetWorkUserTel(objStaffCtrl.SelectedValue)
         End If
 
         If Not objCtrl1 Is Nothing Then
@@ -600,7 +599,7 @@ Partial Public Class FrmActApply
 
         If Not objCtrl5 Is Nothing Then
             With objCtrl5
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .intCtrlAcmNo2 = 0
@@ -610,7 +609,7 @@ Partial Public Class FrmActApply
 
         If Not objCtrl6 Is Nothing Then
             With objCtrl6
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .AddData()
@@ -693,9 +692,8 @@ Partial Public Class FrmActApply
             objStaffCtrl = CType(FindControl("DDLStaffName"), DropDownList)
             If Not objStaffCtrl Is Nothing Then
                 objStaffCtrl.Items.Clear()
+                objCtrl.Text = GetWorkUserTel(objStaffCtrl.SelectedValue)
             End If
-
-            objCtrl.Text = GetWorkUserTel(objStaffCtrl.SelectedValue)
         End If
 
         ' The payment detail starts at pay year intDefYear with pay number "1" under the new
@@ -735,7 +733,7 @@ Partial Public Class FrmActApply
 
         If Not objCtrl5 Is Nothing Then
             With objCtrl5
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .intCtrlAcmNo2 = 0
@@ -745,7 +743,7 @@ Partial Public Class FrmActApply
 
         If Not objCtrl6 Is Nothing Then
             With objCtrl6
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .AddData()
