@@ -159,6 +159,10 @@ Partial Public Class FrmActApply
                 Exit Sub
             End If
 
+            If DataGrid1.SelectedIndex < 0 Or DataGrid1.SelectedIndex > DataGrid1.Items.Count - 1 Then
+                WebMsgFun.Show("請點選一筆資料。")
+                Exit Sub
+            End If
 
             Dim intChkAcmNo As Integer = DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text
             Dim intDepChk As Integer = DataChecker.CheckDepPassByOtherDep(intDefYear, intChkAcmNo, strDefDepNo, Nothing, Nothing)
