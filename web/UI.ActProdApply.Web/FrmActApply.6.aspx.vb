@@ -347,7 +347,7 @@ Partial Public Class FrmActApply
                     strSql = GetSQLTxt("DeleteReserveData.txt", mySqlColl)
                 Catch ex As Exception
                 End Try
-                If strSql <> "" Then MsDbFun.GetDbExec(strSql, mySqlColl)
+                If strSql <> "" Then MsDbFun.GetDbExec(strSql, mySqlColl, Nothing, objTrans)
             End If
             Dim TBObject As TextBox = FindControl("TBAcmReserveWordNum")
             If Not TBObject Is Nothing Then
@@ -378,12 +378,13 @@ Partial Public Class FrmActApply
                     mySqlCollChk.Add(mySqlParamChk)
                     strSqlChk = ""
                     Try
-                        ' A failure to load the SQL text is swallowed here as well, leaving
-                        ' strSqlChk as "".
+                        ' A failure to load the SQL text goes on to the Catch below, which shows it
+                        ' and rolls back.
                         strSqlChk = GetSQLTxt("ChkReserveMoney.txt", mySqlCollChk)
                     Catch ex As Exception
+                        Throw
                     End Try
-                    If strSqlChk <> "" Then dtbChkMoneyDetail = MsDbFun.GetDbTable(strSqlChk, mySqlCollChk)
+                    If strSqlChk <> "" Then dtbChkMoneyDetail = MsDbFun.GetDbTable(strSqlChk, mySqlCollChk, Nothing, objTrans)
                     ' Only rows that had a reserved amount and whose remaining money is now
                     ' negative are kept. For example, ReserveMoney 1000 with MoneyLeft -200 is
                     ' listed; ReserveMoney 0 is ignored whatever MoneyLeft is.
@@ -402,7 +403,7 @@ Partial Public Class FrmActApply
                         strSqlChk = GetSQLTxt("ChkReserveMoney.txt", mySqlCollChk)
                     Catch ex As Exception
                     End Try
-                    If strSqlChk <> "" Then Call MsDbFun.GetDbExec(strSqlChk, mySqlCollChk)
+                    If strSqlChk <> "" Then Call MsDbFun.GetDbExec(strSqlChk, mySqlCollChk, Nothing, objTrans)
                 End If
             End If
             ' The commit is reached only after the main record, every sub-control's records,
