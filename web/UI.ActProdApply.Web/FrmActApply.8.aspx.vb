@@ -395,7 +395,7 @@ Partial Public Class FrmActApply
                     End Try
 
                     If strSqlCmd <> "" Then
-                        ToolsFun.MsDbFun.GetDbExec(strSqlCmd, pmsReserve)
+                        ToolsFun.MsDbFun.GetDbExec(strSqlCmd, pmsReserve, Nothing, trans)
                     End If
                 End If
             End If
@@ -435,11 +435,12 @@ Partial Public Class FrmActApply
                     Try
                         strSqlCmd = GetSQLTxt("ChkReserveMoney.txt", pmsReserve)
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     Dim dtRes As DataTable
                     If strSqlCmd <> "" Then
-                        dtRes = ToolsFun.MsDbFun.GetDbTable(strSqlCmd, pmsReserve)
+                        dtRes = ToolsFun.MsDbFun.GetDbTable(strSqlCmd, pmsReserve, Nothing, trans)
                     End If
 
                     ' A row counts as over its reserve only when ReserveMoney is positive and
@@ -464,7 +465,7 @@ Partial Public Class FrmActApply
                     End Try
 
                     If strSqlCmd <> "" Then
-                        ToolsFun.MsDbFun.GetDbExec(strSqlCmd, pmsReserve)
+                        ToolsFun.MsDbFun.GetDbExec(strSqlCmd, pmsReserve, Nothing, trans)
                     End If
 
                 End If
@@ -507,7 +508,7 @@ Partial Public Class FrmActApply
         Catch ex As Exception
             ' The message is shown before Rollback, so the user sees the original error text.
             ToolsFun.WebMsgFun.Show(ex.Message)
-            trans.Rollback()
+            If trans.Connection IsNot Nothing Then trans.Rollback()
             Return "N"
         Finally
             ' The connection is closed on both the success and failure paths.
