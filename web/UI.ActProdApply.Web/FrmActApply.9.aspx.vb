@@ -429,7 +429,11 @@ Partial Public Class FrmActApply
         Dim tmpCodVer As String = intDefYear
         Dim tmpWhereTxt = If(parWhereTxt Is Nothing, "", parWhereTxt)
 
-        ' This overload replaces only "{" & ParameterName & "}" tokens. A parameter "@parDep"
+        tmpTxt = tmpTxt.Replace("{@parCodCodeVer}", tmpCodVer). _
+                        Replace("{@parTableYear}", tmpCodCodeVear). _
+                        Replace("{@parWhereTxt}", tmpWhereTxt)
+
+        ' This overload also replaces "{" & ParameterName & "}" tokens. A parameter "@parDep"
         ' fills "{@parDep}". Values are pasted into the SQL text, not sent as SQL parameters.
         For Each myParam As System.Data.SqlClient.SqlParameter In parParams
             tmpTxt = tmpTxt.Replace("{" & myParam.ParameterName & "}", myParam.Value)
