@@ -497,7 +497,7 @@ Partial Public Class FrmActProdFlowApply
                     End Try
 
                     If strSql <> "" Then
-                        GetDbExec(strSql, CollParam, Nothing, Nothing, -1)
+                        GetDbExec(strSql, CollParam, Nothing, tranSql, -1)
                     End If
 
                 End If
@@ -536,6 +536,7 @@ Partial Public Class FrmActProdFlowApply
                     Try
                         strSql = GetSQLTxt("ChkReserveMoney.txt", CollParam, Nothing)
                     Catch ex As Exception
+                        Throw
 
                     End Try
 
@@ -544,7 +545,7 @@ Partial Public Class FrmActProdFlowApply
 
                     If strSql <> "" Then
                         ' tblCheckData is filled only when the SQL text loaded.
-                        tblCheckData = GetDbTable(strSql, CollParam, Nothing, Nothing, -1)
+                        tblCheckData = GetDbTable(strSql, CollParam, Nothing, tranSql, -1)
                     End If
 
                     ' Only rows that drew on reserved money and now have a negative remainder
@@ -572,7 +573,7 @@ Partial Public Class FrmActProdFlowApply
                         End Try
 
                         If strSql <> "" Then
-                            GetDbExec(strSql, CollParam, Nothing, Nothing, -1)
+                            GetDbExec(strSql, CollParam, Nothing, tranSql, -1)
                         End If
 
                     End If
@@ -629,7 +630,7 @@ Partial Public Class FrmActProdFlowApply
         Catch ex As Exception
             ' Shows the message to the user before rolling back.
             ToolsFun.WebMsgFun.Show(ex.Message)
-            tranSql.Rollback()
+            If tranSql.Connection IsNot Nothing Then tranSql.Rollback()
             Return "N"
 
         Finally
