@@ -13,7 +13,7 @@ Partial Public Class FrmActProdFlowApply
 
     ''' <summary>
     ''' Saves the new request and related data. It returns "Y" on success, or shows the error and
-    ''' returns "N" after rollback.
+    ''' returns "N", rolling back when the transaction is not yet committed.
     ''' </summary>
     Private Function UpdateAddData() As Object
         Dim acmYear As Integer
@@ -279,7 +279,7 @@ Partial Public Class FrmActProdFlowApply
                 ' Split() with no argument splits on whitespace. The agent number is the second
                 ' token, so "Name 1234" gives "1234".
                 Dim strAry() As String = DDLStaffName.SelectedItem.Text.Split()
-                If strAry.Length > 0 Then
+                If strAry.Length > 1 Then
                     strAgentNo = strAry(1)
                 End If
             Else '如果系統管理員可變更原估人員
@@ -393,7 +393,7 @@ Partial Public Class FrmActProdFlowApply
                     Catch ex As Exception
                     End Try
                     If strGetSQL <> "" Then
-                        GetDbExec(strGetSQL, dtp)
+                        GetDbExec(strGetSQL, dtp, Nothing, trans)
                     End If
 
                 End If
@@ -430,9 +430,10 @@ Partial Public Class FrmActProdFlowApply
                     Try
                         strGetSQL = GetSQLTxt("ChkReserveMoney.txt", dtp)
                     Catch ex As Exception
+                        Throw
                     End Try
                     If strGetSQL <> "" Then
-                        dt = GetDbTable(strGetSQL, dtp)
+                        dt = GetDbTable(strGetSQL, dtp, Nothing, trans)
                     End If
 
                     ' Any row that has a positive reserve but a negative remainder aborts the
@@ -455,7 +456,7 @@ Partial Public Class FrmActProdFlowApply
                     End Try
 
                     If strGetSQL <> "" Then
-                        GetDbExec(strGetSQL, dtp)
+                        GetDbExec(strGetSQL, dtp, Nothing, trans)
                     End If
                 End If
             End If
@@ -498,7 +499,7 @@ Partial Public Class FrmActProdFlowApply
             Return "Y"
         Catch ex As Exception
             ToolsFun.WebMsgFun.Show(ex.Message)
-            trans.Rollback()
+            If trans.Connection IsNot Nothing Then trans.Rollback()
             Return "N"
         Finally
             cmd.Dispose()
