@@ -210,7 +210,7 @@ Partial Public Class FrmActProdFlowApply
         If DataGrid1.Items.Count > 0 Then
             ' The level string is compared as a number. Levels 1 and 2 skip all row checks and
             ' get add, edit and delete.
-            If strDefUserLevel > 2 Or strDefUserLevel = "" Then
+            If strDefUserLevel = "" OrElse strDefUserLevel > 2 Then
                 If DataGrid1.SelectedIndex >= 0 And DataGrid1.SelectedIndex < DataGrid1.Items.Count Then
                     ' Extra row checks apply only when at least one of columns 10 to 12 is
                     ' positive and column 15 is zero. For example, column 11 = 3 and column 15
@@ -283,7 +283,7 @@ Partial Public Class FrmActProdFlowApply
                     BtnDelete.Enabled = False
                 Else
                     CBAcmUnitPassFlag.Enabled = True
-                    CBAcmPassFlag.AutoPostBack = True
+                    CBAcmUnitPassFlag.AutoPostBack = True
                     BtnEdit.Enabled = True
                     BtnDelete.Enabled = True
                 End If
