@@ -31,7 +31,7 @@ Partial Public Class FrmActProdFlowApply
                             DataGrid1.CurrentPageIndex = intNum \ DataGrid1.PageSize
                             DataGrid1.DataBind()
                             ShowGridSelectData(.Rows(intNum))
-                            objCtrl2.SetDefAcmNo = .Rows(0).Item("acmNo")
+                            objCtrl2.SetDefAcmNo = .Rows(intNum).Item("acmNo")
                             Exit For
                         End If
                     ElseIf parAcmWordNum <> Nothing Then
@@ -41,7 +41,7 @@ Partial Public Class FrmActProdFlowApply
                             DataGrid1.CurrentPageIndex = intNum \ DataGrid1.PageSize
                             DataGrid1.DataBind()
                             ShowGridSelectData(.Rows(intNum))
-                            objCtrl2.SetDefAcmNo = .Rows(0).Item("acmNo")
+                            objCtrl2.SetDefAcmNo = .Rows(intNum).Item("acmNo")
                             Exit For
                         End If
                     End If
