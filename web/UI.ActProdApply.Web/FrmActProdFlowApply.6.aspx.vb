@@ -279,7 +279,7 @@ Partial Public Class FrmActProdFlowApply
         End If
         ' In a flow, this turns the lookup result for CBAcmAddInMisFlag back off after the block
         ' above enabled it.
-        If IsFlowFlag = True Then
+        If IsFlowFlag = True AndAlso Not objCtl Is Nothing Then
             objCtl.Enabled = False
         End If
 
