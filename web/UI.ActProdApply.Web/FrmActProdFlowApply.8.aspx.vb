@@ -284,14 +284,14 @@ Partial Public Class FrmActProdFlowApply
             End If
         End If
 
-        ' This comparison runs whenever the format check did not fail, including when the date is
-        ' blank. strLockDate must be a value CDate can read.
+        ' This comparison runs only when a date was entered and the format check did not fail.
+        ' strLockDate must be a value CDate can read.
         If Not blnBadDate Then
             Dim strDateValue As String
             strDateValue = WebDateFun.StrToDate(TBAcmMarkDate.Text, 0)
             ' Only a date strictly before the lock date is rejected; a date equal to the lock date
             ' passes.
-            If CDate(strDateValue) < CDate(strLockDate) Then
+            If strDateValue & "" <> "" AndAlso CDate(strDateValue) < CDate(strLockDate) Then
                 If CheckAllInputData <> "" Then CheckAllInputData += vbCrLf
                 intCount += 1
                 CheckAllInputData += intCount & ".所帳日期為：" & strLockDate & "，請示日期無法小於鎖帳日期。"
