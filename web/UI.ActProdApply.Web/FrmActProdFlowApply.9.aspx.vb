@@ -78,7 +78,7 @@ Partial Public Class FrmActProdFlowApply
 
                 End Try
                 If strSql <> "" Then
-                    MsDbFun.GetDbExec(strSql, cmdSelPara)
+                    MsDbFun.GetDbExec(strSql, cmdSelPara, Nothing, trn)
                 End If
             End If
             Dim txtBox As TextBox = FindControl("TBAcmReserveWordNum") '縮小文號
@@ -107,11 +107,12 @@ Partial Public Class FrmActProdFlowApply
                     Try
                         strSql = GetSQLTxt("ChkReserveMoney.txt", cmdSelPara, Nothing)
                     Catch ex As Exception
+                        Throw
 
                     End Try
                     Dim dt As DataTable
                     If strSql <> "" Then
-                        dt = MsDbFun.GetDbTable(strSql, cmdSelPara)
+                        dt = MsDbFun.GetDbTable(strSql, cmdSelPara, Nothing, trn)
                     End If
                     ' A row matches when money was reserved but the remainder is negative, meaning
                     ' the reserve is overspent.
@@ -135,7 +136,7 @@ Partial Public Class FrmActProdFlowApply
 
                         End Try
                         If strSql <> "" Then
-                            MsDbFun.GetDbExec(strSql, cmdSelPara)
+                            MsDbFun.GetDbExec(strSql, cmdSelPara, Nothing, trn)
                         End If
 
 
