@@ -72,7 +72,7 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
             Else
                 Dim strAry() As String = CBSecrearyFlag.ToolTip.Split("｜")
                 parUserName = strAry(0)
-                parDateTime = strAry(1)
+                parDateTime = If(strAry.Length > 1, strAry(1), "")
             End If
         Else
             parQuot = "0"
@@ -1102,7 +1102,7 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
             End If
         End If
         If strDefBgtKind <> "" Then strTmpWhere &= " And IsNull(M.acmBgtKind,'0')='" & strDefBgtKind & "'" & vbCrLf
-        If strAcmWordNum <> "" Then parWhereTxt = parWhereTxt & " And M.acmWordNum='" & strAcmWordNum & "'"
+        If strAcmWordNum <> "" Then strTmpWhere &= " And M.acmWordNum='" & Replace(strAcmWordNum, "'", "''") & "'"
         dt = BaseAct.GetAllActMainDT(intDefYear, Nothing, 0, parAcmNo, parAcmWordNum, "1", parSMonth, DDLSortMonth.SelectedValue _
                         , , parWorkUnitNo, parBgtUnitNo, , , , , parField, strTmpWhere, parOrderTxt, "1", strDefBaseKidNum)
         LBRecordCnt.Text = Format(dt.Rows.Count, "#,0")
@@ -1631,7 +1631,7 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
 
                 CB = FindControl("CBAutoTempPay")
                 If CB IsNot Nothing AndAlso CB.Checked = True Then
-                    Dim intPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, objCmd, objTrans, objConn)
+                    Dim intPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetAutoTmpPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, intAcmNo1, objCmd, objTrans, objConn)
                     Call DB.BaseSql.DAT.BasePayMDL.UpdateAcpUnitPassFlag("actPay", intDefYear, Val(TBAcmWordNum.ToolTip),
                                                                 IIf(CBAcmUnitPassFlag.Checked = True, "1", "0"), strAcmQuotDate, strLoginUserName & "-(代)",
                                                                     -1, intAcmNo1, intAutoBidExistFlag, intDefYear, intPayNo, -1, Nothing, objConn, objCmd, objTrans)
@@ -1686,7 +1686,7 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
             End If
             CB = FindControl("CBAutoTempPay")
             If CB IsNot Nothing AndAlso CB.Checked = True Then
-                Dim intPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, objCmd, objTrans, objConn)
+                Dim intPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetAutoTmpPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, intAcmNo1, objCmd, objTrans, objConn)
                 Call DB.BaseSql.DAT.BasePayMDL.UpdateAcpUnitPassFlag("actPay", intDefYear, Val(TBAcmWordNum.ToolTip),
                                             IIf(CBAcmUnitPassFlag.Checked = True, "1", "0"), strAcmUnitPassDate, strLoginUserName,
                                                                 -1, intAcmNo1, intAutoBidExistFlag, intDefYear, intPayNo, -1, Nothing, objConn, objCmd, objTrans)
