@@ -1254,7 +1254,7 @@ Public Class FrmActSubApply
 
         If strDefBgtKind <> "" Then SortWhereTxt &= " And IsNull(M.acmBgtKind,'0')='" & strDefBgtKind & "'" & vbCrLf
         If strAcmWordNum <> "" Then
-            parWhereTxt &= " And M.acmWordNum='" & strAcmWordNum & "'"
+            SortWhereTxt &= " And M.acmWordNum='" & strAcmWordNum.Replace("'", "''") & "'"
         End If
         dtTable = DB.BaseSql.DAT.BaseAct.GetAllActMainDT(intDefYear, Nothing, 0, parAcmNo, parAcmWordNum, "1", parSMonth, DDLSortMonth.SelectedValue, , parWorkUnitNo, parBgtUnitNo, -1, 0, 0, -1, parField, SortWhereTxt, parOrderTxt, 1, strDefBaseKidNum, , "1", "1")
         LBRecordCnt.Text = Format(dtTable.Rows.Count, "#,0")
@@ -1830,7 +1830,7 @@ Public Class FrmActSubApply
         cmd.Connection = cn
         cmd.Transaction = Task
         Try
-            strQuotDate = objCtrl2.GetAcmQuotDate
+            If objCtrl2 IsNot Nothing Then strQuotDate = objCtrl2.GetAcmQuotDate
             If strQuotDate = "" Then
                 strQuotDate = Date.Today.Date
             Else
@@ -1873,7 +1873,7 @@ Public Class FrmActSubApply
                 objCtrl = FindControl("CBAutoTempPay")
                 If objCtrl IsNot Nothing Then
                     If objCtrl.Checked Then
-                        Dim intAutoPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, cmd, Task, cn)
+                        Dim intAutoPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetAutoTmpPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, intAcmNo1, cmd, Task, cn)
                         DB.BaseSql.DAT.BasePayMDL.UpdateAcpUnitPassFlag("actPay", intDefYear, Val(TBAcmWordNum.ToolTip), IIf(CBAcmUnitPassFlag.Checked, "1", "0"), strQuotDate, strLoginUserName & "-(代)", , intAcmNo1, intAutoTmpPayFlag, intDefYear, intAutoPayNo, , , cn, cmd, Task)
                     End If
                 End If
@@ -1944,7 +1944,7 @@ Public Class FrmActSubApply
             objCtrl = FindControl("CBAutoTempPay")
             If objCtrl IsNot Nothing Then
                 If objCtrl.Checked Then
-                    Dim intAutoPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, cmd, Task, cn)
+                    Dim intAutoPayNo As Integer = DB.BaseSql.DAT.BasePayVal.GetAutoTmpPayNoVal(intDefYear, Trim(TBAcmWordNum.ToolTip), intDefYear, intAcmNo1, cmd, Task, cn)
                     DB.BaseSql.DAT.BasePayMDL.UpdateAcpUnitPassFlag("actPay", intDefYear, Val(TBAcmWordNum.ToolTip), IIf(CBAcmUnitPassFlag.Checked, "1", "0"), strPassDate, strLoginUserName, , intAcmNo1, intAutoTmpPayFlag, intDefYear, intAutoPayNo, , , cn, cmd, Task)
                 End If
             End If
