@@ -345,7 +345,7 @@ Partial Public Class FrmCysalinApply
                     BtnDelete.Enabled = False
                 Else
                     CBAcmUnitPassFlag.Enabled = True
-                    CBAcmPassFlag.AutoPostBack = True
+                    CBAcmUnitPassFlag.AutoPostBack = True
                     BtnEdit.Enabled = True
                     BtnDelete.Enabled = True
                 End If
