@@ -50,7 +50,7 @@ Partial Public Class FrmCysalinApply
                             DataGrid1.CurrentPageIndex = i \ DataGrid1.PageSize
                             DataGrid1.DataBind()
                             ShowGridSelectData(.Rows(i))
-                            objCtrl2.SetDefAcmNo = Data1.Rows(0).Item("acmNo") 'acmNo 供收文用
+                            objCtrl2.SetDefAcmNo = Data1.Rows(i).Item("acmNo") 'acmNo 供收文用
 
                             Exit For
                         End If
@@ -61,7 +61,7 @@ Partial Public Class FrmCysalinApply
                             DataGrid1.CurrentPageIndex = i \ DataGrid1.PageSize
                             DataGrid1.DataBind()
                             ShowGridSelectData(.Rows(i))
-                            objCtrl2.SetDefAcmNo = Data1.Rows(0).Item("acmNo") 'acmNo 供收文用
+                            objCtrl2.SetDefAcmNo = Data1.Rows(i).Item("acmNo") 'acmNo 供收文用
 
                             Exit For
                         End If
