@@ -330,7 +330,7 @@ Partial Public Class FrmCysalinApply
 
         Dim objDDL As DropDownList = Me.FindControl("DDLStaffName")
         If Not objDDL Is Nothing Then
-            objDDL.Enabled = True
+            objDDL.Enabled = False
         End If
 
         Dim objCtrlTB As TextBox = Me.FindControl("TBPayName")
@@ -702,8 +702,8 @@ Partial Public Class FrmCysalinApply
 
             If Not objDDL Is Nothing Then
                 objDDL.Items.Clear()
+                objCtrlTB.Text = GetWorkUserTel(objDDL.SelectedValue)
             End If
-            objCtrlTB.Text = GetWorkUserTel(objDDL.SelectedValue)
         End If
 
         If Not Me.objCtrl1 Is Nothing Then
@@ -744,7 +744,7 @@ Partial Public Class FrmCysalinApply
 
         If Not Me.objCtrl5 Is Nothing Then
             With objCtrl5
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = Me.TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .intCtrlAcmNo2 = 0
@@ -754,7 +754,7 @@ Partial Public Class FrmCysalinApply
 
         If Not Me.objCtrl6 Is Nothing Then
             With objCtrl6
-                .intCtrlAcmYear = intDefMonth
+                .intCtrlAcmYear = intDefYear
                 .intCtrlAcmNo = Me.TBAcmWordNum.ToolTip
                 .intCtrlAcmNo1 = 0
                 .AddData()
