@@ -141,7 +141,7 @@ Partial Class FrmCysalinApply
         Dim strLockDateChg As String
         Dim intAcmNo, intAcmDepPassFlag As Integer
 
-        If DataGrid1.Items.Count > 0 Then
+        If DataGrid1.Items.Count > 0 AndAlso DataGrid1.SelectedIndex >= 0 Then
             strLockDateChg = StrToDate(TBAcmMarkDate.Text, 0)
             If CDate(strLockDateChg) < CDate(strLockDate) Then
                 WebMsgFun.Show("鎖帳日期為：" + strLockDate + "，本筆資料日期在鎖帳日期內，故無法刪除。")
@@ -311,7 +311,7 @@ Partial Class FrmCysalinApply
                 End If
         End Select
         If strLoadAddMe <> "" Then
-            strQryCon &= " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "'" & vbCrLf
+            strQryCon = " And (1=1" & strQryCon & " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "')" & vbCrLf
         End If
         If strDefBgtKind <> "" Then strQryCon &= " And IsNull(M.acmBgtKind,'0')='" & Replace(strDefBgtKind, "'", "''") & "'" & vbCrLf
         parWhereTxt &= strQryCon
