@@ -132,6 +132,7 @@ Partial Public Class FrmCysalinApply
 
             If objCtrl1 IsNot Nothing Then
                 If objCtrl1.GetGrid2Cnt = 0 Then
+                    If strErr <> "" Then strErr &= vbNewLine
                     intTmp1 += 1
                     strErr &= CStr(intTmp1) & ".請輸入請購資料。"
                 Else
@@ -142,16 +143,19 @@ Partial Public Class FrmCysalinApply
 
                     If intPayVisaTotalMoney = 0 Then
                         '預算金額不得為零
+                        If strErr <> "" Then strErr &= vbNewLine
                         intTmp1 += 1
                         strErr &= CStr(intTmp1) & ".預算金額不得為零。"
 
                     ElseIf intProdTotalMoney = 0 Then
                         '請購金額不得為零
+                        If strErr <> "" Then strErr &= vbNewLine
                         intTmp1 += 1
                         strErr &= CStr(intTmp1) & ".請購金額不得為零。"
 
                     ElseIf intProdTotalMoney <> intPayVisaTotalMoney Then
                         '預算金額與請購金額不相等
+                        If strErr <> "" Then strErr &= vbNewLine
                         intTmp1 += 1
                         strErr &= CStr(intTmp1) & ".預算金額與請購金額不相等。"
                     End If
@@ -172,7 +176,7 @@ Partial Public Class FrmCysalinApply
         End If
 
         '所帳日期不得小於鎖帳日期
-        If bolErr = False Then
+        If bolErr = False AndAlso Trim(Me.TBAcmMarkDate.Text) <> "" Then
             Dim strTmp2 As String = StrToDate(Me.TBAcmMarkDate.Text)
             If CDate(strTmp2) < CDate(strLockDate) Then
                 If strErr <> "" Then strErr &= vbCrLf
@@ -358,7 +362,7 @@ Partial Public Class FrmCysalinApply
 
 
                 If strSQL <> "" Then
-                    ToolsFun.MsDbFun.GetDbExec(strSQL, objDbPara)
+                    ToolsFun.MsDbFun.GetDbExec(strSQL, objDbPara, Nothing, trans)
                 End If
             End If
 
@@ -394,12 +398,13 @@ Partial Public Class FrmCysalinApply
                     Try
                         strSQL = GetSQLTxt("ChkReserveMoney.txt", objDbPara)
                     Catch ex As Exception
+                        Throw
 
                     End Try
 
                     Dim dtTmp3 As System.Data.DataTable
                     If strSQL <> "" Then
-                        dtTmp3 = ToolsFun.MsDbFun.GetDbTable(strSQL, objDbPara)
+                        dtTmp3 = ToolsFun.MsDbFun.GetDbTable(strSQL, objDbPara, Nothing, trans)
                     End If
 
                     ' A row fails when it had a reserve and its remainder is negative. For
@@ -427,7 +432,7 @@ Partial Public Class FrmCysalinApply
 
 
                     If strSQL <> "" Then
-                        ToolsFun.MsDbFun.GetDbExec(strSQL, objDbPara)
+                        ToolsFun.MsDbFun.GetDbExec(strSQL, objDbPara, Nothing, trans)
                     End If
                 End If
             End If
