@@ -349,7 +349,7 @@ Partial Public Class FrmCysalinApply
                     End Try
 
                     If strSql <> "" Then
-                        ToolsFun.MsDbFun.GetDbExec(strSql, ht, Nothing, Nothing)
+                        ToolsFun.MsDbFun.GetDbExec(strSql, ht, Nothing, Trans)
                     End If
 
                 End If
@@ -387,10 +387,11 @@ Partial Public Class FrmCysalinApply
                     Try
                         strSql = GetSQLTxt("ChkReserveMoney.txt", ht, Nothing)
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     If strSql <> "" Then
-                        dt = ToolsFun.MsDbFun.GetDbTable(strSql, ht, Nothing, Nothing)
+                        dt = ToolsFun.MsDbFun.GetDbTable(strSql, ht, Nothing, Trans)
                     End If
 
                     ' Only rows that were reserved and are now overdrawn count. For example,
@@ -418,7 +419,7 @@ Partial Public Class FrmCysalinApply
                     End Try
 
                     If strSql <> "" Then
-                        ToolsFun.MsDbFun.GetDbExec(strSql, ht, Nothing, Nothing)
+                        ToolsFun.MsDbFun.GetDbExec(strSql, ht, Nothing, Trans)
                     End If
                 End If
             End If
@@ -447,7 +448,7 @@ Partial Public Class FrmCysalinApply
         Catch ex As Exception
             ' The message is shown before the rollback, so the user sees the original error.
             ToolsFun.WebMsgFun.Show(ex.Message)
-            Trans.Rollback()
+            If Not Trans.Connection Is Nothing Then Trans.Rollback()
             Return "N"
         Finally
             ' The connection is closed on both the success and the failure path.
