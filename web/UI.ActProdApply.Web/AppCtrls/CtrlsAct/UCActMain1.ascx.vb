@@ -1061,7 +1061,7 @@ Partial Class UCActMain1
         If tb IsNot Nothing Then tb.Text = ""
 
         dp2 = DirectCast(Me.FindControl("DDLRequireDep"), DropDownList)
-        If dp2 IsNot Nothing Then : dp2.Text = "" : End If
+        If dp2 IsNot Nothing Then : dp2.SelectedIndex = -1 : End If
 
         tb = DirectCast(Me.FindControl("TBRequireUserName"), TextBox)
         If tb IsNot Nothing Then tb.Text = ""
@@ -1130,7 +1130,7 @@ Partial Class UCActMain1
 
             tb = DirectCast(Me.FindControl("TBEmpName"), TextBox)
             If tb IsNot Nothing Then
-                tb.Text = dt.Rows(0).Item("acmWorkUserNo")
+                tb.Text = dt.Rows(0).Item("acmWorkUserNo") & ""
             End If
 
         End If
@@ -1288,7 +1288,7 @@ Partial Class UCActMain1
             ' InsertActMain1Data takes DDLAcmNo1.SelectedValue.
             Dim myacmNo1 As String = GetMaxAcmNo1Val(intCtrlDefYear, intCtrlAcmNoPrv)
             myAcmNo1Item.Value = myacmNo1
-            myAcmNo1Item.Text = "第 " & (DDLAcmNo1.Items.Count + 1) & " 次"
+            myAcmNo1Item.Text = "第 " & DDLAcmNo1.Items.Count & " 次"
 
             DDLAcmNo1.Items.Insert(0, myAcmNo1Item)
 
