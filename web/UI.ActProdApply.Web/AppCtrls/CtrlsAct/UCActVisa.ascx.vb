@@ -262,7 +262,7 @@ Public Class UCActVisa
             objDR("acmNo") = intCtrlAcmNo
             If objGrid2VisaDT.Rows.Count > 0 Then
                 objGrid2VisaDT.DefaultView.Sort = " acvNo Desc "
-                objDR("acvNo") = objGrid2VisaDT.DefaultView.Item(0)("acvNo") + intI
+                objDR("acvNo") = objGrid2VisaDT.DefaultView.Item(0)("acvNo") + 1
                 If parCopyFlag = True Then
                     objDR("acvBgtDepCode") = objGrid2VisaDT.DefaultView.Item(0)("acvBgtDepCode")
                     objDR("acvPlanCode") = objGrid2VisaDT.DefaultView.Item(0)("acvPlanCode")
@@ -537,7 +537,7 @@ Public Class UCActVisa
                         End If
                         If strBgtDepCode = "" Then
                             Try
-                                strBgtDepCode = CType(FindControl("DDLBgtDpe"), DropDownList).SelectedValue
+                                strBgtDepCode = CType(FindControl("DDLBgtDep"), DropDownList).SelectedValue
                             Catch ex As Exception
                                 strBgtDepCode = ""
                             End Try
@@ -798,6 +798,7 @@ Public Class UCActVisa
                     End If
 
                 Next
+                Call MsDbFun.CloseConn(objCn)
             End If
         End With
         bolAddOldFlag = False
@@ -1109,7 +1110,11 @@ Public Class UCActVisa
                     strSql = " Select Max(acvNo) From  actMain M " & vbCrLf _
                            & "       Join actVisa V  On M.acmYear=V.acmYear And M.acmNo=V.acmNo " _
                            & " Where M.acmYear=" & intCtrlDefYear & "  And IsNull(IsNull(acmTopWordNum, acmSourWordNum), acmWordNum)  ='" & Replace(strTopWordNum, "'", "''") & "'"
-                    intActNum = MsDbFun.GetDbVal(strSql, , parTrans.Connection, parTrans)
+                    If parTrans Is Nothing Then
+                        intActNum = MsDbFun.GetDbVal(strSql)
+                    Else
+                        intActNum = MsDbFun.GetDbVal(strSql, , parTrans.Connection, parTrans)
+                    End If
 
                     For i As Integer = 0 To objGrid2VisaDT.Rows.Count - 1
                         objGrid2VisaDT.Rows(i).Item("acvNo") = intActNum + 1 + i
@@ -1138,7 +1143,7 @@ Public Class UCActVisa
     End Sub
 
     Public Sub BtnAddStatus()
-        Dim objDDL As DropDownList = CType(FindControl(""), DropDownList)
+        Dim objDDL As DropDownList = CType(FindControl("DDLBgtDep"), DropDownList)
         If Not objDDL Is Nothing Then objDDL.Enabled = True
 
         BtnAddRow.Enabled = True
@@ -1150,7 +1155,7 @@ Public Class UCActVisa
     End Sub
 
     Public Sub BtnSaveStatus()
-        Dim objDDL As DropDownList = CType(FindControl(""), DropDownList)
+        Dim objDDL As DropDownList = CType(FindControl("DDLBgtDep"), DropDownList)
         If Not objDDL Is Nothing Then objDDL.Enabled = False
 
         BtnAddRow.Enabled = False
@@ -1176,7 +1181,7 @@ Public Class UCActVisa
             Next
             If objOulSL.Count = 0 Then
                 Me.ViewState.Remove("objOulSL")
-                Me.ViewState.Remove("objVSPlanDT")
+                Me.ViewState.Remove("objPlanSL")
             End If
 
         End If
@@ -1375,8 +1380,8 @@ Public Class UCActVisa
         objCm.Connection = objCn
         objCm.Transaction = objTrans
         Try
-            DB.BaseSql.DAT.BaseAct.DeleteActVisaData(intCtrlDefYear, intCtrlAcmNo, parTrans:=parTrans)
-            DB.BaseSql.DAT.ActVisa.DeleteData(intCtrlDefYear, intCtrlAcmNo, parWorkTab:="actVisaMore", parTrans:=parTrans)
+            DB.BaseSql.DAT.BaseAct.DeleteActVisaData(intCtrlDefYear, intCtrlAcmNo, parTrans:=objTrans)
+            DB.BaseSql.DAT.ActVisa.DeleteData(intCtrlDefYear, intCtrlAcmNo, parWorkTab:="actVisaMore", parTrans:=objTrans)
             If parTrans Is Nothing Then objTrans.Commit()
             Return "Y"
         Catch exp As Exception
@@ -1415,8 +1420,8 @@ Public Class UCActVisa
         objCm.Transaction = objTrans
         Try
 
-            Call UpdateDeleteData(parTrans)
-            Call UpdateAddData(parTrans)
+            Call UpdateDeleteData(objTrans)
+            Call UpdateAddData(objTrans)
 
             If parTrans Is Nothing Then objTrans.Commit()
             Return "Y"
