@@ -999,8 +999,8 @@ Public Class UCActVisa1
                                             objLi.Value = objTB.ToolTip
                                         End If
                                     Else
-                                        objLi.Text = CStr(objList1DT.DefaultView(iL2).Item("acvBgtDepCode") & "")
-                                        objLi.Value = CStr(objList1DT.DefaultView(iL2).Item("acvBgtDepName") & "")
+                                        objLi.Text = CStr(objList1DT.DefaultView(iL2).Item("acvBgtDepName") & "")
+                                        objLi.Value = CStr(objList1DT.DefaultView(iL2).Item("acvBgtDepCode") & "")
                                     End If
                                     strDepCode = objLi.Value '2015/4/22
                                     objDDL.Items.Clear()
@@ -1418,6 +1418,11 @@ Public Class UCActVisa1
 
                 objDL = DirectCast(.Items(i).FindControl("DataList1"), System.Web.UI.WebControls.DataList)
                 If Not objDL Is Nothing Then
+                    Dim intLastSave As Integer = -1
+                    For iL2 = 0 To objDL.Items.Count - 1
+                        objCB = DirectCast(MyWebTools.ObjCtrlTool.FindCtrl(objDL.Items(iL2), "CBDel"), System.Web.UI.WebControls.CheckBox)
+                        If objCB Is Nothing OrElse objCB.Checked = False Then intLastSave = iL2
+                    Next
                     For iL2 = 0 To objDL.Items.Count - 1
 
                         Dim objCB2 As CheckBox
@@ -1493,8 +1498,8 @@ Public Class UCActVisa1
 
                                 If HttpContext.Current.Session("_ShowCodeStyle") Is Nothing Then HttpContext.Current.Session("_ShowCodeStyle") = ConfigurationSettings.AppSettings("ShowCodeStyle") & ""
                                 If HttpContext.Current.Session("_ShowCodeStyle") = "1" Then
-                                    If objDDL.SelectedValue.IndexOf(" ") > 0 Then
-                                        Dim strTmpAry() As String = objDDL.SelectedValue.Split(" ")
+                                    If objDDL.SelectedItem.Text.IndexOf(" ") > 0 Then
+                                        Dim strTmpAry() As String = objDDL.SelectedItem.Text.Split(" ")
                                         objDR("PlanName") = strTmpAry(1)
                                         objDR("plnAliasNo") = strTmpAry(0)
                                     Else
@@ -1548,7 +1553,7 @@ Public Class UCActVisa1
 
                             '支用標的後一筆請撥單(要再算，但資料不入庫)
                             '2014/3/22 調整金額與關閉上上方對應請撥單主檔
-                            If objDL.Items.Count - 1 = iL2 Then
+                            If intLastSave = iL2 Then
                                 'TBdgAdjustMoney
                                 objTB = DirectCast(DataGrid2.Items(i).FindControl("TBdgAdjustMoney"), System.Web.UI.WebControls.TextBox)
                                 ' The voucher's adjustment and close flag are written only on its
@@ -1897,10 +1902,10 @@ Public Class UCActVisa1
         objMsgCM.Transaction = objTrans
 
         Try
-            ' Edit is delete-all followed by a re-insert of objList1DT, with parTrans passed down
-            ' to both calls.
-            UpdateDeleteData(parTrans)
-            UpdateAddData(parTrans)
+            ' Edit is delete-all followed by a re-insert of objList1DT, with the transaction in use
+            ' passed down to both calls.
+            UpdateDeleteData(objTrans)
+            UpdateAddData(objTrans)
 
             If parTrans Is Nothing Then
                 objTrans.Commit()
