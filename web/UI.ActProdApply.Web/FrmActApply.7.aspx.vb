@@ -347,7 +347,7 @@ Partial Public Class FrmActApply
                     Catch ex As Exception
                     End Try
                     If objSQL <> "" Then
-                        MsDbFun.GetDbExec(objSQL, objparam, Nothing, Nothing, -1)
+                        MsDbFun.GetDbExec(objSQL, objparam, Nothing, tran, -1)
                     End If
                 End If
             End If
@@ -384,10 +384,11 @@ Partial Public Class FrmActApply
                     Try
                         objSQL = GetSQLTxt("ChkReserveMoney.txt", objparam, Nothing)
                     Catch ex As Exception
+                        Throw
                     End Try
                     Dim dtTemp As DataTable
                     If objSQL <> "" Then
-                        dtTemp = MsDbFun.GetDbTable(objSQL, objparam, Nothing, Nothing, -1)
+                        dtTemp = MsDbFun.GetDbTable(objSQL, objparam, Nothing, tran, -1)
                     End If
                     ' Keeps rows that had an amount reserved but now have a negative remainder,
                     ' meaning the reserve was exceeded.
@@ -411,7 +412,7 @@ Partial Public Class FrmActApply
                     Catch ex As Exception
                     End Try
                     If objSQL <> "" Then
-                        MsDbFun.GetDbExec(objSQL, objparam, Nothing, Nothing, -1)
+                        MsDbFun.GetDbExec(objSQL, objparam, Nothing, tran, -1)
                     End If
 
 
@@ -449,7 +450,7 @@ Partial Public Class FrmActApply
             ' The message is shown before the rollback, so the user sees the original error.
             WebMsgFun.Show(ex.Message)
             '回復成交前的狀態
-            tran.Rollback()
+            If tran.Connection IsNot Nothing Then tran.Rollback()
             Return "N"
         Finally
             ' Runs on both the success and the failure path, so the connection is always closed.

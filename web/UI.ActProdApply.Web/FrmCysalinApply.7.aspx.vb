@@ -318,7 +318,7 @@ Partial Public Class FrmCysalinApply
                     Catch ex As Exception
 
                     End Try
-                    If strCmdTxt <> "" Then GetDbExec(strCmdTxt, objParams, Nothing, Nothing, -1)
+                    If strCmdTxt <> "" Then GetDbExec(strCmdTxt, objParams, Nothing, tran, -1)
                 End If
             End If
             objTmp = FindControl("TBAcmReserveWordNum")
@@ -332,10 +332,11 @@ Partial Public Class FrmCysalinApply
                     Try
                         strCmdTxt = GetSQLTxt("ChkReserveMoney.txt", objParams, Nothing)
                     Catch ex As Exception
+                        Throw
 
                     End Try
                     Dim objDT As DataTable
-                    If strCmdTxt <> "" Then objDT = GetDbTable(strCmdTxt, objParams, Nothing, Nothing, -1)
+                    If strCmdTxt <> "" Then objDT = GetDbTable(strCmdTxt, objParams, Nothing, tran, -1)
                     ' Rows with a positive reserved amount but a negative remaining amount mean
                     ' spending is over the reserve. Any such row throws, so the Catch block rolls
                     ' back the whole save and shows the listed plan, account and use codes.
@@ -353,7 +354,7 @@ Partial Public Class FrmCysalinApply
                     Catch ex As Exception
 
                     End Try
-                    If strCmdTxt <> "" Then GetDbExec(strCmdTxt, objParams, Nothing, Nothing, -1)
+                    If strCmdTxt <> "" Then GetDbExec(strCmdTxt, objParams, Nothing, tran, -1)
                 End If
             End If
             ' Approval steps run only after this commit, so they see the saved record.
@@ -378,7 +379,7 @@ Partial Public Class FrmCysalinApply
             Return "Y"
         Catch ex As Exception
             ToolsFun.WebMsgFun.Show(ex.Message)
-            tran.Rollback()
+            If tran.Connection IsNot Nothing Then tran.Rollback()
             Return "N"
         Finally
             ' The connection is closed and disposed on both the success and failure paths.
