@@ -33,7 +33,7 @@ Partial Public Class FrmActProdFlowApply
         If parQuot = "1" Then
             CBSecrearyFlag.Checked = True
             CBSecrearyFlag.ToolTip = parUserName & ""
-            If CBSecrearyFlag.ToolTip <> "" And parDateTime <> "" Then
+            If parDateTime <> "" Then
                 CBSecrearyFlag.ToolTip &= "｜" & parDateTime
             Else
                 CBSecrearyFlag.ToolTip &= parDateTime
@@ -61,7 +61,7 @@ Partial Public Class FrmActProdFlowApply
                 ' "name｜time" built by SetQuotFlag. Splitting on "｜" gives back the two parts,
                 ' e.g. "A｜10:00" yields user "A" and time "10:00". Only the first two pieces
                 ' are read.
-                If CBSecrearyFlag.ToolTip.IndexOf("｜") > 0 Then
+                If CBSecrearyFlag.ToolTip.IndexOf("｜") >= 0 Then
                     Dim str1 As String() = CBSecrearyFlag.ToolTip.Split("｜")
                     parUserName = str1(0)
                     parDateTime = str1(1)

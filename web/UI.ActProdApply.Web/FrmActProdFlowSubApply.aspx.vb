@@ -55,7 +55,7 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
             CBSecrearyFlag.Checked = False
         End If
         CBSecrearyFlag.ToolTip = If(parUserName Is Nothing, "", parUserName)
-        If CBSecrearyFlag.ToolTip <> "" And If(parDateTime Is Nothing, "", parDateTime) <> "" Then
+        If If(parDateTime Is Nothing, "", parDateTime) <> "" Then
             CBSecrearyFlag.ToolTip = CBSecrearyFlag.ToolTip & "｜" & parDateTime
         Else
             CBSecrearyFlag.ToolTip = CBSecrearyFlag.ToolTip & parDateTime

@@ -111,7 +111,7 @@ Public Class FrmActSubApply
             CBSecrearyFlag.Checked = False
         End If
         CBSecrearyFlag.ToolTip = parUserName & ""
-        If (CBSecrearyFlag.ToolTip <> "" And (parDateTime & "") <> "") Then
+        If (parDateTime & "") <> "" Then
             CBSecrearyFlag.ToolTip &= "｜" & parDateTime
         Else
             CBSecrearyFlag.ToolTip &= parDateTime
@@ -128,7 +128,7 @@ Public Class FrmActSubApply
             Else
                 Dim strAry() As String = CBSecrearyFlag.ToolTip.Split("｜")
                 parUserName = strAry(0)
-                parDateTime = strAry(1)
+                parDateTime = If(strAry.Length > 1, strAry(1), "")
             End If
         Else
             parQuot = "0"

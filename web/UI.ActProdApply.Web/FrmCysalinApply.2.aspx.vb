@@ -89,14 +89,14 @@ Partial Public Class FrmCysalinApply
         If parQuot = "1" Then
             CBSecrearyFlag.Checked = True
             CBSecrearyFlag.ToolTip = parUserName & ""
-            If CBSecrearyFlag.ToolTip <> "" And parDateTime <> "" Then
+            If parDateTime <> "" Then
                 ' The tooltip stores the secretary approval as "user｜time" with a full-width
                 ' bar. SetCBStatus splits it back apart on that character, so both methods
                 ' must use the same separator.
                 CBSecrearyFlag.ToolTip = CBSecrearyFlag.ToolTip & "｜" & parDateTime
             Else
-                ' When the name or the time is empty, no separator is added. The tooltip then
-                ' holds just the one non-empty part, or nothing.
+                ' When the time is empty, no separator is added. The tooltip then holds just
+                ' the name, or nothing.
                 CBSecrearyFlag.ToolTip = CBSecrearyFlag.ToolTip & parDateTime
             End If
         Else
@@ -120,10 +120,9 @@ Partial Public Class FrmCysalinApply
                 parUserName = strLoginUserName
                 parDateTime = Date.Now
             Else
-                ' IndexOf > 0 requires a user name before the full-width bar. A tooltip
-                ' holding only a date, or only a name, falls to the Else branch and is passed
-                ' back whole as the user name with an empty time.
-                If CBSecrearyFlag.ToolTip.IndexOf("｜") > 0 Then
+                ' A tooltip without the full-width bar holds only a name, and is passed back
+                ' whole as the user name with an empty time.
+                If CBSecrearyFlag.ToolTip.IndexOf("｜") >= 0 Then
                     Dim strSplit As String() = CBSecrearyFlag.ToolTip.Split("｜"c)
                     parUserName = strSplit(0)
                     parDateTime = strSplit(1)
