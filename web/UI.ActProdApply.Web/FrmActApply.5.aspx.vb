@@ -351,7 +351,7 @@ Optional ByVal parBgtUnitNo As String = Nothing, _
         End If
 
         If strLoadAddMe <> "" Then
-            sCondition &= " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "'" & vbCrLf
+            sCondition = " And (1=1" & sCondition & " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "')" & vbCrLf
         End If
 
         If strDefBgtKind <> "" Then

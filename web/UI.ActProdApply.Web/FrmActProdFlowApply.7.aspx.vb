@@ -161,7 +161,7 @@ Partial Public Class FrmActProdFlowApply
             parWhereTxt = parWhereTxt & " And M.acmWordNum='" & Replace(strAcmWordNum, "'", "''") & "'"
         End If
         If strLoadAddMe <> "" Then
-            parWhereTxt = parWhereTxt & " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "'" & vbCrLf
+            parWhereTxt = " And (1=1" & parWhereTxt & " Or M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "')" & vbCrLf
         End If
 
         Dim dt As DataTable

@@ -1096,9 +1096,9 @@ Public Class FrmActProdFlowSubApply : Inherits System.Web.UI.Page
         '新增後，搜尋動支編號後將該筆資料過濾顯示
         If strLoadAddMe <> "" Then
             If strLoadSortDepFlag = 0 Then
-                strTmpWhere &= " Or ( M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "' And IsNull(MA.assWorkUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) " & vbCrLf
+                strTmpWhere = " And (1=1" & strTmpWhere & " Or ( M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "' And IsNull(MA.assWorkUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) )" & vbCrLf
             Else
-                strTmpWhere &= " Or ( M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "' And IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) " & vbCrLf
+                strTmpWhere = " And (1=1" & strTmpWhere & " Or ( M.acmWordNum='" & Replace(strLoadAddMe, "'", "''") & "' And IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) )" & vbCrLf
             End If
         End If
         If strDefBgtKind <> "" Then strTmpWhere &= " And IsNull(M.acmBgtKind,'0')='" & strDefBgtKind & "'" & vbCrLf

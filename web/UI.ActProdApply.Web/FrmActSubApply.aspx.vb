@@ -1246,9 +1246,9 @@ Public Class FrmActSubApply
 
         If strLoadAddMe <> "" Then '剛新增的資料要能撈到
             If strLoadSortDepFlag = 0 Then
-                SortWhereTxt &= " Or ( M.acmWordNum='" & strLoadAddMe.Replace("'", "''") & "' And IsNull(MA.assWorkUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) " & vbCrLf
+                SortWhereTxt = " And (1=1" & SortWhereTxt & " Or ( M.acmWordNum='" & strLoadAddMe.Replace("'", "''") & "' And IsNull(MA.assWorkUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) )" & vbCrLf
             Else
-                SortWhereTxt &= " Or ( M.acmWordNum='" & strLoadAddMe.Replace("'", "''") & "' And IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) " & vbCrLf
+                SortWhereTxt = " And (1=1" & SortWhereTxt & " Or ( M.acmWordNum='" & strLoadAddMe.Replace("'", "''") & "' And IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)='" & DDLSortDep.SelectedValue & "' ) )" & vbCrLf
             End If
         End If
 
