@@ -578,6 +578,9 @@ Partial Public Class FrmActProdFlowApply
         Dim strParYear As String = intDefYear
         Dim strParWhereTxt As String = If(parWhereTxt, "")
 
+        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strParYear) _
+                             .Replace("{@parTableYear}", strParCodCodeVer) _
+                             .Replace("{@parWhereTxt}", strParWhereTxt)
         '依據參數集合來取代文字
         For Each objPara As SqlParameter In parParams
             ' Each parameter name in braces is replaced by its value as plain text inside the

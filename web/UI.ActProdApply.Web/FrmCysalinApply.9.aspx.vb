@@ -486,9 +486,10 @@ Partial Public Class FrmCysalinApply
         Dim strWhereTxt As String = ""
         strWhereTxt = parWhereTxt & ""  'WHERE文字
 
+        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strCodCodeVer).Replace("{@parTableYear}", strTableYear).Replace("{@parWhereTxt}", strWhereTxt)
         For Each param As Data.SqlClient.SqlParameter In parParams
             ' Each {name} placeholder is replaced with the parameter's value as text, not bound as
-            ' a SQL parameter. This overload substitutes no year or WHERE placeholders.
+            ' a SQL parameter.
             strSqlTxt = strSqlTxt.Replace("{" & param.ParameterName & "}", param.Value)
         Next
 
