@@ -286,7 +286,7 @@ Partial Class FrmActApply
                     BtnDelete.Enabled = False        '刪除
                 Else
                     CBAcmUnitPassFlag.Enabled = True
-                    CBAcmPassFlag.AutoPostBack = True
+                    CBAcmUnitPassFlag.AutoPostBack = True
                     BtnEdit.Enabled = True         '修改
                     BtnDelete.Enabled = True        '刪除
                 End If
