@@ -171,8 +171,8 @@ Partial Public Class FrmActApply
         End If
         If Not blChkMarkDate Then
             Dim strTempMarkDate As String = WebDateFun.StrToDate(TBAcmMarkDate.Text, 0)
-            ' A mark date earlier than the lock date is rejected.
-            If CDate(strTempMarkDate) < CDate(strLockDate) Then
+            ' A mark date earlier than the lock date is rejected; a blank one is not compared.
+            If strTempMarkDate & "" <> "" AndAlso CDate(strTempMarkDate) < CDate(strLockDate) Then
                 If strErrMsg <> "" Then strErrMsg &= vbNewLine
                 intErrCnt += 1
                 strErrMsg &= intErrCnt & ".所帳日期為：" & strLockDate & "，請示日期無法小於鎖帳日期。"
