@@ -390,6 +390,11 @@ Public Class MainPageTests
             strHtml = objB.PostBack(strHtml, "BtnSave", objFields)
             Assert.DoesNotContain("alert(", strHtml)
             Assert.Equal(1000D, CDec(DbVal("SELECT SUM(ReserveMoney) FROM actReserve WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strRes)))
+            ' an edit refused by the budget check leaves the reserve as it was
+            strHtml = AddProductLine(objB, objB.PostBack(objB.Get(ActPage & "?MenuID=101&acmwordnum=" & strRes), "BtnEdit"), "1", "998999", objFields)
+            Merge(objFields, LineFields(strHtml, 0, "511", "999999"))
+            Assert.Contains("超出預算", objB.PostBack(strHtml, "BtnSave", objFields))
+            Assert.Equal(1000D, CDec(DbVal("SELECT SUM(ReserveMoney) FROM actReserve WHERE acmYear=@p0 AND acmWordNum=@p1", intYear, strRes)))
             strHtml = AddApplication(objB, ActPage, 101, "超出預框", "1500", Fields("TBAcmReserveWordNum", strRes))
             Assert.Contains("計畫代碼：B01;會計科目：P101;用途別：511 超出當初所預框的金額", strHtml)
             Assert.Equal(0, CInt(DbVal("SELECT COUNT(*) FROM actMain WHERE acmYear=@p0 AND acmSubMemo=@p1", intYear, "超出預框")))

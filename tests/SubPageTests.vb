@@ -260,10 +260,14 @@ Public Class SubPageTests
         Using objB As Browser = SignedIn()
             Dim strNo As String = NewApplication("A0001", "101", 6000)
             AddReSign(strNo, 1, 300)
+            ' with its automatic temporary payment, which the department approval approves too
+            DbExec("UPDATE actMain1 SET acmAutoPrePayFlag='1' WHERE acmYear=@p0 AND acmNo=@p1", intYear, AcmNo(strNo))
+            DbExec("INSERT INTO actPay (acmYear, acmNo, acpPayNo, acmNo1, acpAutoFlag, acpMoney) VALUES (@p0, @p1, 2, 1, '1', 300)", intYear, AcmNo(strNo))
             Const SqlFlags As String = "SELECT IsNull(acmUnitPassFlag,'0') + IsNull(acmSecrearyFlag,'0') + IsNull(acmPassFlag,'0') FROM actMain1 WHERE acmYear=@p0 AND acmNo=@p1 AND acmNo1=1"
             Dim strHtml As String = objB.PostBack(Open(objB, SubPage, 202, strNo & "-1"), "CBAcmUnitPassFlag", Fields("CBAcmUnitPassFlag", "on"))
             Assert.True(Checked(strHtml, "CBAcmUnitPassFlag"))
             Assert.Equal("100", DbVal(SqlFlags, intYear, AcmNo(strNo)))
+            Assert.Equal("1", DbVal("SELECT acpUnitPassFlag FROM actPay WHERE acmYear=@p0 AND acmNo=@p1 AND acpPayNo=2", intYear, AcmNo(strNo)) & "")
             strHtml = objB.PostBack(Open(objB, SubPage, 203, strNo & "-1"), "CBSecrearyFlag", Fields("CBSecrearyFlag", "on"))
             Assert.Equal("110", DbVal(SqlFlags, intYear, AcmNo(strNo)))
             Assert.True(Checked(Open(objB, SubPage, 203, strNo & "-1"), "CBSecrearyFlag"))
@@ -291,6 +295,9 @@ Public Class SubPageTests
             Assert.Equal("0", Selected(strHtml, "DDLSortMonth"))
             Assert.Equal("", Selected(strHtml, "DDLSortPassFlag"))
             Assert.Contains(strNo, GridWordNums(strHtml))
+            ' opened with a document number, the page lists that application alone
+            NewApplication("A0001", "101", 500)
+            Assert.Equal({strNo}, GridWordNums(objB.Get(SubPage & "?MenuID=201&acmwordnum=" & strNo)).ToArray())
         End Using
     End Sub
 
