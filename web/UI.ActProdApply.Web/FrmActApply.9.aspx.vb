@@ -407,14 +407,14 @@ Partial Public Class FrmActApply
         Dim tmpTxt As String = ReadFromTextFile(tmpFilePath)
         ' The year code is the last three digits, zero-padded, after "Y". 105 becomes "0105", then
         ' "105", then "Y105". 99 becomes "Y099".
-        Dim tmpCodCodeVear As String = "Y" & Right("0" & intDefYear, 3)
+        Dim tmpTableYear As String = "Y" & Right("0" & intDefYear, 3)
         Dim tmpCodVer As String = intDefYear
         Dim tmpWhereTxt = If(parWhereTxt Is Nothing, "", parWhereTxt)
 
         ' Placeholders are replaced as literal text. The where text goes in as-is and must already
         ' be a valid SQL fragment. Nothing becomes "".
         tmpTxt = tmpTxt.Replace("{@parCodCodeVer}", tmpCodVer). _
-                        Replace("{@parTableYear}", tmpCodCodeVear). _
+                        Replace("{@parTableYear}", tmpTableYear). _
                         Replace("{@parWhereTxt}", tmpWhereTxt)
 
         Return tmpTxt
@@ -425,12 +425,12 @@ Partial Public Class FrmActApply
                                   Optional ByVal parWhereTxt As String = Nothing) As String
         Dim tmpFilePath As String = Server.MapPath("~") & "/SQLFiles/" & parSqlFileName
         Dim tmpTxt As String = ReadFromTextFile(tmpFilePath)
-        Dim tmpCodCodeVear As String = "Y" & Right("0" & intDefYear, 3)
+        Dim tmpTableYear As String = "Y" & Right("0" & intDefYear, 3)
         Dim tmpCodVer As String = intDefYear
         Dim tmpWhereTxt = If(parWhereTxt Is Nothing, "", parWhereTxt)
 
         tmpTxt = tmpTxt.Replace("{@parCodCodeVer}", tmpCodVer). _
-                        Replace("{@parTableYear}", tmpCodCodeVear). _
+                        Replace("{@parTableYear}", tmpTableYear). _
                         Replace("{@parWhereTxt}", tmpWhereTxt)
 
         ' This overload also replaces "{" & ParameterName & "}" tokens. A parameter "@parDep"

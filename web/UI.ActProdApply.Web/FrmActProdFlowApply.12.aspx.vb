@@ -551,13 +551,13 @@ Partial Public Class FrmActProdFlowApply
         Dim strSqlTxt As String = ReadFromTextFile(strSqlFilePath)
         ' This is "Y" followed by the last three digits of the year, zero-padded. For example,
         ' 2024 gives "Y024", 113 gives "Y113" and 99 gives "Y099".
-        Dim strParCodCodeVer As String = "Y" & Right("0" & intDefYear, 3)
-        Dim strParYear As String = intDefYear
+        Dim strParTableYear As String = "Y" & Right("0" & intDefYear, 3)
+        Dim strParCodCodeVer As String = intDefYear
         Dim strParWhereTxt As String = If(parWhereTxt, "")
 
         '取代
-        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strParYear) _
-                             .Replace("{@parTableYear}", strParCodCodeVer) _
+        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strParCodCodeVer) _
+                             .Replace("{@parTableYear}", strParTableYear) _
                              .Replace("{@parWhereTxt}", strParWhereTxt)
 
         Return strSqlTxt
@@ -574,12 +574,12 @@ Partial Public Class FrmActProdFlowApply
     Private Function GetSQLTxt(ByVal parSqlFileName As String, ByVal parParams As DbClass.ParameterCollection, Optional parWhereTxt As String = Nothing) As String
         Dim strSqlFilePath As String = Server.MapPath("~") & "/SQLFiles/" & parSqlFileName
         Dim strSqlTxt As String = ReadFromTextFile(strSqlFilePath)
-        Dim strParCodCodeVer As String = "Y" & Right("0" & intDefYear, 3)
-        Dim strParYear As String = intDefYear
+        Dim strParTableYear As String = "Y" & Right("0" & intDefYear, 3)
+        Dim strParCodCodeVer As String = intDefYear
         Dim strParWhereTxt As String = If(parWhereTxt, "")
 
-        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strParYear) _
-                             .Replace("{@parTableYear}", strParCodCodeVer) _
+        strSqlTxt = strSqlTxt.Replace("{@parCodCodeVer}", strParCodCodeVer) _
+                             .Replace("{@parTableYear}", strParTableYear) _
                              .Replace("{@parWhereTxt}", strParWhereTxt)
         '依據參數集合來取代文字
         For Each objPara As SqlParameter In parParams

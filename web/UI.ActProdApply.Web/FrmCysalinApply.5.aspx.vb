@@ -53,7 +53,7 @@ Partial Class FrmCysalinApply
 
     Private Sub BtnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSave.Click
         Dim strMsg, strAccountDate As String
-        Dim intSelAcmYear, intSelAcmMonth As Integer
+        Dim intSelAcmMonth, intSelAcmDay As Integer
 
         DisableGrid1LinkBtn()
 
@@ -117,8 +117,8 @@ Partial Class FrmCysalinApply
 
                     '執行儲存動支傳票資料
                     strAccountDate = TBAcmMarkDate.Text
-                    GetAccountDate(strAccountDate, intDefYear, intDefMonth, intSelAcmYear, intSelAcmMonth, Nothing)
-                    DDLSortMonth.SelectedIndex = intSelAcmYear
+                    GetAccountDate(strAccountDate, intDefYear, intDefMonth, intSelAcmMonth, intSelAcmDay, Nothing)
+                    DDLSortMonth.SelectedIndex = intSelAcmMonth
 
                     objCtrl2.ClearVSOutlayDT(0)
                 End If
