@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Net
 Imports Xunit
 
-''' <summary>The product panels (issue 7) through the page that hosts them, FrmActApply: UCProdApply (product lines,
+''' <summary>The product panels through the page that hosts them, FrmActApply: UCProdApply (product lines,
 ''' table actMainProdItem) and UCActMainProd (totals and quotation approval, table actMainProd). Signed in as admin,
 ''' menus of db/data.sql (101 normal, 102 department mod=5, 103 secretary mod=3); budget line plan P101 / outlay 511.</summary>
 <Collection("Stack")>
