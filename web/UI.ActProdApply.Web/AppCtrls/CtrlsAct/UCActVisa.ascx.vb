@@ -1110,11 +1110,7 @@ Public Class UCActVisa
                     strSql = " Select Max(acvNo) From  actMain M " & vbCrLf _
                            & "       Join actVisa V  On M.acmYear=V.acmYear And M.acmNo=V.acmNo " _
                            & " Where M.acmYear=" & intCtrlDefYear & "  And IsNull(IsNull(acmTopWordNum, acmSourWordNum), acmWordNum)  ='" & Replace(strTopWordNum, "'", "''") & "'"
-                    If parTrans Is Nothing Then
-                        intActNum = MsDbFun.GetDbVal(strSql)
-                    Else
-                        intActNum = MsDbFun.GetDbVal(strSql, , parTrans.Connection, parTrans)
-                    End If
+                    intActNum = MsDbFun.GetDbVal(strSql, , Nothing, parTrans)
 
                     For i As Integer = 0 To objGrid2VisaDT.Rows.Count - 1
                         objGrid2VisaDT.Rows(i).Item("acvNo") = intActNum + 1 + i
