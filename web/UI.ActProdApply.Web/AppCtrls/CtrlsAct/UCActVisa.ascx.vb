@@ -785,7 +785,7 @@ Public Class UCActVisa
                     If DDL IsNot Nothing Then
                         If bolDataModFlag Then
 
-                            Call SetItems(DDL, ACostKindDT)
+                            Call SetItems(DDL, objCostKindDt)
                             DDL.SelectedIndex = FindIdx(DDL.Items, objGrid2VisaDT.Rows.Item(intI).Item("acvCostKind") & "")
                         Else
                             LF = New ListItem
