@@ -108,6 +108,9 @@ Public Class MainPageTests
             strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "動支編號▲"))
             Assert.Equal("M.acmWordNum DESC", Value(strHtml, "TBOrderTxt"))
             Assert.Equal(Enumerable.Reverse(lstByWord).Take(10).ToList(), GridWordNums(strHtml))
+            ' the list keeps the order that the sort set, whatever the hidden field posts back
+            strHtml = objB.PostBack(strHtml, LinkByText(strHtml, "2"), Fields("TBOrderTxt", "M.acmWordNum ASC"))
+            Assert.Equal(Enumerable.Reverse(lstByWord).Skip(10).Take(10).ToList(), GridWordNums(strHtml))
         End Using
     End Sub
 

@@ -437,6 +437,7 @@ Optional ByVal parBgtUnitNo As String = Nothing, _
             End If
         Next
         TBOrderTxt.Value = strOrderTxt
+        Me.ViewState("TBOrderTxt") = strOrderTxt
 
         BindGrid1Data()
     End Sub

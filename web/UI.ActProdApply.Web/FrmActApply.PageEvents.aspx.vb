@@ -12,6 +12,8 @@ Partial Public Class FrmActApply
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim arrModeParm As System.Collections.SortedList
         Dim strModeParm() As String
+        ' The list's order is the one DataGrid1_SortCommand kept, not what the hidden field posts back.
+        If IsPostBack Then TBOrderTxt.Value = Me.ViewState("TBOrderTxt") & ""
 
         'Put user code to initialize the page here
         Call DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("Default_UserName"), 1)

@@ -232,6 +232,7 @@ Partial Public Class FrmActProdFlowApply
              DataGrid1.Columns(I).HeaderText += strSortTemp2
         Next
         TBOrderTxt.Value = strSortTemp1
+        Me.ViewState("TBOrderTxt") = strSortTemp1
         '進行排序
         BindGrid1Data()
     End Sub

@@ -22,6 +22,8 @@ Partial Public Class FrmActProdFlowApply
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Dim sl As SortedList
+        ' The list's order is the one DataGrid1_SortCommand kept, not what the hidden field posts back.
+        If IsPostBack Then TBOrderTxt.Value = Me.ViewState("TBOrderTxt") & ""
 
         '檢查權限
         CheckSession(Me, Session("Default_UserName"), 1)

@@ -390,6 +390,7 @@ Partial Class FrmCysalinApply
         Next
 
         TBOrderTxt.Value = strOrder
+        Me.ViewState("TBOrderTxt") = strOrder
 
         BindGrid1Data()
     End Sub

@@ -182,6 +182,8 @@ Partial Public Class FrmCysalinApply
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim objMenuList As SortedList
+        ' The list's order is the one DataGrid1_SortCommand kept, not what the hidden field posts back.
+        If IsPostBack Then TBOrderTxt.Value = Me.ViewState("TBOrderTxt") & ""
 
         ' The session check runs before any session values are read into fields.
         DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("Default_UserName"), 1)
