@@ -300,7 +300,7 @@ Public Class UCActVisa
         Dim strShowCodeStyle As String = Session("_ShowCodeStyle")
         Dim strOulTerms As String = System.Configuration.ConfigurationManager.AppSettings("OulTerms")
 
-        Dim objDT, objBgtSourceDT, objBizDT, objDepPlanDT, objDepDT, objCostKindDt, ACostKindDT, objUsrPowerDT, objCheckedDT As DataTable
+        Dim objDT, objBgtSourceDT, objBizDT, objDepPlanDT, objDepDT, objCostKindDt, objUsrPowerDT, objCheckedDT As DataTable
         Dim strBgtDepCode As String
         Dim intOutlayYear As Integer = 0
         Dim objOulSL As SortedList
